@@ -1,0 +1,52 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents LabelVersion As Label
+    Friend WithEvents cmdItemDown As Button
+    Friend WithEvents cmdItemUp As Button
+    Friend WithEvents LabelDragDropHelp As Label
+    Friend WithEvents ListView As System.Windows.Forms.ListView
+    Friend WithEvents lblPCMFormat As Label
+    Friend WithEvents GroupBoxVolumeControl As GroupBox
+    Friend WithEvents PictureBoxVolume As PictureBox
+    Friend WithEvents ButtonVolumeDown As Button
+    Friend WithEvents ButtonVolumeUp As Button
+    Friend WithEvents lblRepeat As Label
+    Friend WithEvents lblPosition As Label
+    Friend WithEvents GroupBox1 As GroupBox
+    Friend WithEvents cmdRepeat As Button
+    Friend WithEvents lblNext As Button
+    Friend WithEvents lblPre As Button
+    Friend WithEvents cmdPause As Button
+    Friend WithEvents cmdStop As Button
+    Friend WithEvents cmdPlay As Button
+    Friend WithEvents lblPlayerStatus As Label
+    Friend WithEvents lblSongTitle As Label
+    Friend WithEvents LabelNote1 As Label
+    Friend WithEvents ButtonResetAudioDevice As Button
+    Friend WithEvents ButtonClearPLaylist As Button
+    Friend WithEvents LinkLabel1 As LinkLabel
+    Friend WithEvents PlaylistPopUp As ContextMenuStrip
+    Friend WithEvents PlaylistDeleteToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents PlaylistClearAllToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem1 As ToolStripSeparator
+    Friend WithEvents MenuStripFile As MenuStrip
+    Friend WithEvents PlaylistToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents NewPlaylistToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem2 As ToolStripSeparator
+    Friend WithEvents OpenPlaylistToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents SavePlaylistToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents PlaylistAddToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents PictureBoxTalvirenLogo As PictureBox
+    Friend WithEvents SetupToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents UndoToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents RedoToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem6 As ToolStripSeparator
+    Friend WithEvents AddFilesToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents tmrCheckPosition As Timer
+    Friend WithEvents ToolStripMenuItem3 As ToolStripSeparator
+    Friend WithEvents ToolStripMenuItem4 As ToolStripSeparator
+    Friend WithEvents PlaylistOpenFolderInWindowsExplorerToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ButtonAddFiles As Button
+    Friend WithEvents picAlbumnImage As PictureBox
+End Class

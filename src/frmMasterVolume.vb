@@ -1,0 +1,6 @@
+''' <summary>
+''' Controls and their layout live in the designer half of this partial class.
+''' </summary>
+Class frmMasterVolume
+
+End Class
