@@ -1,0 +1,56 @@
+Imports System.Text.RegularExpressions
+
+Public Class FoundationTests
+    <Fact>
+    Public Sub ConfigSavesAndLoadsItsValues()
+        Dim filename = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "Config.xml")
+        Dim saved As New Config(filename)
+        saved.an.SoundOutput = Config.SoundOutputEnum.LocalNetwork
+        saved.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DSDtoPCM
+        saved.an.EnableMediaServer = True
+        saved.an.MediaServer_Port = 49152UI
+        saved.an.RepeatState = 3
+        saved.Save()
+
+        Dim loaded As New Config(filename)
+        loaded.Load()
+        Assert.Equal(Config.SoundOutputEnum.LocalNetwork, loaded.an.SoundOutput)
+        Assert.Equal(Config.DSDPlaybackMethodEnum.DSDtoPCM, loaded.an.DSDPlaybackMethod)
+        Assert.True(loaded.an.EnableMediaServer)
+        Assert.Equal(49152UI, loaded.an.MediaServer_Port)
+        Assert.Equal(3, loaded.an.RepeatState)
+        Assert.Equal(saved.an.MediaRender_UUID, loaded.an.MediaRender_UUID)
+    End Sub
+
+    <Fact>
+    Public Sub MissingConfigFileKeepsTheDefaults()
+        Dim loaded As New Config(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "Config.xml"))
+        loaded.Load()
+        Assert.Equal(Config.SoundOutputEnum.DirectSoundLongBuffer, loaded.an.SoundOutput)
+        Assert.False(loaded.an.EnableMediaRenderer)
+    End Sub
+
+    ''' <summary>Every key that the program's sources read with rm.GetString resolves to text.</summary>
+    <Fact>
+    Public Sub EveryStringKeyInTheSourcesResolves()
+        Dim srcDir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "src")
+        Dim keys As New HashSet(Of String)
+        For Each f In Directory.GetFiles(srcDir, "*.vb", SearchOption.AllDirectories)
+            For Each m As Match In Regex.Matches(File.ReadAllText(f), "rm\.GetString\(""([^""]+)""\)")
+                keys.Add(m.Groups(1).Value)
+            Next
+        Next
+        Assert.True(keys.Count >= 39)
+        For Each k In keys
+            Assert.False(String.IsNullOrEmpty(mCommon.rm.GetString(k)), k)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ResourcesOfTheProgramLoad()
+        Assert.NotNull(Global.JalreLia.My.Resources.Resources.control_up)
+        Assert.NotNull(Global.JalreLia.My.Resources.Resources.light_jade_metallic)
+        Dim frmResources As New System.ComponentModel.ComponentResourceManager(GetType(frmMain))
+        Assert.NotNull(frmResources.GetObject("$this.Icon"))
+    End Sub
+End Class
