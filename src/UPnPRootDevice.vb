@@ -382,14 +382,14 @@ Public Class UPnPRootDevice
         Dim TagList = XmlDoc.GetElementsByTagName("specVersion")
 
         ' Expects at least one specVersion element and uses the first one.
-        SetFieldValueFromXMLNodeList(specVersion, TagList.Item(0).ChildNodes)
+        DynamicTypeConversion.SetFieldValueFromXMLNodeList(specVersion, TagList.Item(0).ChildNodes)
 
         'Get photoList
         TagList = XmlDoc.GetElementsByTagName("icon")
         device.iconList = New List(Of UPnPDevice.icon)
         For Each item As XmlNode In TagList
             Dim ii As New UPnPDevice.icon
-            SetFieldValueFromXMLNodeList(ii, item.ChildNodes)
+            DynamicTypeConversion.SetFieldValueFromXMLNodeList(ii, item.ChildNodes)
             If ii IsNot Nothing Then
                 device.iconList.Add(ii)
             End If
@@ -405,7 +405,7 @@ Public Class UPnPRootDevice
         device.serviceList.Clear()
         For Each item As XmlNode In TagList
             Dim s As New UPnPDevice.service
-            SetFieldValueFromXMLNodeList(s, item.ChildNodes)
+            DynamicTypeConversion.SetFieldValueFromXMLNodeList(s, item.ChildNodes)
             If s IsNot Nothing Then
                 device.serviceList.Add(s)
             End If
@@ -418,7 +418,7 @@ Public Class UPnPRootDevice
         ' Every device element, nested ones included, is applied to the same device object in
         ' document order.
         For Each item As XmlNode In TagList
-            SetFieldValueFromXMLNodeList(device, item.ChildNodes)
+            DynamicTypeConversion.SetFieldValueFromXMLNodeList(device, item.ChildNodes)
         Next
         Return True
     End Function
