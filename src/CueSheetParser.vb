@@ -102,11 +102,20 @@ Public Class CueSheetParser
 
     ''' <summary>
     ''' The freedb/CDDB disc ID, as 8 hex digits, from the track offsets (with the 2-second
-    ''' lead-in) and the length of the FLAC file that the sheet's FILE line names.
+    ''' lead-in) and the length of the WAV or FLAC file that the sheet's FILE line names.
     ''' </summary>
     Public Function CalculateCDDBdiscID() As String
-        Dim reader As New FlacBasicFormatReader
-        reader.ReadMetadata(Path.Combine(Path.GetDirectoryName(Path.GetFullPath(CueFilename)), AudioFilename))
+        Dim audio As String = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(CueFilename)), AudioFilename)
+        Dim audioDuration As Double
+        If GetFileExtension(audio).ToUpperInvariant = "WAV" Then
+            Dim wav As New WavBasicFormatReader
+            wav.ReadHeaderFormat(audio)
+            audioDuration = wav.Duration
+        Else
+            Dim flac As New FlacBasicFormatReader
+            flac.ReadMetadata(audio)
+            audioDuration = flac.Duration
+        End If
 
         Dim n As Integer = 0
         For Each t In Tracks
@@ -117,7 +126,7 @@ Public Class CueSheetParser
                 s \= 10
             End While
         Next
-        Dim discSeconds As Integer = CInt(Math.Floor(reader.Duration)) - CInt(Math.Floor(Tracks(0).StartTime))
+        Dim discSeconds As Integer = CInt(Math.Floor(audioDuration)) - CInt(Math.Floor(Tracks(0).StartTime))
         Return (((n Mod 255) << 24) Or (discSeconds << 8) Or Tracks.Count).ToString("x8")
     End Function
 End Class
