@@ -674,12 +674,67 @@ Public Class AudioPlayerDirectSound_Streamming
 
     End Sub
 
+    ''' <summary>
+    ''' A network file goes through BASS whatever its type: BassStream reads the URL as it reads a
+    ''' file. The device buffer is then set up as Open(Filename, ...) does.
+    ''' </summary>
     Public Overridable Sub Open(URI As Uri, AudioFileType As UPnPCommon.AudioFilenameExtension_Enum) Implements iAudioPlayer.Open
-        Throw New NotSupportedException("Not support network file open function.")
+        If Me.PlaybackState Then Me.StopAudio()
+        Dim iAudioInterface As InternalStreamStatus
+        Try
+            Dim wStream As New BassStream(URI.OriginalString, 0, 0)
+            Dim AudioType As New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
+            iAudioInterface = New InternalStreamStatus(URI.OriginalString, wStream, AudioType)
+        Catch ex As Exception
+            Throw New NotSupportedException(mCommon.rm.GetString("AudioPlayer.NotSupportedFileFormat") & vbNewLine & ex.Message)
+        End Try
+
+        BufferDescription = New SoundBufferDescription
+        Dim WavePCMformat As NAudio.Wave.WaveFormat = iAudioInterface.PCMFormat
+        BufferDescription.Format = New SharpDX.Multimedia.WaveFormat(WavePCMformat.SampleRate, WavePCMformat.BitsPerSample, WavePCMformat.Channels)
+        BufferDescription.Flags = BufferFlags.ControlPositionNotify Or BufferFlags.GetCurrentPosition2 Or BufferFlags.Global
+        BufferDescription.BufferBytes = bufferTimeInSec * WavePCMformat.AverageBytesPerSecond
+        Me.SecondaryBuffer = New SecondarySoundBuffer(Me.ds, Me.BufferDescription)
+
+        Dim NotifyFirstFilled As New NotificationPosition
+        NotifyFirstFilled.Offset = Me.BufferDescription.BufferBytes / 2 + 1
+        NotifyFirstFilled.WaitHandle = New Threading.AutoResetEvent(False)
+        Me.BufferFillNotifications(0) = NotifyFirstFilled
+        Dim NotifySecondFilled As New NotificationPosition
+        NotifySecondFilled.Offset = Me.BufferDescription.BufferBytes - 1
+        NotifySecondFilled.WaitHandle = New Threading.AutoResetEvent(False)
+        Me.BufferFillNotifications(1) = NotifySecondFilled
+        Me.SecondaryBuffer.SetNotificationPositions(BufferFillNotifications)
+        Me.HalfBufferBytesArr = New Byte(Me.BufferDescription.BufferBytes / 2 - 1) {}
+
+        If Me.AudioBufferAsync Is Nothing Then
+            Me.AudioBufferAsync = New AudioBufferAsyncReader(iAudioInterface.PCMFormat.AverageBytesPerSecond * 0.5F / 2, Me.TotalBufferTimeInSec / 0.25F)
+        Else
+            Me.AudioBufferAsync.Clear()
+        End If
+        Me.AudioBufferAsync.fsCurrent = iAudioInterface
     End Sub
 
+    ''' <summary>
+    ''' Like PreLoad(filename, ...), with BassStream reading the URL. A failed open preloads nothing.
+    ''' </summary>
     Public Overridable Sub PreLoad(URI As Uri, AudioFileType As UPnPCommon.AudioFilenameExtension_Enum) Implements iAudioPlayer.PreLoad
-        Throw New NotSupportedException("Not support network file preload function.")
+        Dim iAudioInterface As InternalStreamStatus
+        Try
+            Dim wStream As New BassStream(URI.OriginalString, 0, 0)
+            Dim AudioType As New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
+            iAudioInterface = New InternalStreamStatus(URI.OriginalString, wStream, AudioType)
+        Catch ex As Exception
+            Exit Sub
+        End Try
+        If iAudioInterface.PCMFormatToString <> Me.AudioBufferAsync.fsCurrent.PCMFormatToString Then
+            Me.b다음곡이있으나_장치초기화를_위해_중지됨 = True
+            iAudioInterface.Close()
+        Else
+            SyncLock Me.AudioBufferAsync
+                Me.AudioBufferAsync.SetNextStreamStatus(iAudioInterface)
+            End SyncLock
+        End If
     End Sub
 
     Public ReadOnly Property GetCurrentPlayingFilename As String Implements iAudioPlayer.GetCurrentPlayingFilename

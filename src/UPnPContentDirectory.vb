@@ -150,6 +150,7 @@ Public Class UPnPContentDirectory
         PlaylistUpdateCounter += 1
         Dim PlaylistContainer_id As String = Content.Container_Playlist.id
         PlaylistContainerUpdateIDs.add(PlaylistContainer_id, PlaylistUpdateCounter)
+        Content.RemoveChildren(PlaylistContainer_id)
 
         For i = 0 To PlayList.Count - 1
             With PlayList(i)
@@ -447,6 +448,13 @@ Public Class UPnPContentDirectory
             List.add(item)
         End Sub
 
+        ''' <summary>
+        ''' Drops the entries directly under ParentID, so that a container can be built again.
+        ''' </summary>
+        Public Sub RemoveChildren(ParentID As String)
+            List.RemoveAll(Function(x) x.Container.parentID = ParentID)
+        End Sub
+
         Public Function FindByTrackURI(URI As String) As DirectoryStructure_type
             For i = 0 To List.Count - 1
                 With List(i)
@@ -465,10 +473,6 @@ Public Class UPnPContentDirectory
         Public Function Find(ObjectID As String) As UPnPDIDL_Lite.ContainerItem
             If ObjectID = "" Then ObjectID = "0"
             Dim IDtoFind As String = ObjectID
-            If ObjectID.ToUpper.EndsWith("i".ToUpper) Then
-                IDtoFind = mFileString.GetBeforeStringRev(ObjectID, "/")
-                If String.IsNullOrEmpty(IDtoFind) Then Return Nothing
-            End If
 
             For i = 0 To List.Count - 1
                 If List(i).Container.id = IDtoFind Then

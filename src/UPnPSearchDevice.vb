@@ -280,7 +280,7 @@ Public Class UPnPSearchDevice
     ''' </summary>
     Private Function DecodeDeviceDescription(ByVal sResult As String, ByVal RemoteURI As Uri) As UPnPRootDevice
         Debug.Print(sResult)
-        Dim rootdevice As New UPnPRootDevice
+        Dim rootdevice As New UPnPRootDevice(Nothing)
         rootdevice.LocationURI = RemoteURI
         Dim xmlDoc As New Xml.XmlDocument
         xmlDoc.LoadXml(sResult)
