@@ -158,4 +158,54 @@ Public Class StreamsTests
             Assert.InRange(v - want, -0.07 * 8388608, 0.07 * 8388608)
         Next
     End Sub
+    Private Shared Function FFmpeg(source As String, target As String) As String
+        Dim f = Path.Combine(Dir, target)
+        Using p = Process.Start(New ProcessStartInfo("ffmpeg", "-v error -y -i """ & source & """ """ & f & """") With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub FlacComesBackExactAndMp3HasItsLength()
+        ' 1 s of 44.1 kHz 24-bit stereo noise at -12 dB
+        Dim data = RandomBytes(264600, 5)
+        For i = 2 To data.Length - 1 Step 3
+            data(i) = CByte(If(data(i) >= 128, data(i) Or &HE0, data(i) And &H1F))
+        Next
+        Dim wav = WriteWav("b.wav", 44100, 24, 2, data)
+        Using s As New BassStream(FFmpeg(wav, "b.flac"), 0, 0)
+            Assert.Equal({2, 44100, 24}, {s.Format.Channels, s.Format.SamplesPerSec, s.Format.BitsPerSample})
+            Assert.Equal(1.0, s.Duration, 6)
+            Assert.Equal(data, ReadAll(s))
+        End Using
+        Using s As New BassStream(FFmpeg(wav, "b.mp3"), 0.5, 0)
+            Assert.Equal({2, 44100, 16}, {s.Format.Channels, s.Format.SamplesPerSec, s.Format.BitsPerSample})
+            Assert.Equal(0.5, s.Duration, 3)
+            Assert.Equal(s.Length, ReadAll(s).Length)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BassStreamToWAVIsASeekableWavOfTheSection()
+        Dim data = RandomBytes(176400, 6)
+        Dim flac = FFmpeg(WriteWav("c.wav", 44100, 16, 2, data), "c.flac")
+        Dim section = data.Skip(44100).Take(88200).ToArray()
+        Using s As New BassStreamToWAV(flac, 0.25, 0.5)
+            Assert.Equal(44L + 88200, s.Length)
+            Dim whole = ReadAll(s)
+            Dim wav = Path.Combine(Dir, "c-section.wav")
+            File.WriteAllBytes(wav, whole)
+            Dim h As New WavBasicFormatReader
+            h.ReadHeaderFormat(wav)
+            Assert.Equal({2, 44100, 16}, {h.Channels, h.SampleRate, h.BitDepth})
+            Assert.Equal(0.5, h.Duration, 6)
+            Assert.Equal(section, whole.Skip(44).ToArray())
+
+            ' An HTTP range from the middle of a sample frame
+            s.Seek(44 + 40001, SeekOrigin.Begin)
+            Assert.Equal(section.Skip(40001).ToArray(), ReadAll(s))
+        End Using
+    End Sub
 End Class
