@@ -1,6 +1,6 @@
 Imports SharpDX.DirectSound
 Public Class AudioPlayerDirectSound_Streamming
-    Implements iAudioPlayer
+    Implements iAudioPlayer, IDisposable
     ''' <summary>
     ''' The device buffer length; one half of it, 0.25 s, is the unit of every refill.
     ''' </summary>
@@ -74,11 +74,11 @@ Public Class AudioPlayerDirectSound_Streamming
             Dim playcursor, writecursor As Integer
             Me.SecondaryBuffer.GetCurrentPosition(playcursor, writecursor)
             Dim buffertime As Double = playcursor / Me.BufferDescription.Format.AverageBytesPerSecond
-            ' NotifyEventNo counts half-buffer refills, and two refills make one wrap of the 0.5 s
-            ' device buffer. Integer division gives the wraps completed, and halving turns them
-            ' into seconds. Example: NotifyEventNo 9 gives 8\2 = 4 wraps = 2.0 s, plus the cursor
-            ' offset inside the buffer.
-            Dim NotifyTime As Double = (Me.NotifyEventNo - 1) \ 2 '버퍼 횟수에 따른 보정
+            ' NotifyEventNo counts half-buffer refills (2 after the start-up fill), and two refills
+            ' make one wrap of the 0.5 s device buffer. Integer division gives the wraps completed,
+            ' and halving turns them into seconds. Example: NotifyEventNo 9 gives 7\2 = 3 wraps =
+            ' 1.5 s, plus the cursor offset inside the buffer.
+            Dim NotifyTime As Double = Math.Max(Me.NotifyEventNo - 2, 0) \ 2 '버퍼 횟수에 따른 보정
             NotifyTime = NotifyTime / 2 '버퍼의 절반 횟수에 따른 보정
             Dim CurrentPos As Double = buffertime + NotifyTime
 
@@ -421,9 +421,9 @@ Public Class AudioPlayerDirectSound_Streamming
         Loop Until Me.PlaybackState = AudioStateFlags.Stopped
         Debug.Print("PlayTread Ending")
 
-        ' On a natural end, waiting 250 ms, one half-buffer, lets the last written half play
-        ' before the buffer is stopped.
-        If FastThreadStop = False Then System.Threading.Thread.Sleep(latencyMilliseconds)
+        ' On a natural end, the last half was written as the cursor entered the other half, so
+        ' waiting 500 ms, two half-buffers, lets both play before the buffer is stopped.
+        If FastThreadStop = False Then System.Threading.Thread.Sleep(latencyMilliseconds * 2)
         Me.NotifyEventNo += 10
         Me.SecondaryBuffer.Stop()
         Me.playThreadLoopBegin = False

@@ -35,7 +35,7 @@ Public Class AudioPlayerUPnPController
     ''' Must run before Open or PlayAudio, because SOAPRequest is created here. Control URLs are
     ''' resolved relative to the device LocationURI.
     ''' </summary>
-    Public Sub SetNetworkDevice(ByRef UPnPRender As UPnPRootDevice, HttpServerPrefix As String)
+    Public Sub SetNetworkDevice(ByRef UPnPRender As UPnPRootDevice, HttpServerPrefix As String) Implements iAudioPlayer.SetNetworkDevice
         UPnPMediaRenderer = UPnPRender
         Dim MediaRenderServiceControlString = UPnPMediaRenderer.GetServiceURL(UPnPDevice.service.ServiceType_Enum.AVTransport, UPnPDevice.service.URLType_Enum.control)
         Dim ConnectionMGRControlString = UPnPMediaRenderer.GetServiceURL(UPnPDevice.service.ServiceType_Enum.ConnectionManager, UPnPDevice.service.URLType_Enum.control)
@@ -334,7 +334,7 @@ Public Class AudioPlayerUPnPController
 
 #Region "PreLoad"
 
-    Public Event PreLoadPlayStart(ByVal NextSongFilename As String) Implements iAudioPlayer.PreLoadPlayStart
+    Public Event PreLoadPlayStart() Implements iAudioPlayer.PreLoadPlayStart
     Public Event PreLoadRequest() Implements iAudioPlayer.PreLoadRequest
     Public ReadOnly Property CanPreLoad() As Boolean Implements iAudioPlayer.CanPreLoad
         Get
