@@ -26,6 +26,15 @@ Public Class Config
         Public MediaRender_UUID As String = Guid.NewGuid().ToString()
         Public MediaServer_UUID As String = Guid.NewGuid().ToString()
         Public RepeatState As Integer = 0
+        ''' <summary>
+        ''' The address the UPnP servers bind and advertise; empty for the host's first IPv4 address.
+        ''' </summary>
+        Public UPnPServerAddress As String = ""
+        ''' <summary>
+        ''' Where SSDP announcements and searches go. A unicast address such as 127.0.0.1 keeps SSDP
+        ''' on this machine.
+        ''' </summary>
+        Public SSDPMulticastAddress As String = "239.255.255.250"
     End Class
 
     Public an As New ConfigValues_type

@@ -220,7 +220,7 @@ Public Class UPnPBaseServer
     ''' </summary>
     Public Function GetIPv4Address() As String
         '// returns the first IPv4 address in the list
-        Dim output As String = String.Empty
+        Dim output As String = cConfig.an.UPnPServerAddress
 
         If output <> String.Empty Then Return output
 

@@ -57,7 +57,7 @@ Public Class UPnPEventNotifyMessage_AVTransport
     ''' </summary>
     Sub SetValue(ByVal instanceID As Integer, ByVal p As UPnPAVTransportActions.GetTransportSettings)
         With Currentvalues
-            .CurrentPlayMode = p.PlayMode
+            .CurrentPlayMode = [Enum].Parse(GetType(UPnPAVTransportActions.CurrentPlayMode_Enum), p.PlayMode)
             .CurrentRecordQualityMode = p.RecQualityMode
         End With
     End Sub
@@ -72,7 +72,7 @@ Public Class UPnPEventNotifyMessage_AVTransport
     Sub SetValue(ByVal instanceID As Integer, ByVal p As UPnPAVTransportActions.GetTransportInfo)
         With Currentvalues
             .TransportStatus = p.CurrentTransportStatus
-            .TransportState = p.CurrentTransportState
+            .TransportState = [Enum].Parse(GetType(UPnPAVTransportActions.TransportState_Enum), p.CurrentTransportState)
             .TransportPlaySpeed = p.CurrentSpeed
         End With
     End Sub
@@ -94,8 +94,8 @@ Public Class UPnPEventNotifyMessage_AVTransport
     End Sub
     Sub SetValue(ByVal instanceID As Integer, ByVal p As UPnPAVTransportActions.SetNextAVTransportURI)
         With Currentvalues
-            .AVTransportURI = p.NextURI
-            .AVTransportURIMetaData = p.NextURIMetaData
+            .NextAVTransportURI = p.NextURI
+            .NextAVTransportURIMetaData = p.NextURIMetaData
         End With
     End Sub
     Sub SetValue(ByVal instanceID As Integer, ByVal p As UPnPAVTransportActions.TransportState_Enum)

@@ -94,6 +94,7 @@ Public Class UPnPSSDP
 
             Select Case srchstruct.SearchTarget
                 Case UPnPRootDevice.SearchTarget_enum.all
+                    SendMSearchResponse(remoteEP, MyRootDevice.device.deviceType, MX)
                 Case UPnPRootDevice.SearchTarget_enum.rootdevice
                     SendMSearchResponse(remoteEP, srchstruct.STValue, MX)
 
@@ -343,6 +344,8 @@ Public Class UPnPSSDP
 
             Select Case MyRootDevice.GetDeviceType
                 Case UPnPRootDevice.UPnPDeviceType_enum.MediaServer
+                    SendMulticastMessage(MyRootDevice.NOTIFYMessage(UPnPRootDevice.NOTIFYName_enum.MediaServer))
+                    SendMulticastMessage(MyRootDevice.NOTIFYMessage(UPnPRootDevice.NOTIFYName_enum.ContentDirectory))
                 Case UPnPRootDevice.UPnPDeviceType_enum.MediaRenderer
                     SendMulticastMessage(MyRootDevice.NOTIFYMessage(UPnPRootDevice.NOTIFYName_enum.MediaRenderer))
                     SendMulticastMessage(MyRootDevice.NOTIFYMessage(UPnPRootDevice.NOTIFYName_enum.RenderingControl))
@@ -370,7 +373,7 @@ Public Class UPnPSSDP
     Dim MuticastReceiveBuffer As Byte()
     Dim SsdpResponseSocket As Socket
     Dim SsdpResponseBuffer As Byte()
-    Dim SSDPEp As New System.Net.IPEndPoint(System.Net.IPAddress.Parse("239.255.255.250"), 1900)
+    Dim SSDPEp As New System.Net.IPEndPoint(System.Net.IPAddress.Parse(cConfig.an.SSDPMulticastAddress), 1900)
     Const SIO_UDP_CONNRESET As Integer = -1744830452
     Dim inValue(3) As Byte, outValue(3) As Byte
     Dim NofifyTimer As System.Timers.Timer
@@ -406,9 +409,10 @@ Public Class UPnPSSDP
 
             .Bind(New System.Net.IPEndPoint(System.Net.IPAddress.Any, 1900))
 
-            ' The group is joined on the interface given by UPnPCommon.MyIP only.
+            ' The group is joined on the interface given by UPnPCommon.MyIP only, and only when the SSDP
+            ' address is a multicast one.
             Dim multiCastoption As New Net.Sockets.MulticastOption(SSDPEp.Address, UPnPCommon.MyIP)
-            .SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, multiCastoption)
+            If SSDPEp.Address.GetAddressBytes(0) >= 224 Then .SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, multiCastoption)
 
             .BeginReceiveFrom(SsdpResponseBuffer, 0, SsdpResponseBuffer.Count, 0,
                               New Net.IPEndPoint(IPAddress.Any, 0), AddressOf SsdpResponse, Nothing)
@@ -438,7 +442,7 @@ Public Class UPnPSSDP
         Thread.Sleep(10)
 
         If SsdpResponseSocket IsNot Nothing Then
-            SsdpResponseSocket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.DropMembership,
+            If SSDPEp.Address.GetAddressBytes(0) >= 224 Then SsdpResponseSocket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.DropMembership,
                                              New MulticastOption(SSDPEp.Address, UPnPCommon.MyIP))
             SsdpResponseSocket.Shutdown(SocketShutdown.Both)
             SsdpResponseSocket.Close()
