@@ -47,6 +47,7 @@ Public Class TCPFiletransferThread
         ReplyMessage += "Date: " + Now.ToUniversalTime.ToString("r") + vbCrLf
         ReplyMessage += "Content-Length: " & ContentLength.ToString & vbCrLf
         ReplyMessage += "Content-Type: " & ContentType & vbCrLf
+        If Not bKeepAlive Then ReplyMessage += "Connection: close" & vbCrLf
         ReplyMessage += vbCrLf
         Return ReplyMessage
 
@@ -62,6 +63,7 @@ Public Class TCPFiletransferThread
         ReplyMessage += "Date: " + Now.ToUniversalTime.ToString("r") + vbCrLf
         ReplyMessage += "Content-Length: " & (RangeLast - RangeStart + 1).ToString & vbCrLf
         ReplyMessage += "Content-Type: " & ContentType & vbCrLf
+        If Not bKeepAlive Then ReplyMessage += "Connection: close" & vbCrLf
         ReplyMessage += vbCrLf
         Return ReplyMessage
     End Function
@@ -106,6 +108,8 @@ Public Class TCPFiletransferThread
             sender.client.NoDelay = True
 
             Dim ReplyMessage As String
+            ' A range with no last byte (-1) runs to the end of the stream.
+            If RangeLastBytes < 0 OrElse RangeLastBytes >= AudioFileStream.Length Then RangeLastBytes = AudioFileStream.Length - 1
             If bRangeRequest Then
                 ReplyMessage = Get206PartialContentHeader(RangeStartBytes, RangeLastBytes, AudioFileStream.Length)
             Else

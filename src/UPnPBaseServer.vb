@@ -147,8 +147,9 @@ Public Class UPnPBaseServer
                             End Select
                         End With
                     Next
-                Catch ex As SocketException
-
+                Catch ex As Exception
+                    ' Connections are also closed, and so removed from the list, by the threads
+                    ' that answer them; an index lost that way is caught here.
                     Debug.WriteLine("클라이언트 관리 오류:" & ex.Message)
                 End Try
             End If

@@ -25,6 +25,15 @@ Public Class UPnPHttpServer
     Private Player As UPnPNetworkPlayer
     Private EventNotify As UPnPEventNotify
     Private Const PlayControlTimeOutmsec As Integer = 10000
+    Private FileTransfer As New TCPFileTransferThreadPoolManager
+
+    ''' <summary>
+    ''' Also stops the media server's transfers that are still running.
+    ''' </summary>
+    Public Shadows Sub StopServer()
+        FileTransfer.Close()
+        MyBase.StopServer()
+    End Sub
 
     ''' <summary>
     ''' Player is Nothing for the media server. The renderer's player shares the AVTransport state
@@ -92,7 +101,45 @@ Public Class UPnPHttpServer
             SendResponse(sender, "200 OK", icon.mimetype, icon.WriteToByteArray, HeadOnly)
             Exit Sub
         End If
+        If RootDevice.ContentDirectory IsNot Nothing Then
+            ' The content directory knows its tracks and album art by their whole URL, query included.
+            Dim fullURL As String = GetLocationURI.ToString & path.Substring(1)
+            Dim track = RootDevice.ContentDirectory.Content.FindByTrackURI(fullURL)
+            If track IsNot Nothing Then
+                Dim ext As String = GetFileExtension(GetBeforeString(path & "?", "?"))
+                SendFile(sender, head, track.FullPathAtSever, fullURL, GetProtocolInfo(ext).Split(":"c)(2),
+                         track.Transcoding = UPnPContentDirectory.ContentDirectory_type.DirectoryStructure_type.Transcoding_type.ConvertToWAV, track.StartTime, track.DurationTime)
+                Exit Sub
+            End If
+            track = RootDevice.ContentDirectory.Content.FindByPlaylistAlbumArtURI(fullURL)
+            If track IsNot Nothing Then
+                Dim ext As String = GetFileExtension(path).ToLower
+                SendFile(sender, head, UPnPContentDirectory.GetPlaylistAlbumPathIfExist(New FileInfo(track.FullPathAtSever).DirectoryName), fullURL,
+                         "image/" & If(ext = "jpg", "jpeg", ext), False, 0, 0)
+                Exit Sub
+            End If
+        End If
         SendResponse(sender, "404 Not Found")
+    End Sub
+
+    ''' <summary>
+    ''' The file, or its WAV conversion, on its own transfer thread; a Range header gives a 206 reply.
+    ''' </summary>
+    Private Sub SendFile(sender As UPnPUserConnection, head As String, Filepath As String, NetworkID As String, ContentType As String, bTranscodingToWav As Boolean, StartTime As Double, DurationTime As Double)
+        Dim rangeStart As Long = 0, rangeLast As Long = -1
+        Dim rangeLine As String = Split(head, vbCrLf).FirstOrDefault(Function(l) l.ToUpper.StartsWith("RANGE:"))
+        If rangeLine IsNot Nothing Then
+            ' "Range: bytes=100-199"; an open end, as in "bytes=100-", runs to the end of the file.
+            Dim range() As String = GetAfterString(rangeLine, "=").Split("-"c)
+            rangeStart = CLng(Val(range(0)))
+            If range(1).Trim <> "" Then rangeLast = CLng(Val(range(1)))
+        End If
+        Dim transfer As TCPFiletransferThread = FileTransfer.GetNewThread(sender, ContentType, Filepath, NetworkID, False, rangeLine IsNot Nothing, rangeStart, rangeLast, StartTime, DurationTime)
+        If transfer Is Nothing Then
+            SendResponse(sender, "503 Service Unavailable")
+            Exit Sub
+        End If
+        transfer.Start(bTranscodingToWav)
     End Sub
 
     Private Function GetSCPD(serviceName As String) As String

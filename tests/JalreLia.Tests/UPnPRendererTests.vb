@@ -76,6 +76,7 @@ Public Class UPnPRendererFixture
     End Sub
 End Class
 
+<Collection("UPnP")>
 Public Class UPnPRendererTests
     Implements IClassFixture(Of UPnPRendererFixture)
     Private ReadOnly R As UPnPRendererFixture
