@@ -20,6 +20,55 @@ Partial Public Class frmMain
 
     End Sub
 
+    ''' <summary>
+    ''' Creates the player for the chosen output and hands it to the network player. Both local
+    ''' outputs use the one local player; LocalNetwork drives the renderer picked in the search
+    ''' dialog. False when the device cannot be opened or no renderer is picked.
+    ''' </summary>
+    Private Function ChangeSoundDriver(SoundOutput As Config.SoundOutputEnum) As Boolean
+        Dim NewPlayer As iAudioPlayer
+        Try
+            Select Case SoundOutput
+                Case Config.SoundOutputEnum.LocalNetwork
+                    Dim SearchDevice As New frmUPnpSearchDevice
+                    If SearchDevice.ShowDialog(Me) <> DialogResult.OK Then Return False
+                    Dim UPnPController As New AudioPlayerUPnPController
+                    Dim HttpServerPrefix As String = ""
+                    If MediaServerWebServer IsNot Nothing Then HttpServerPrefix = MediaServerWebServer.GetLocationURI.ToString
+                    UPnPController.SetNetworkDevice(SearchDevice.SeletedUPnPRenderder, HttpServerPrefix)
+                    NewPlayer = UPnPController
+                Case Else
+                    NewPlayer = New AudioPlayerDirectSound_Streamming
+            End Select
+        Catch ex As Exception
+            SetError(ex.Message)
+            Return False
+        End Try
+
+        AudioPlayer = NewPlayer
+        If networkPlayer IsNot Nothing Then
+            SyncLock networkPlayer
+                networkPlayer.SetAudioPlayer(AudioPlayer)
+            End SyncLock
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Stops and closes the player; the next PlayAudio creates a new one through ChangeSoundDriver.
+    ''' </summary>
+    Private Sub RemoveSoundDriver()
+        If AudioPlayer Is Nothing Then Exit Sub
+        StopAudio()
+        AudioPlayer.Closing()
+        AudioPlayer = Nothing
+        If networkPlayer IsNot Nothing Then
+            SyncLock networkPlayer
+                networkPlayer.SetAudioPlayer(Nothing)
+            End SyncLock
+        End If
+    End Sub
+
     Public Sub StopAudio()
         If AudioPlayer Is Nothing Then Exit Sub
         AudioPlayer.StopAudio()
@@ -52,6 +101,135 @@ Partial Public Class frmMain
 
     Public Sub NextAudio()
         PlayAudio(FindNextPlayableTrackNo)
+    End Sub
+
+    ''' <summary>
+    ''' The Play button: the selected row, else the current track, else the first track (the first
+    ''' of the shuffle order in Shuffle).
+    ''' </summary>
+    Public Sub PlayAudio()
+        If ListView.SelectedIndices.Count > 0 Then
+            PlayAudio(ListView.SelectedIndices(0))
+        ElseIf PlayingTrackno >= 0 And PlayingTrackno < PlayListFilepath.Count Then
+            PlayAudio(PlayingTrackno)
+        ElseIf Repeat = RepeatEnum.Shuffle And PlayListFilepath.Count > 0 Then
+            If ShuffleList Is Nothing OrElse ShuffleList.Count <> PlayListFilepath.Count Then CreateShuffleList()
+            PlayAudio(ShuffleList(0))
+        Else
+            PlayAudio(0)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Opens and plays one playlist row; a track number outside the list does nothing. The player
+    ''' is created here when there is none. The timer is restarted, since a fatal error stops it.
+    ''' </summary>
+    Public Sub PlayAudio(TrackNo As Integer)
+        If TrackNo < 0 Or TrackNo >= PlayListFilepath.Count Then Exit Sub
+        If AudioPlayer Is Nothing Then
+            If ChangeSoundDriver(cConfig.an.SoundOutput) = False Then Exit Sub
+            DisplaySoundDriverName()
+        End If
+        ' The shuffle order is rebuilt when rows were added or removed since it was made.
+        If Repeat = RepeatEnum.Shuffle AndAlso (ShuffleList Is Nothing OrElse ShuffleList.Count <> PlayListFilepath.Count) Then CreateShuffleList()
+
+        Dim TrackInfo As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(PlayListFilepath(TrackNo))
+        Try
+            If AudioPlayer.TypeOfPlayer = TypeOfAudioPlayer.UPnPNetwork Then
+                Dim TrackDIDL As UPnPDIDL_Lite.ContainerItem = GetContentDirectoryTrackInfo(TrackNo)
+                If TrackDIDL Is Nothing Then
+                    Throw New ApplicationException(String.Format("자체 Media Server에 {0} 파일 관련 정보가 없습니다.", TrackInfo.Title))
+                End If
+                AudioPlayer.Open(TrackDIDL)
+            Else
+                AudioPlayer.Open(TrackInfo.Filepath, TrackInfo.StartTime, TrackInfo.Duration)
+            End If
+            AudioPlayer.PlayAudio()
+        Catch ex As Exception
+            StopAudio()
+            SetError(ex.Message)
+            Exit Sub
+        End Try
+
+        PlayingTrackno = TrackNo
+        cmdPause.Text = "Pause"
+        MoveListViewMarker(TrackNo)
+        DIsplaySongInfo(TrackNo)
+        tmrCheckPosition.Start()
+    End Sub
+
+    ''' <summary>
+    ''' The rows in playing order: the shuffle order in Shuffle, otherwise the list order.
+    ''' </summary>
+    Private Function GetPlayingOrder() As List(Of Integer)
+        If Repeat = RepeatEnum.Shuffle AndAlso ShuffleList IsNot Nothing AndAlso ShuffleList.Count = PlayListFilepath.Count Then
+            Return ShuffleList
+        End If
+        Return Enumerable.Range(0, PlayListFilepath.Count).ToList
+    End Function
+
+    ''' <summary>
+    ''' Next/previous by hand: one step in playing order, wrapping around, skipping rows whose
+    ''' file is missing. -1 when no row can be played.
+    ''' </summary>
+    Private Function FindPlayableTrackNo(Direction As Integer) As Integer
+        Dim Order As List(Of Integer) = GetPlayingOrder()
+        Dim Count As Integer = Order.Count
+        Dim Pos As Integer = Order.IndexOf(PlayingTrackno)
+        ' With no current track, next starts at the first row and previous at the last.
+        If Pos < 0 Then Pos = If(Direction > 0, -1, 0)
+        For i As Integer = 1 To Count
+            Dim TrackNo As Integer = Order(((Pos + Direction * i) Mod Count + Count) Mod Count)
+            If File.Exists(PlaylistFormatter.Decode(PlayListFilepath(TrackNo)).Filepath) Then Return TrackNo
+        Next
+        Return -1
+    End Function
+
+    Private Function FindNextPlayableTrackNo() As Integer
+        Return FindPlayableTrackNo(1)
+    End Function
+
+    Private Function FindPreviouslyPlayableTrackNo() As Integer
+        Return FindPlayableTrackNo(-1)
+    End Function
+
+    ''' <summary>
+    ''' The track that follows the current one on its own, by the repeat mode; -1 when playing
+    ''' ends. It changes nothing, because the preload request and the song end both call it and
+    ''' compare the results.
+    ''' </summary>
+    Private Function FindNextContiuePlayingTrack() As Integer
+        Dim Order As List(Of Integer) = GetPlayingOrder()
+        Dim Pos As Integer = Order.IndexOf(PlayingTrackno)
+        If Pos < 0 Then Return -1
+        Select Case Repeat
+            Case RepeatEnum.RepeatOneSong
+                Return PlayingTrackno
+            Case RepeatEnum.RepeatAll
+                Return Order((Pos + 1) Mod Order.Count)
+            Case Else
+                ' NoRepeat and Shuffle end after the last track of their order.
+                If Pos + 1 >= Order.Count Then Return -1
+                Return Order(Pos + 1)
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' The player has already gone on to the preloaded track; only the track number follows it.
+    ''' It runs on the playback thread, so the list and labels are left to the timer tick unless
+    ''' bUpdateUI is True.
+    ''' </summary>
+    Private Sub MoveToNextSongWithoutPlaying(bUpdateUI As Boolean)
+        PlayingTrackno = FindNextContiuePlayingTrack()
+        If bUpdateUI Then
+            MoveListViewMarker(PlayingTrackno)
+            DIsplaySongInfo(PlayingTrackno)
+        End If
+    End Sub
+
+    Private Sub CreateShuffleList()
+        Dim Rnd As New Random
+        ShuffleList = Enumerable.Range(0, PlayListFilepath.Count).OrderBy(Function(i) Rnd.Next).ToList
     End Sub
 
     Public Sub RepeatAudio()
@@ -405,7 +583,6 @@ Partial Public Class frmMain
                 SyncLock networkPlayer
                     networkPlayer.Close()
                 End SyncLock
-                DelayedThreadJobInNextTimerTick = DelayedThreadJobEnum.MediaRenderer_FatalError
                 DisplayPlayerStatus(True)
                 DIsplaySongInfo(-1)
                 sendMediaRendererEventNotify()
@@ -446,12 +623,83 @@ Partial Public Class frmMain
 
     Private Function CaclTrackMMSS(ByRef timeSec As Double) As String
 
-        ' \ turns the seconds into a whole-number minute count. Example: 125 gives 2 and 5, shown
-        ' as "02:05". From 100 minutes on, the minutes take three digits.
-        Dim xString As String = Format((timeSec \ 60), "00") + Format(timeSec Mod 60, ":00")
+        ' Whole seconds, so 59.6 shows as "00:59". Example: 125 gives 2 and 5, shown as "02:05".
+        ' From 100 minutes on, the minutes take three digits.
+        Dim xString As String = Format((Int(timeSec) \ 60), "00") + Format(Int(timeSec) Mod 60, ":00")
 
         Return xString
     End Function
+
+    ''' <summary>
+    ''' STOP/PLAY/PAUSE and "track-mm:ss". bForce shows the stopped state, with or without a player.
+    ''' </summary>
+    Private Sub DisplayPlayerStatus(bForce As Boolean)
+        If bForce Or AudioPlayer Is Nothing Then
+            lblPlayerStatus.Text = "STOP"
+            lblPosition.Text = "0-00:00"
+            Exit Sub
+        End If
+        Select Case AudioPlayer.State
+            Case AudioStateFlags.Running
+                lblPlayerStatus.Text = "PLAY"
+            Case AudioStateFlags.Paused
+                lblPlayerStatus.Text = "PAUSE"
+            Case AudioStateFlags.TRANSITIONING
+                lblPlayerStatus.Text = "LOAD"
+            Case Else
+                lblPlayerStatus.Text = "STOP"
+                lblPosition.Text = "0-00:00"
+                Exit Sub
+        End Select
+        Dim TrackNo As Integer = 0
+        If PlayingTrackno >= 0 And PlayingTrackno < PlayListFilepath.Count Then TrackNo = PlayingTrackno + 1
+        lblPosition.Text = TrackNo.ToString & "-" & CaclTrackMMSS(AudioPlayer.CUrrentPosition)
+    End Sub
+
+    ''' <summary>
+    ''' Title, artist/album, album art and format of a track. -1 clears them; Integer.MaxValue is
+    ''' the track that a control point plays through the renderer.
+    ''' </summary>
+    Private Sub DIsplaySongInfo(TrackNo As Integer)
+        If TrackNo < 0 Or AudioPlayer Is Nothing Then
+            lblSongTitle.Text = "-"
+            lblArtistAndAlbum.Text = "-"
+            lblPCMFormat.Text = ""
+            picAlbumnImage.Image = Nothing
+            Exit Sub
+        End If
+        lblPCMFormat.Text = AudioPlayer.PlayFileFormattedString
+        If TrackNo = Integer.MaxValue Then
+            lblSongTitle.Text = AudioPlayer.GetCurrentPlayingFilename
+            lblArtistAndAlbum.Text = "UPnP/DLNA Media Renderer"
+            Exit Sub
+        End If
+        If TrackNo >= PlayListFilepath.Count Then Exit Sub
+
+        Dim TrackInfo As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(PlayListFilepath(TrackNo))
+        Dim Folder As String = Path.GetDirectoryName(TrackInfo.Filepath)
+        lblSongTitle.Text = TrackInfo.Title
+        ' The album's artist and title from AlbumnInfo.xml, else the folder's name.
+        Dim AlbumnInfoData As New AlbumnInfo.AlbumnInfo_Type
+        If File.Exists(Path.Combine(Folder, "AlbumnInfo.xml")) AndAlso AlbumnInfo.Load(Path.Combine(Folder, "AlbumnInfo.xml"), AlbumnInfoData, "") Then
+            lblArtistAndAlbum.Text = AlbumnInfoData.Artist & " / " & AlbumnInfoData.Title
+        Else
+            lblArtistAndAlbum.Text = New DirectoryInfo(Folder).Name
+        End If
+        picAlbumnImage.Image = UPnPContentDirectory.GetPlaylistAlbumImageIfExist(Folder, picAlbumnImage.Size)
+    End Sub
+
+    ''' <summary>
+    ''' The playing row is shown in bold and scrolled into view.
+    ''' </summary>
+    Private Sub MoveListViewMarker(TrackNo As Integer)
+        For i As Integer = 0 To ListView.Items.Count - 1
+            ListView.Items(i).Font = Me.ListView.Font
+        Next
+        If TrackNo < 0 Or TrackNo >= ListView.Items.Count Then Exit Sub
+        ListView.Items(TrackNo).Font = New Font(Me.ListView.Font, FontStyle.Bold)
+        ListView.Items(TrackNo).EnsureVisible()
+    End Sub
 
     'ListView의 트랙번호 Subitem을 재정비한다.
     Private Sub RecalcListViewTrackNo()

@@ -37,8 +37,8 @@ Partial Public Class frmMain
 
             ' 선택된 항목 중 target Item이 있으면 Ignore
             For Each sItem In selectedItems
-                Dim selected_index As Double = Val(sItem.Text)
-                If selected_index = target_index Then
+                Dim selected_index As Double = Val(sItem.Text) - 1
+                If target IsNot Nothing AndAlso selected_index = target_index Then
                     Return
                 End If
             Next
@@ -62,11 +62,12 @@ Partial Public Class frmMain
                     target_index = target_index + 1
                 End If
             Next
+            ' Column 0 holds the track number, so it is rewritten after any reorder; this also
+            ' reorders PlayListFilepath, which the undo step records.
+            RecalcListViewTrackNo()
             Dim NewPlaylist As List(Of String) = PlayListFilepath.ToList
             UndoRedo.AddItem(New UndoRedoItemDefine(UndoRedoItemDefine.EdittypeDefine.Add,
                                         OldPlaylist, NewPlaylist))
-            ' Column 0 holds the track number, so it is rewritten after any reorder.
-            RecalcListViewTrackNo()
             Windows.Forms.Application.DoEvents()
             Return
         End If
@@ -469,6 +470,12 @@ Partial Public Class frmMain
 
                         End With
 
+                    Case "DSD_TEST"
+                        ' A DSD64 test pattern, played as DoP and listed like a DSF file.
+                        Duration = GetDurationFromAudioFile(fi.FullName)
+                        SampleRate = 88200
+                        BitPerSample = 24
+
                     Case "MP3", "AAC", "M4A"
 
                         Using pStream As New BassStream(fi.FullName, xx.StartTime, xx.Duration)
@@ -659,9 +666,9 @@ PartialFormatSkip:
     Private Function GetTrackTitleName(ByRef fi As IO.FileInfo) As String
         'GetTrackTitleName function can calls for Music files, not network files
         'Title name
-        Dim fiAlbumnInfo = New IO.FileInfo(fi.DirectoryName & "\AlbumnInfo.xml")
+        Dim fiAlbumnInfo = New IO.FileInfo(IO.Path.Combine(fi.DirectoryName, "AlbumnInfo.xml"))
 
-        Dim titleName As String = GetFileNameWOExtension(fi.FullName)
+        Dim titleName As String = GetFileNameWOExtension(fi.Name)
 
 
         If Not fiAlbumnInfo.Exists Then
@@ -821,6 +828,28 @@ PartialFormatSkip:
 
         Process.Start(IO.Path.GetDirectoryName(x.Filepath))
 
+    End Sub
+
+    ''' <summary>
+    ''' The hidden DoP test menu: a DSD_TEST file holds only the byte that its DSD bits repeat, and
+    ''' plays for 600 s.
+    ''' </summary>
+    Private Sub AddDSDTestFile(Pattern As Byte)
+        Dim TestFilename As String = AppPath & "DoP Test " & Convert.ToString(Pattern, 2).PadLeft(8, "0"c) & ".DSD_TEST"
+        IO.File.WriteAllBytes(TestFilename, {Pattern})
+        DragDropPaths({TestFilename}, False)
+    End Sub
+
+    Private Sub Pattern01010101ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles Pattern01010101ToolStripMenuItem.Click
+        AddDSDTestFile(&H55)
+    End Sub
+
+    Private Sub Pattern00110011ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles Pattern00110011ToolStripMenuItem.Click
+        AddDSDTestFile(&H33)
+    End Sub
+
+    Private Sub Pattern00001111ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles Pattern00001111ToolStripMenuItem.Click
+        AddDSDTestFile(&HF)
     End Sub
 
 #End Region

@@ -346,6 +346,18 @@ Partial Public Class frmMain
 
         MediaServerUPnPEvent.ContentDirectory.SendChangeEventNotify(MediaServerWebServer.GetHostAddress.ToString)
     End Sub
+
+    ''' <summary>
+    ''' The media server's item of a playlist row, found by its track URL; Nothing while the server
+    ''' is stopped or the row is not published.
+    ''' </summary>
+    Private Function GetContentDirectoryTrackInfo(TrackNo As Integer) As UPnPDIDL_Lite.ContainerItem
+        If MediaServerWebServer Is Nothing Then Return Nothing
+        Dim TrackURI As String = MediaServerRootDevice.ContentDirectory.GetPlaylistTrackURIfromPlaylistItem(MediaServerWebServer.GetLocationURI, Decode(PlayListFilepath(TrackNo)))
+        Dim Item = MediaServerRootDevice.ContentDirectory.Content.FindByTrackURI(TrackURI)
+        If Item Is Nothing Then Return Nothing
+        Return Item.Container
+    End Function
 #End Region
 
 #Region "Albumn info"
@@ -597,6 +609,27 @@ Task_Skip:
     Private Function copyPlaylist() As List(Of String)
         Return PlayListFilepath.ToList
     End Function
+
+    ''' <summary>
+    ''' The playlist saved at the last exit.
+    ''' </summary>
+    Private Sub LoadDefaultPlaylist()
+        Dim PlaybackList As List(Of String) = OpenPlayList(AppPath & "AutoSave.pls")
+        If PlaybackList IsNot Nothing Then
+            AddPlayListWithFileList(PlaybackList)
+        End If
+        ShowLableDragDripHelp()
+    End Sub
+
+    ''' <summary>
+    ''' Files given on the command line, or by a second launch: they replace the playlist and the
+    ''' first one plays.
+    ''' </summary>
+    Public Sub NewArgumentsReceived(Args As String())
+        DragDropPaths(Args, True)
+        PlayAudio(0)
+        Me.Activate()
+    End Sub
 
 
 #End Region

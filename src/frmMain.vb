@@ -103,6 +103,45 @@ Partial Public Class frmMain
                 End If
         End Select
     End Sub
+
+    ''' <summary>
+    ''' True while a control point plays through this program's renderer: that track is numbered
+    ''' Integer.MaxValue, not a playlist row.
+    ''' </summary>
+    Private Function isNetworkFilePlaying() As Boolean
+        Return networkPlayer IsNot Nothing And PlayingTrackno = Integer.MaxValue
+    End Function
+
+    ''' <summary>
+    ''' The renderer's track is playing or paused.
+    ''' </summary>
+    Private Function isNetworkPlayerRunning() As Boolean
+        If Not isNetworkFilePlaying() Or AudioPlayer Is Nothing Then Return False
+        Return Not AudioPlayer.Stopped
+    End Function
+
+    ''' <summary>
+    ''' Tells the renderer's AVTransport subscribers about the state change.
+    ''' </summary>
+    Private Sub sendMediaRendererEventNotify()
+        If MediaRendererWebServer Is Nothing Or MediaRendererUPnPEvent Is Nothing Then Exit Sub
+        MediaRendererUPnPEvent.AVTransport.SendChangeEventNotify(MediaRendererWebServer.GetHostAddress.ToString)
+    End Sub
+
+    ''' <summary>
+    ''' Raised on a worker thread: the message is kept for SetError and the timer tick does the rest.
+    ''' </summary>
+    Private Sub networkPlayer_FatalError(ErrorMsg As String) Handles networkPlayer.FatalError
+        UPnPCommon.PlayControl_ErrorMessage = ErrorMsg
+        DelayedThreadJobInNextTimerTick = DelayedThreadJobEnum.MediaRenderer_FatalError
+    End Sub
+
+    ''' <summary>
+    ''' The renderer went on to its next track; the timer tick shows it.
+    ''' </summary>
+    Private Sub networkPlayer_PreLoadPlayStart() Handles networkPlayer.PreLoadPlayStart
+        DelayedThreadJobInNextTimerTick = DelayedThreadJobEnum.MediaRenderer_UpdateSongInfo
+    End Sub
 #End Region
 
 End Class
