@@ -14,7 +14,20 @@ Public Class DOPStream
 
     Private Shared ReadOnly BitReverse As Byte() = MakeBitReverseTable()
 
+    ''' <summary>
+    ''' A DSD_TEST file (frmMain's hidden DoP test menu) holds one byte, which the DSD bits of both
+    ''' channels repeat for 600 s of DSD64.
+    ''' </summary>
+    Private TestPattern As Byte() = Nothing
+
     Public Sub New(Filename As String)
+        If mFileString.GetFileExtension(Filename).ToUpperInvariant = "DSD_TEST" Then
+            TestPattern = IO.File.ReadAllBytes(Filename)
+            Header.m_Format.ChannelNum = 2
+            Frames = 600L * 2822400 \ 16
+            Format = New NAudio.Wave.WaveFormat(2822400 \ 16, 24, 2)
+            Exit Sub
+        End If
         Header.ReadHeader(Filename)
         fs = New IO.FileStream(Filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
         Frames = Header.m_Format.SampleCount \ 16
@@ -36,6 +49,9 @@ Public Class DOPStream
     ''' blocks (4096 bytes in DSF, 1 byte in DFF) lie in groups, one block of each channel per group.
     ''' </summary>
     Private Function ReadDSDBytes(ByteIndex As Long, Count As Integer) As Byte()()
+        If TestPattern IsNot Nothing Then
+            Return {Enumerable.Repeat(TestPattern(0), Count).ToArray, Enumerable.Repeat(TestPattern(0), Count).ToArray}
+        End If
         Dim ch As Integer = Header.m_Format.ChannelNum
         Dim blk As Integer = Header.m_Format.BlockSizePerChannel
         Dim firstGroup As Long = ByteIndex \ blk

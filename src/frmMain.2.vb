@@ -681,7 +681,7 @@ Partial Public Class frmMain
         lblSongTitle.Text = TrackInfo.Title
         ' The album's artist and title from AlbumnInfo.xml, else the folder's name.
         Dim AlbumnInfoData As New AlbumnInfo.AlbumnInfo_Type
-        If File.Exists(Path.Combine(Folder, "AlbumnInfo.xml")) AndAlso AlbumnInfo.Load(Path.Combine(Folder, "AlbumnInfo.xml"), AlbumnInfoData, "") Then
+        If AlbumnInfo.Load(Path.Combine(Folder, "AlbumnInfo.xml"), AlbumnInfoData, "") Then
             lblArtistAndAlbum.Text = AlbumnInfoData.Artist & " / " & AlbumnInfoData.Title
         Else
             lblArtistAndAlbum.Text = New DirectoryInfo(Folder).Name

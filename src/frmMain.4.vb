@@ -626,6 +626,8 @@ Task_Skip:
     ''' first one plays.
     ''' </summary>
     Public Sub NewArgumentsReceived(Args As String())
+        ' Arguments that name no file or folder (options of a host, say) leave the playlist alone.
+        If Not Args.Any(Function(Arg) File.Exists(Arg) Or Directory.Exists(Arg)) Then Exit Sub
         DragDropPaths(Args, True)
         PlayAudio(0)
         Me.Activate()
