@@ -146,10 +146,11 @@ Public Class AudioPlayerDirectSound_Streamming
                     Dim wStream As New BassStream(Filename, StartTime, DurationTime)
                     AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
                     iAudioInterface = New InternalStreamStatus(Filename, wStream, AudioType)
-                Case "DSF", "DFF"
+                Case "DSF", "DFF", "DSD_TEST"
                     ' DoP passes its format in the third argument and leaves the PCM format
-                    ' Nothing. DSD-to-PCM passes a PCM format like the other branches.
-                    If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Then
+                    ' Nothing. DSD-to-PCM passes a PCM format like the other branches. A DSD_TEST pattern
+                    ' always plays as DoP.
+                    If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
                         Dim DOPStream As Object = New DOPStream(Filename)
                         AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DoP, Nothing, DOPStream.Format)
                         iAudioInterface = New InternalStreamStatus(Filename, DOPStream, AudioType)
@@ -498,8 +499,8 @@ Public Class AudioPlayerDirectSound_Streamming
                     iAudioInterface.AudioFilename = filename
                     iAudioInterface.AudioStream = wStream
                     iAudioInterface.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
-                Case "DSF", "DFF"
-                    If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Then
+                Case "DSF", "DFF", "DSD_TEST"
+                    If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
                         Dim DOPStream As New DOPStream(filename)
                         iAudioInterface.AudioFilename = filename
                         iAudioInterface.AudioStream = DOPStream

@@ -668,7 +668,7 @@ PartialFormatSkip:
         'Title name
         Dim fiAlbumnInfo = New IO.FileInfo(IO.Path.Combine(fi.DirectoryName, "AlbumnInfo.xml"))
 
-        Dim titleName As String = GetFileNameWOExtension(fi.Name)
+        Dim titleName As String = IO.Path.GetFileNameWithoutExtension(fi.Name)
 
 
         If Not fiAlbumnInfo.Exists Then
