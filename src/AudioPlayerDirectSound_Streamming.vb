@@ -78,7 +78,11 @@ Public Class AudioPlayerDirectSound_Streamming
             ' make one wrap of the 0.5 s device buffer. Integer division gives the wraps completed,
             ' and halving turns them into seconds. Example: NotifyEventNo 9 gives 7\2 = 3 wraps =
             ' 1.5 s, plus the cursor offset inside the buffer.
-            Dim NotifyTime As Double = Math.Max(Me.NotifyEventNo - 2, 0) \ 2 '버퍼 횟수에 따른 보정
+            ' A refill the play thread has not made yet for the half the cursor has just left counts
+            ' as made: the cursor is in the second half exactly when the count is odd.
+            Dim FilledCount As Integer = Me.NotifyEventNo
+            If (playcursor >= Me.BufferDescription.BufferBytes / 2) <> (FilledCount Mod 2 = 1) Then FilledCount += 1
+            Dim NotifyTime As Double = Math.Max(FilledCount - 2, 0) \ 2 '버퍼 횟수에 따른 보정
             NotifyTime = NotifyTime / 2 '버퍼의 절반 횟수에 따른 보정
             Dim CurrentPos As Double = buffertime + NotifyTime
 
