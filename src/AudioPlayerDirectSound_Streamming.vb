@@ -128,9 +128,9 @@ Public Class AudioPlayerDirectSound_Streamming
     Public Sub Open(Filename As String, StartTime As Double, DurationTime As Double) Implements iAudioPlayer.Open
         Dim bLocked As Boolean = False
 
-        ' Any non-zero state value makes Open stop the current playback and release the old stream
-        ' and buffer first.
-        If Me.PlaybackState Then Me.StopAudio()
+        ' A play thread not yet closed, even one that stopped by itself and is still letting its
+        ' last buffer play, makes Open stop it and release the old stream and buffer first.
+        If Me.playThread IsNot Nothing Then Me.StopAudio()
 
         '사전 점검
         If System.IO.File.Exists(Filename) = False Then Throw New Exception(mCommon.rm.GetString("AudioPlayer.FileNotFound"))

@@ -185,11 +185,24 @@ Public Class PlayerTests
     <Fact>
     Public Sub PreloadedTrackOfAnotherFormatEndsWithAnEmptySongEnd()
         Dim first = WriteWav("h.wav", 44100, 16, 1.1)
-        WriteWav("i.wav", 48000, 16, 1)
+        Dim second = WriteWav("i.wav", 48000, 16, 1.1)
         NextTrack = Path.Combine(Dir, "i.wav")
-        Assert.Equal(Path.Combine(Dir, "h.wav"), PlayToEnd(Path.Combine(Dir, "h.wav"), "16bit 44.1kHz - PCM", 1.1, 1.1))
+        Player.Open(Path.Combine(Dir, "h.wav"), 0, 0)
+        Player.PlayAudio()
+        Dim clock = Stopwatch.StartNew()
+        Do Until Player.State = AudioStateFlags.Stopped
+            Threading.Thread.Sleep(20)
+            Assert.True(Player.CUrrentPosition < 1.1 And clock.Elapsed.TotalSeconds < 4)
+        Loop
         Assert.Equal({""}, SongEnds)
+
+        ' As frmMain does on its next timer tick: the next track is opened and played anew.
+        SongEnds.Clear()
+        PlayToEnd(Path.Combine(Dir, "i.wav"), "16bit 48kHz - PCM", 1.1, 1.1)
         AssertCapturedStartsWith(first)
+        Dim got = Captured()
+        Dim at = Enumerable.Range(first.Length, got.Length - second.Length - first.Length).First(Function(i) got(i) = second(0) AndAlso got(i + 1) = second(1) AndAlso got(i + 2) = second(2) AndAlso got(i + 3) = second(3))
+        Assert.True(second.SequenceEqual(got.Skip(at).Take(second.Length)), "the next track was not played whole")
     End Sub
 
     <Fact>
