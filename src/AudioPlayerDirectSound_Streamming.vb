@@ -684,7 +684,7 @@ Public Class AudioPlayerDirectSound_Streamming
     ''' file. The device buffer is then set up as Open(Filename, ...) does.
     ''' </summary>
     Public Overridable Sub Open(URI As Uri, AudioFileType As UPnPCommon.AudioFilenameExtension_Enum) Implements iAudioPlayer.Open
-        If Me.PlaybackState Then Me.StopAudio()
+        If Me.playThread IsNot Nothing Then Me.StopAudio()
         Dim iAudioInterface As InternalStreamStatus
         Try
             Dim wStream As New BassStream(URI.OriginalString, 0, 0)

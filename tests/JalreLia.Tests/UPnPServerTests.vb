@@ -1,0 +1,111 @@
+Imports System.Net
+Imports System.Xml
+
+''' <summary>
+''' The media server publishing a playlist, the search for renderers, the network controller and the
+''' renderer playing a URI, all on loopback (Config's addresses set to 127.0.0.1).
+''' </summary>
+<Collection("UPnP")>
+Public Class UPnPServerTests
+    Shared ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "upnp2-" & Guid.NewGuid().ToString("N"))
+
+    Shared Sub New()
+        Directory.CreateDirectory(Dir)
+        If mCommon.cConfig Is Nothing Then mCommon.cConfig = New Config(Path.Combine(Dir, "Config.xml"))
+        mCommon.cConfig.an.UPnPServerAddress = "127.0.0.1"
+        mCommon.cConfig.an.SSDPMulticastAddress = "127.0.0.1"
+    End Sub
+
+    ''' <summary>A 16-bit stereo WAV of the given length whose samples count up.</summary>
+    Friend Shared Function MakeWav(name As String, seconds As Double, Optional rate As Integer = 8000) As String
+        Dim frames = CInt(rate * seconds)
+        Dim filename = Path.Combine(Dir, name)
+        Using w As New BinaryWriter(File.Create(filename))
+            w.Write("RIFF".ToCharArray) : w.Write(36 + frames * 4) : w.Write("WAVEfmt ".ToCharArray)
+            w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(2)) : w.Write(rate) : w.Write(rate * 4) : w.Write(CShort(4)) : w.Write(CShort(16))
+            w.Write("data".ToCharArray) : w.Write(frames * 4)
+            For i = 0 To frames - 1
+                w.Write(CShort(i Mod 30000)) : w.Write(CShort(-(i Mod 30000)))
+            Next
+        End Using
+        Return filename
+    End Function
+
+    Friend Shared Function Track(filename As String, Optional startTime As Double = 0, Optional duration As Double = 0) As PlaylistFormatter.TrackInfo_Type
+        If duration = 0 Then duration = (New FileInfo(filename).Length - 44) / 32000
+        Return New PlaylistFormatter.TrackInfo_Type(filename, Path.GetFileNameWithoutExtension(filename), startTime, duration, mFileString.GetFileExtension(filename), New FileInfo(filename).Length, 8000, 16)
+    End Function
+
+    ''' <summary>Sends one SOAP action as a control point does and gives back the reply body.</summary>
+    Friend Shared Function Soap(url As Uri, serviceType As String, action As String, args As String) As String
+        Using wc As New WebClient
+            wc.Headers.Add("SOAPACTION", """" & serviceType & "#" & action & """")
+            wc.Headers.Add("Content-Type", "text/xml; charset=""utf-8""")
+            Return wc.UploadString(url, "<?xml version=""1.0""?><s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/"" s:encodingStyle=""http://schemas.xmlsoap.org/soap/encoding/""><s:Body>" &
+                                   "<u:" & action & " xmlns:u=""" & serviceType & """>" & args & "</u:" & action & "></s:Body></s:Envelope>")
+        End Using
+    End Function
+
+    ''' <summary>The media server as frmMain.StartMediaServer starts it, with a playlist published.</summary>
+    Friend Shared Function StartMediaServer(tracks As List(Of PlaylistFormatter.TrackInfo_Type), ByRef root As UPnPRootDevice) As UPnPHttpServer
+        Dim server As New UPnPHttpServer
+        server.StartServer(0)
+        root = New UPnPRootDevice(server.GetLocationURI)
+        root.SetAsMediaServer()
+        server.SetImportantDevice(root, Nothing, New UPnPEventNotify(UPnPRootDevice.UPnPDeviceType_enum.MediaServer))
+        root.ContentDirectory.CreatePlaylistContainerAndItems(server.GetLocationURI, tracks)
+        Return server
+    End Function
+
+    Private Shared Function Browse(root As UPnPRootDevice, objectID As String) As UPnPDIDL_Lite
+        Dim url As New Uri(root.LocationURI, root.GetServiceURL(UPnPDevice.service.ServiceType_Enum.ContentDirectory, UPnPDevice.service.URLType_Enum.control))
+        Dim reply As New XmlDocument
+        reply.LoadXml(Soap(url, "urn:schemas-upnp-org:service:ContentDirectory:1", "Browse",
+                           "<ObjectID>" & objectID & "</ObjectID><BrowseFlag>BrowseDirectChildren</BrowseFlag><Filter>*</Filter><StartingIndex>0</StartingIndex><RequestedCount>100</RequestedCount><SortCriteria></SortCriteria>"))
+        Return UPnPDIDL_Lite.Deserialize(reply.GetElementsByTagName("Result")(0).InnerText)
+    End Function
+
+    <Fact>
+    Public Sub BrowseListsThePublishedTracksAndTheirUrlsServeTheFileWithRange()
+        Dim a = MakeWav("a.wav", 1), b = MakeWav("b.wav", 1)
+        Dim root As UPnPRootDevice = Nothing
+        Dim server = StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type) From {Track(a), Track(b)}, root)
+        Try
+            ' A playlist edit builds the container again.
+            root.ContentDirectory.CreatePlaylistContainerAndItems(server.GetLocationURI, New List(Of PlaylistFormatter.TrackInfo_Type) From {Track(a), Track(b)})
+
+            Dim top = Browse(root, "0")
+            Assert.Equal("0/1", top.containerList.Single().id)
+            Dim items = Browse(root, "0/1").ItemList
+            Assert.Equal({"a", "b"}, items.Select(Function(i) i.title).ToArray)
+
+            Dim request = DirectCast(WebRequest.Create(items(1).res.Value), HttpWebRequest)
+            request.AddRange(100, 199)
+            Using response = DirectCast(request.GetResponse(), HttpWebResponse), ms As New MemoryStream
+                response.GetResponseStream().CopyTo(ms)
+                Assert.Equal(HttpStatusCode.PartialContent, response.StatusCode)
+                Assert.Equal(File.ReadAllBytes(b).Skip(100).Take(100).ToArray, ms.ToArray)
+            End Using
+        Finally
+            server.StopServer()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ACueTrackIsServedAsItsWavTranscoding()
+        Dim a = MakeWav("cue.wav", 3)
+        Dim root As UPnPRootDevice = Nothing
+        Dim server = StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type) From {Track(a, 1, 1)}, root)
+        Try
+            Dim item = root.ContentDirectory.Content.Find("0/1/1I")
+            Assert.EndsWith("?Trans=ConvertToWAV&StartTime=1&DurationTime=1", item.res.Value)
+            Dim wav = New WebClient().DownloadData(item.res.Value)
+            Assert.Equal("RIFF", Text.Encoding.ASCII.GetString(wav, 0, 4))
+            ' One second from 1 s on: 8000 frames of 4 bytes, the samples counting up from 8000.
+            Assert.Equal(CLng(item.res.size), wav.Length)
+            Assert.Equal(File.ReadAllBytes(a).Skip(44 + 8000 * 4).Take(8000 * 4).ToArray, wav.Skip(44).ToArray)
+        Finally
+            server.StopServer()
+        End Try
+    End Sub
+End Class
