@@ -340,7 +340,7 @@ Public Class UPnPSearchDevice
             .EnableBroadcast = True '19080122'브로드캐스트 기능 활성화 -> 추가함
             .Bind(New IPEndPoint(UPnPCommon.MyIP(), 0))
 
-            Call .SetSocketOption(SocketOptionLevel.IP,
+            If SSDPEp.Address.GetAddressBytes(0) >= 224 Then .SetSocketOption(SocketOptionLevel.IP,
                                   SocketOptionName.AddMembership,
                                   New MulticastOption(SSDPEp.Address))
 
@@ -356,7 +356,7 @@ Public Class UPnPSearchDevice
     ''' </summary>
     Public Sub CloseSocket()
         If MulticastSocket IsNot Nothing Then
-            MulticastSocket.SetSocketOption(SocketOptionLevel.IP,
+            If SSDPEp.Address.GetAddressBytes(0) >= 224 Then MulticastSocket.SetSocketOption(SocketOptionLevel.IP,
                                     SocketOptionName.DropMembership,
                                     New MulticastOption(SSDPEp.Address, UPnPCommon.MyIP()))
             MulticastSocket.Shutdown(SocketShutdown.Both)
@@ -367,9 +367,9 @@ Public Class UPnPSearchDevice
     Private MulticastSocket As Socket
     Private MuticastReceiveBuffer() As Byte
     ''' <summary>
-    ''' The standard SSDP multicast group and port.
+    ''' The SSDP address from Config (the standard multicast group by default) and port.
     ''' </summary>
-    Private SSDPEp As New IPEndPoint(IPAddress.Parse("239.255.255.250"), 1900)
+    Private SSDPEp As New IPEndPoint(IPAddress.Parse(cConfig.an.SSDPMulticastAddress), 1900)
 
     ''' <summary>
     ''' The socket is opened and listening as soon as the object is constructed.
