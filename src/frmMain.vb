@@ -26,6 +26,63 @@ Partial Public Class frmMain
     '************************************************************************************************************************************
 #Region "Volume control"
     Private VolumeMouseDownPoint As Point
+
+    ''' <summary>
+    ''' The bar shows and sets the master level of the system's default output device.
+    ''' </summary>
+    Private Sub InitMasterVolume()
+        pDevice = New MMDeviceEnumerator().GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia)
+        DrawVolume = New DrawMasterVolumeBar(Me, PictureBoxVolume)
+        DrawVolume.Volume = pDevice.AudioEndpointVolume.MasterVolumeLevelScalar
+        ' A level of 0 leaves the new bar's value as it is and raises no ValueChaged.
+        DrawVolume_ValueChaged(DrawVolume.Volume)
+    End Sub
+
+    Private Sub CloseMasterVolume()
+        DrawVolume.Close()
+        DrawVolume = Nothing
+        pDevice = Nothing
+    End Sub
+
+    Private Sub DrawVolume_ValueChaged(Value As Single) Handles DrawVolume.ValueChaged
+        pDevice.AudioEndpointVolume.MasterVolumeLevelScalar = Value
+        GroupBoxVolumeControl.Text = String.Format("Volume Control ({0}%)", Math.Round(Value * 100))
+        ' Draw paints into the box's image only.
+        PictureBoxVolume.Refresh()
+    End Sub
+
+    Private Sub ButtonVolumeDown_Click(sender As Object, e As EventArgs) Handles ButtonVolumeDown.Click
+        DrawVolume.Volume -= DrawVolume.SmallChange
+    End Sub
+
+    Private Sub ButtonVolumeUp_Click(sender As Object, e As EventArgs) Handles ButtonVolumeUp.Click
+        DrawVolume.Volume += DrawVolume.SmallChange
+    End Sub
+
+    ''' <summary>
+    ''' A click pages the level towards the clicked point, as a scroll bar does.
+    ''' </summary>
+    Private Sub PictureBoxVolume_MouseDown(sender As Object, e As MouseEventArgs) Handles PictureBoxVolume.MouseDown
+        VolumeMouseDownPoint = e.Location
+        If DrawVolume.isVolumeUpPosition(e.X) Then
+            DrawVolume.Volume += DrawVolume.LargeChange
+        Else
+            DrawVolume.Volume -= DrawVolume.LargeChange
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Opens the master volume window where the bar was clicked. It sets the same device, and the
+    ''' bar takes the level it leaves.
+    ''' </summary>
+    Private Sub PictureBoxVolume_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles PictureBoxVolume.MouseDoubleClick
+        Using MasterVolume As New frmMasterVolume
+            MasterVolume.StartPosition = FormStartPosition.Manual
+            MasterVolume.Location = PictureBoxVolume.PointToScreen(VolumeMouseDownPoint)
+            MasterVolume.ShowDialog(Me)
+        End Using
+        DrawVolume.Volume = pDevice.AudioEndpointVolume.MasterVolumeLevelScalar
+    End Sub
 #End Region
     '************************************************************************************************************************************
 #Region "General Code"

@@ -53,4 +53,22 @@ Public Class DialogsTests
             Assert.True(dlg.isDSDPlaybackMethodChanged)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub MasterVolumeWindowSetsTheEndpointLevelAndMute()
+        Dim endpoint = New MMDeviceEnumerator().GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia).AudioEndpointVolume
+        endpoint.MasterVolumeLevelScalar = 0.5F
+        endpoint.Mute = False
+        Using f As New frmMasterVolume
+            f.Show()
+            Assert.Equal("50%", f.LabelVolume.Text)
+            ' The 375-pixel box has 71 segments: > is one, >> is three.
+            f.ButtonVolumeUp_Large.PerformClick()
+            f.ButtonVolumeDown.PerformClick()
+            Assert.Equal(0.5 + 2 / 71, endpoint.MasterVolumeLevelScalar, 4)
+            Assert.Equal("53%", f.LabelVolume.Text)
+            f.CheckBoxMute.Checked = True
+            Assert.True(endpoint.Mute)
+        End Using
+    End Sub
 End Class
