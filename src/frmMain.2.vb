@@ -25,7 +25,7 @@ Partial Public Class frmMain
     ''' outputs use the one local player; LocalNetwork drives the renderer picked in the search
     ''' dialog. False when the device cannot be opened or no renderer is picked.
     ''' </summary>
-    Private Function ChangeSoundDriver(SoundOutput As Config.SoundOutputEnum) As Boolean
+    Friend Function ChangeSoundDriver(SoundOutput As Config.SoundOutputEnum) As Boolean
         Dim NewPlayer As iAudioPlayer
         Try
             Select Case SoundOutput

@@ -1,7 +1,20 @@
 Imports System.Windows.Forms
 Imports NAudio.CoreAudioApi
 
+<Collection("MainForm")>
 Public Class DialogsTests
+    Shared Sub New()
+        ' frmMain's start keeps its config, playlist and settings under the user's folders.
+        Dim Home = Path.Combine(Path.GetTempPath(), "DialogsTests-" & Guid.NewGuid().ToString())
+        For Each v In {"HOME", "XDG_CONFIG_HOME", "XDG_DATA_HOME"}
+            Environment.SetEnvironmentVariable(v, Path.Combine(Home, v))
+        Next
+    End Sub
+
+    Private Shared Function Endpoint() As AudioEndpointVolume
+        Return New MMDeviceEnumerator().GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia).AudioEndpointVolume
+    End Function
+
     ''' <summary>Shows the dialog modally; answer runs once in its message loop.</summary>
     Private Shared Function ShowAndAnswer(dlg As Form, answer As Action) As DialogResult
         Using t As New Timer With {.Interval = 50}
@@ -56,7 +69,7 @@ Public Class DialogsTests
 
     <Fact>
     Public Sub MasterVolumeWindowSetsTheEndpointLevelAndMute()
-        Dim endpoint = New MMDeviceEnumerator().GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia).AudioEndpointVolume
+        Dim endpoint = DialogsTests.Endpoint()
         endpoint.MasterVolumeLevelScalar = 0.5F
         endpoint.Mute = False
         Using f As New frmMasterVolume
