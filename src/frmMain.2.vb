@@ -490,10 +490,10 @@ Partial Public Class frmMain
 
     Private Sub UpdateUI()
         Static ax As UInt32
-        ' Together these lines exit whenever AudioPlayer is Nothing. A queued job is then not
-        ' cleared and stays pending.
+        ' Together these lines exit whenever AudioPlayer is Nothing, except for a renderer PLAY,
+        ' which creates the player. Another queued job is then not cleared and stays pending.
         If networkPlayer Is Nothing = True And AudioPlayer Is Nothing = True Then Exit Sub
-        If networkPlayer Is Nothing = False And AudioPlayer Is Nothing = True Then Exit Sub
+        If networkPlayer Is Nothing = False And AudioPlayer Is Nothing = True And DelayedThreadJobInNextTimerTick <> DelayedThreadJobEnum.MediaRenderer_PlayAudio Then Exit Sub
 
         Dim SaveJobInNextTimerTick As DelayedThreadJobEnum
         ' The job is copied and the slot cleared before it is handled, so a job queued while this
