@@ -15,6 +15,7 @@ End Class
 ''' </summary>
 <Collection("MainForm")>
 Public Class MainFormTests
+    Implements IDisposable
     Private Shared ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "MainFormTests-" & Guid.NewGuid().ToString())
     Private ReadOnly Dir As String = Path.Combine(Home, "music-" & Guid.NewGuid().ToString())
     Private ReadOnly CaptureFile As String = Path.Combine(Dir, "capture.raw")
@@ -28,6 +29,11 @@ Public Class MainFormTests
     Public Sub New()
         Directory.CreateDirectory(Dir)
         Environment.SetEnvironmentVariable("JALRELIA_SOUND_CAPTURE", CaptureFile)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("JALRELIA_SOUND_CAPTURE", Nothing)
+        Directory.Delete(Dir, True)
     End Sub
 
 #Region "Helpers"
