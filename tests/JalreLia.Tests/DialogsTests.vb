@@ -11,6 +11,25 @@ Public Class DialogsTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' A config in its own file that keeps the UPnP servers and SSDP on this machine: tests running
+    ''' at the same time share cConfig.
+    ''' </summary>
+    Private Shared Function LocalConfig(filename As String) As Config
+        Dim c As New Config(filename)
+        c.an.UPnPServerAddress = "127.0.0.1"
+        c.an.SSDPMulticastAddress = "127.0.0.1"
+        Return c
+    End Function
+
+    ''' <summary>The main window started as the program starts it; Dispose, unlike Close, does not end the process.</summary>
+    Private Shared Function StartMainForm() As frmMain
+        LocalConfig(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "JalreLia", "Config.xml")).Save()
+        Dim f As New frmMain
+        f.Show()
+        Return f
+    End Function
+
     Private Shared Function Endpoint() As AudioEndpointVolume
         Return New MMDeviceEnumerator().GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia).AudioEndpointVolume
     End Function
@@ -40,7 +59,7 @@ Public Class DialogsTests
 
     <Fact>
     Public Sub SetupSavesTheChoicesAndReportsWhatChanged()
-        mCommon.cConfig = New Config(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "Config.xml"))
+        mCommon.cConfig = LocalConfig(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "Config.xml"))
         Using dlg As New DialogSetupConfig
             Assert.Equal(DialogResult.OK, ShowAndAnswer(dlg, Sub()
                                                                  dlg.RadioButtonNetwork.Checked = True
@@ -82,6 +101,64 @@ Public Class DialogsTests
             Assert.Equal("53%", f.LabelVolume.Text)
             f.CheckBoxMute.Checked = True
             Assert.True(endpoint.Mute)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MainWindowVolumeBarButtonsAndMouseSetTheEndpointLevel()
+        Endpoint.MasterVolumeLevelScalar = 0.5F
+        Using f = StartMainForm()
+            Assert.Equal("Volume Control (50%)", f.GroupBoxVolumeControl.Text)
+            ' The 370-pixel box has 70 segments: + is one, a click left of the level pages down three.
+            f.ButtonVolumeUp.PerformClick()
+            GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                Invoke(f.PictureBoxVolume, {New MouseEventArgs(MouseButtons.Left, 1, 5, 10, 0)})
+            Assert.Equal(0.5 - 2 / 70, Endpoint.MasterVolumeLevelScalar, 4)
+
+            ' A double-click opens the master volume window; the bar follows what it sets.
+            Using t As New Timer With {.Interval = 50, .Enabled = True}
+                AddHandler t.Tick, Sub()
+                                       t.Stop()
+                                       Dim w = Application.OpenForms.OfType(Of frmMasterVolume).Single()
+                                       w.ButtonVolumeDown_Large.PerformClick()
+                                       w.Close()
+                                   End Sub
+                GetType(Control).GetMethod("OnMouseDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                    Invoke(f.PictureBoxVolume, {New MouseEventArgs(MouseButtons.Left, 2, 5, 10, 0)})
+            End Using
+            Assert.Equal(0.5 - 2 / 70 - 3 / 71, Endpoint.MasterVolumeLevelScalar, 4)
+            Assert.Equal("Volume Control (43%)", f.GroupBoxVolumeControl.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InternetRadioPlaysTheChosenStation()
+        Dim wav = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".wav")
+        Using w As New BinaryWriter(File.Create(wav))
+            Dim dataBytes = 44100 * 4
+            w.Write("RIFF".ToCharArray()) : w.Write(36 + dataBytes) : w.Write("WAVEfmt ".ToCharArray())
+            w.Write(16) : w.Write(1S) : w.Write(2S) : w.Write(44100) : w.Write(44100 * 4) : w.Write(4S) : w.Write(16S)
+            w.Write("data".ToCharArray()) : w.Write(dataBytes) : w.Write(New Byte(dataBytes - 1) {})
+        End Using
+        Using f = StartMainForm()
+            f.InternetRadioToolStripMenuItem.PerformClick()
+            Dim radio = Application.OpenForms.OfType(Of frmInternetRadio).Single()
+            radio.TextBoxName.Text = "Local"
+            radio.TextBoxURL.Text = New Uri(wav).AbsoluteUri
+            radio.ButtonAdd.PerformClick()
+            radio.ListBoxChannel.SelectedIndex = 0
+            radio.ButtonPlay.PerformClick()
+            Assert.True(f.AudioPlayer.Playing)
+            Assert.Equal(New Uri(wav).AbsoluteUri, f.AudioPlayer.GetCurrentPlayingFilename)
+            Dim sw = Stopwatch.StartNew()
+            Do Until f.AudioPlayer.CUrrentPosition > 0.2 OrElse sw.ElapsedMilliseconds > 5000
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            Assert.True(f.AudioPlayer.CUrrentPosition > 0.2)
+            f.StopAudio()
+            f.AudioPlayer.Closing()
+            radio.Dispose()
         End Using
     End Sub
 End Class
