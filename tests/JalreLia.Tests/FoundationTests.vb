@@ -1,5 +1,8 @@
 Imports System.Text.RegularExpressions
 
+' The program keeps one mCommon.cConfig and one sound capture file for the process, so test classes take turns.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class FoundationTests
     <Fact>
     Public Sub ConfigSavesAndLoadsItsValues()
