@@ -1,17 +1,10 @@
 Imports System.Threading
 
 ''' <summary>
-''' Runs alone: the stand-in sound device and its capture file are shared by the whole process.
-''' </summary>
-<CollectionDefinition("UPnP player", DisableParallelization:=True)>
-Public Class UPnPPlayerCollection
-End Class
-
-''' <summary>
 ''' This program's renderer playing through the local player (with the stand-in sound device), driven
 ''' by SOAP as a control point does and by the program's own network controller.
 ''' </summary>
-<Collection("UPnP player")>
+<Collection("UPnP")>
 Public Class UPnPRendererPlayerTests
     ''' <summary>
     ''' The renderer as frmMain.StartMediaRenderer starts it, with frmMain's part done at once: the
@@ -51,6 +44,10 @@ Public Class UPnPRendererPlayerTests
             Player.Closing()
         End Sub
     End Class
+
+    Public Sub New()
+        UPnPServerTests.UseLoopback()
+    End Sub
 
     Private Shared Sub WaitUntil(condition As Func(Of Boolean), seconds As Integer, <Runtime.CompilerServices.CallerLineNumber> Optional line As Integer = 0)
         Dim sw = Stopwatch.StartNew

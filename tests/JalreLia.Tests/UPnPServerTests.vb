@@ -9,7 +9,12 @@ Imports System.Xml
 Public Class UPnPServerTests
     Shared ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "upnp2-" & Guid.NewGuid().ToString("N"))
 
-    Shared Sub New()
+    Public Sub New()
+        UseLoopback()
+    End Sub
+
+    ''' <summary>Before each test, as other tests may have put another Config in place.</summary>
+    Friend Shared Sub UseLoopback()
         Directory.CreateDirectory(Dir)
         If mCommon.cConfig Is Nothing Then mCommon.cConfig = New Config(Path.Combine(Dir, "Config.xml"))
         mCommon.cConfig.an.UPnPServerAddress = "127.0.0.1"
