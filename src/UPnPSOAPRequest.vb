@@ -303,7 +303,7 @@ Public Class UPnPSOAPRequest
 
         ' Try to get Response, can return error 404 if responder is wrong
         Try
-            newRequest.GetResponse()
+            newRequest.GetResponse().Close()
         Catch ex As WebException
             Debug.Print(ex.Message)
             Return False
