@@ -7,7 +7,7 @@ Imports Un4seen.Bass
 ''' Length and Position count bytes of the section only.
 ''' </summary>
 Public Class BassStream
-    Inherits IO.Stream
+    Inherits ReadOnlyAudioStream
 
     ''' <summary>The PCM format; BASS calls the sample rate SamplesPerSec.</summary>
     Public Class BassWaveFormat
@@ -84,28 +84,6 @@ Public Class BassStream
             Bass.BASS_ChannelSetPosition(hStream, (StartFrame + f) * 4 * Format.Channels, BASSMode.BASS_POS_BYTE)
         End Set
     End Property
-
-    Public Overrides Function Seek(offset As Long, origin As IO.SeekOrigin) As Long
-        Select Case origin
-            Case IO.SeekOrigin.Begin : Position = offset
-            Case IO.SeekOrigin.Current : Position += offset
-            Case IO.SeekOrigin.End : Position = Length + offset
-        End Select
-        Return Position
-    End Function
-
-    Public Overrides ReadOnly Property CanRead As Boolean = True
-    Public Overrides ReadOnly Property CanSeek As Boolean = True
-    Public Overrides ReadOnly Property CanWrite As Boolean = False
-
-    Public Overrides Sub Flush()
-    End Sub
-    Public Overrides Sub SetLength(value As Long)
-        Throw New NotSupportedException
-    End Sub
-    Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
-        Throw New NotSupportedException
-    End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
         If hStream <> 0 Then Bass.BASS_StreamFree(hStream)

@@ -4,7 +4,7 @@
 ''' decoder ends early).
 ''' </summary>
 Public Class BassStreamToWAV
-    Inherits IO.Stream
+    Inherits ReadOnlyAudioStream
 
     Private PCM As BassStream
     Private Header As Byte()
@@ -66,28 +66,6 @@ Public Class BassStreamToWAV
             Pos = Math.Max(0, Math.Min(value, Length))
         End Set
     End Property
-
-    Public Overrides Function Seek(offset As Long, origin As IO.SeekOrigin) As Long
-        Select Case origin
-            Case IO.SeekOrigin.Begin : Position = offset
-            Case IO.SeekOrigin.Current : Position += offset
-            Case IO.SeekOrigin.End : Position = Length + offset
-        End Select
-        Return Position
-    End Function
-
-    Public Overrides ReadOnly Property CanRead As Boolean = True
-    Public Overrides ReadOnly Property CanSeek As Boolean = True
-    Public Overrides ReadOnly Property CanWrite As Boolean = False
-
-    Public Overrides Sub Flush()
-    End Sub
-    Public Overrides Sub SetLength(value As Long)
-        Throw New NotSupportedException
-    End Sub
-    Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
-        Throw New NotSupportedException
-    End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
         If disposing AndAlso PCM IsNot Nothing Then PCM.Dispose()

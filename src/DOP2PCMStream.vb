@@ -4,7 +4,7 @@
 ''' a zero, into one PCM sample (InsertZeroAndCrop.Crop: a boxcar low-pass and decimation).
 ''' </summary>
 Public Class DOP2PCMStream
-    Inherits IO.Stream
+    Inherits ReadOnlyAudioStream
 
     Private DoP As DOPStream
     Private Decimator As New InsertZeroAndCrop(32)
@@ -65,28 +65,6 @@ Public Class DOP2PCMStream
             FrameNo = Math.Min(value \ Format.BlockAlign, Frames)
         End Set
     End Property
-
-    Public Overrides Function Seek(offset As Long, origin As IO.SeekOrigin) As Long
-        Select Case origin
-            Case IO.SeekOrigin.Begin : Position = offset
-            Case IO.SeekOrigin.Current : Position += offset
-            Case IO.SeekOrigin.End : Position = Length + offset
-        End Select
-        Return Position
-    End Function
-
-    Public Overrides ReadOnly Property CanRead As Boolean = True
-    Public Overrides ReadOnly Property CanSeek As Boolean = True
-    Public Overrides ReadOnly Property CanWrite As Boolean = False
-
-    Public Overrides Sub Flush()
-    End Sub
-    Public Overrides Sub SetLength(value As Long)
-        Throw New NotSupportedException
-    End Sub
-    Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
-        Throw New NotSupportedException
-    End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
         If disposing AndAlso DoP IsNot Nothing Then DoP.Dispose()

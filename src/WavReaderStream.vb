@@ -4,7 +4,7 @@
 ''' duration from Length.
 ''' </summary>
 Public Class WavReaderStream
-    Inherits IO.Stream
+    Inherits ReadOnlyAudioStream
 
     Private Reader As NAudio.Wave.WaveFileReader
     Private StartByte As Long
@@ -43,28 +43,6 @@ Public Class WavReaderStream
             Reader.Position = StartByte + Math.Min(value, SectionBytes)
         End Set
     End Property
-
-    Public Overrides Function Seek(offset As Long, origin As IO.SeekOrigin) As Long
-        Select Case origin
-            Case IO.SeekOrigin.Begin : Position = offset
-            Case IO.SeekOrigin.Current : Position += offset
-            Case IO.SeekOrigin.End : Position = SectionBytes + offset
-        End Select
-        Return Position
-    End Function
-
-    Public Overrides ReadOnly Property CanRead As Boolean = True
-    Public Overrides ReadOnly Property CanSeek As Boolean = True
-    Public Overrides ReadOnly Property CanWrite As Boolean = False
-
-    Public Overrides Sub Flush()
-    End Sub
-    Public Overrides Sub SetLength(value As Long)
-        Throw New NotSupportedException
-    End Sub
-    Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
-        Throw New NotSupportedException
-    End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
         If disposing AndAlso Reader IsNot Nothing Then Reader.Dispose()
