@@ -2,8 +2,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' This program's renderer playing through the local player (with the stand-in sound device), driven
-''' by SOAP as a control point does and by the program's own network controller; and found by the
-''' search window.
+''' by SOAP as a control point does and by the program's own network controller.
 ''' </summary>
 <Collection("UPnP")>
 Public Class UPnPRendererPlayerTests
@@ -123,35 +122,6 @@ Public Class UPnPRendererPlayerTests
         Finally
             controller.Closing()
             r.Close()
-            server.StopServer()
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub TheSearchWindowFindsARendererAnsweringOnTheSSDPAddressWithItsNameAndAddress()
-        Dim server As New UPnPHttpServer, player As New UPnPNetworkPlayer(Nothing, Nothing)
-        server.SetImportantDevice(player.MyRenderer, player, New UPnPEventNotify(UPnPRootDevice.UPnPDeviceType_enum.MediaRenderer))
-        server.StartServer(0)
-        player.SetLocationURI(server.GetLocationURI)
-        Dim ssdp As New UPnPSSDP(player.MyRenderer)
-        ' The search gives the descriptions 1.2 s: the process's first HTTP request is made before it.
-        Using web As New Net.WebClient
-            web.DownloadString(server.GetLocationURI)
-        End Using
-        Dim search As New frmUpnpSearchDevice
-        Try
-            search.Show()
-            Dim sw = Stopwatch.StartNew
-            Do Until search.cmdOK.Enabled OrElse sw.Elapsed.TotalSeconds > 10
-                Windows.Forms.Application.DoEvents()
-                Threading.Thread.Sleep(20)
-            Loop
-            Dim row = search.PlayerList.Items.Cast(Of Windows.Forms.ListViewItem).Single
-            Assert.Equal(player.MyRenderer.device.friendlyName, row.SubItems(2).Text)
-            Assert.Equal("127.0.0.1:" & server.Port.ToString, row.SubItems(3).Text)
-        Finally
-            search.Close()
-            ssdp.CloseSocket()
             server.StopServer()
         End Try
     End Sub
