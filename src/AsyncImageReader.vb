@@ -80,9 +80,14 @@ Public Class AsyncImageReader
         ' Data that is not a valid image raises ReadFail just like a network failure. The two
         ' cases differ only in the Debug output, which release builds omit.
         Try
-            ' Keep the response stream open. An Image made by FromStream needs its stream for its
-            ' whole lifetime, so closing it here could break later drawing or saving.
-            returnImage = Image.FromStream(response.GetResponseStream)
+            ' An Image made by FromStream needs its stream for its whole lifetime, so it gets a copy
+            ' in memory; the response is closed, which gives its connection back for the next request.
+            Dim copy As New IO.MemoryStream
+            Using res_stream As IO.Stream = response.GetResponseStream
+                res_stream.CopyTo(copy)
+            End Using
+            response.Close()
+            returnImage = Image.FromStream(copy)
         Catch e As Exception
             Debug.Print("요청한 {0} 이미지가 손상되어 있습니다: {1}", request.RequestUri, e.Message)
             RaiseEvent ReadFail(thisstate.imageURI, thisstate.ListIndex)
