@@ -109,6 +109,10 @@ Partial Public Class frmMain
     Friend WithEvents Pattern00001111ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
 
     Public Sub New()
+        ' Under Mono, HttpWebRequest waits on tasks that would resume on the UI thread's context
+        ' and hang while the UI thread waits for them; this program's forms do not use it.
+        WindowsFormsSynchronizationContext.AutoInstall = False
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
         InitializeComponent()
     End Sub
 
