@@ -5,7 +5,8 @@ Imports System.Threading
 ''' <summary>
 ''' The HTTP side of the renderer and of the media server, on UPnPBaseServer's connections: the
 ''' device description, SCPDs and icons, SOAP control, GENA subscriptions and the media server's
-''' tracks. Each request is answered on a thread-pool thread, and the connection is then closed.
+''' tracks. SOAP actions are answered in turn on the server's thread, other requests on a
+''' thread-pool thread; the connection is then closed.
 ''' </summary>
 Public Class UPnPHttpServer
     Inherits UPnPBaseServer
@@ -59,6 +60,11 @@ Public Class UPnPHttpServer
 
     Private Sub UPnPHttpServer_DataReceived(ByRef sender As UPnPUserConnection, Data As String) Handles MyBase.DataReceived
         Dim connection As UPnPUserConnection = sender
+        ' In arrival order, so a Play sent right after SetAVTransportURI finds the new URI.
+        If Data.StartsWith("POST ") Then
+            ProcessRequest(connection, Data)
+            Exit Sub
+        End If
         ThreadPool.QueueUserWorkItem(Sub() ProcessRequest(connection, Data))
     End Sub
 
