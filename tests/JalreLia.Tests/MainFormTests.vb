@@ -370,6 +370,73 @@ Public Class MainFormTests
                 Dim dop = Captured()
                 Dim frames = {&H55, &H55, &H5, &H55, &H55, &H5, &H55, &H55, &HFA, &H55, &H55, &HFA}.Select(Function(b) CByte(b)).ToArray()
                 Assert.True(IndexOf(dop, frames) >= 0, "no DoP frames of the pattern were played")
+
+                ' Reset audio device closes the player; the next play opens a new one.
+                f.ButtonResetAudioDevice.PerformClick()
+                Assert.Null(f.AudioPlayer)
+                Assert.Equal("Sound output: Reset OK", f.LabelNote1.Text)
+                f.cmdPlay.PerformClick()
+                WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY after the reset")
+                Assert.IsType(Of AudioPlayerDirectSound_Streamming)(f.AudioPlayer)
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NetworkOutputPlaysThePlaylistOnTheRendererPickedInTheSearch()
+        Dim pcm = WriteWav(Path.Combine(Dir, "net.wav"), 2)
+        Dim configFile = Path.Combine(Home, "XDG_CONFIG_HOME", "JalreLia", "Config.xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(configFile))
+        Dim saved = If(File.Exists(configFile), File.ReadAllBytes(configFile), Nothing)
+        Dim setup As New Config(configFile)
+        setup.Load()
+        setup.an.SoundOutput = Config.SoundOutputEnum.LocalNetwork
+        setup.an.EnableMediaServer = True
+        setup.an.UPnPServerAddress = "127.0.0.1"
+        setup.an.SSDPMulticastAddress = "127.0.0.1"
+        setup.Save()
+        Dim r As UPnPRendererPlayerTests.Renderer = Nothing
+        Dim ssdp As UPnPSSDP = Nothing
+        Try
+            RunForm(
+                Sub(f)
+                    ' Unicast SSDP on 127.0.0.1 reaches one listening socket only: the program's own
+                    ' media server stops answering searches, so the renderer below is the one found.
+                    Dim serverSSDP = GetType(frmMain).GetField("MediaServerSSDP", BindingFlags.Instance Or BindingFlags.NonPublic)
+                    CType(serverSSDP.GetValue(f), UPnPSSDP).CloseSocket()
+                    serverSSDP.SetValue(f, Nothing)
+                    r = New UPnPRendererPlayerTests.Renderer
+                    ssdp = New UPnPSSDP(r.Network.MyRenderer)
+                    f.NewPlaylistToolStripMenuItem.PerformClick()
+                    DropFiles(f, Path.Combine(Dir, "net.wav"))
+
+                    ' Play opens the search window; OK picks the one renderer found.
+                    Dim tm As New Windows.Forms.Timer With {.Interval = 50}
+                    AddHandler tm.Tick, Sub()
+                                            For Each search In Application.OpenForms.OfType(Of frmUPnpSearchDevice).ToList()
+                                                If search.cmdOK.Enabled Then
+                                                    tm.Stop()
+                                                    search.cmdOK.PerformClick()
+                                                End If
+                                            Next
+                                        End Sub
+                    tm.Start()
+                    File.Delete(CaptureFile)
+                    f.cmdPlay.PerformClick()
+                    Assert.IsType(Of AudioPlayerUPnPController)(f.AudioPlayer)
+                    Assert.Equal("Sound output: UPnP/DLNA Network", f.LabelNote1.Text)
+                    WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY", 10000)
+                    Assert.True(r.Player.Playing)
+                    Assert.Equal("net", f.lblSongTitle.Text)
+                    WaitFor(Function() IndexOf(Captured(), pcm.Take(8000).ToArray()) >= 0, "the renderer playing the track", 10000)
+                    f.cmdStop.PerformClick()
+                    WaitFor(Function() r.Player.Stopped, "the renderer stopping")
+                    CallPrivate(f, "RemoveSoundDriver")
+                    f.StopMediaServer()
+                End Sub)
+        Finally
+            ssdp?.CloseSocket()
+            r?.Close()
+            If saved Is Nothing Then File.Delete(configFile) Else File.WriteAllBytes(configFile, saved)
+        End Try
     End Sub
 End Class
