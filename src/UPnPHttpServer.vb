@@ -5,8 +5,7 @@ Imports System.Threading
 ''' <summary>
 ''' The HTTP side of the renderer and of the media server, on UPnPBaseServer's connections: the
 ''' device description, SCPDs and icons, SOAP control, GENA subscriptions and the media server's
-''' tracks. SOAP actions are answered in turn on the server's thread, other requests on a
-''' thread-pool thread; the connection is then closed.
+''' tracks. Each request is answered on a thread-pool thread, and the connection is then closed.
 ''' </summary>
 Public Class UPnPHttpServer
     Inherits UPnPBaseServer
@@ -60,13 +59,15 @@ Public Class UPnPHttpServer
 
     Private Sub UPnPHttpServer_DataReceived(ByRef sender As UPnPUserConnection, Data As String) Handles MyBase.DataReceived
         Dim connection As UPnPUserConnection = sender
-        ' In arrival order, so a Play sent right after SetAVTransportURI finds the new URI.
-        If Data.StartsWith("POST ") Then
-            ProcessRequest(connection, Data)
+        ' SOAP actions other than the Get queries are carried out one after another in arrival
+        ' order, so a Play sent right after SetAVTransportURI finds the new URI.
+        If Data.StartsWith("POST ") AndAlso Not Data.Contains("#Get") Then
+            ActionsInOrder = ActionsInOrder.ContinueWith(Sub(t) ProcessRequest(connection, Data))
             Exit Sub
         End If
         ThreadPool.QueueUserWorkItem(Sub() ProcessRequest(connection, Data))
     End Sub
+    Private ActionsInOrder As Task = Task.CompletedTask
 
     Private Sub ProcessRequest(sender As UPnPUserConnection, Data As String)
         Try

@@ -493,7 +493,9 @@ Public Class UPnPSOAPRequest
             objHTTPrequest.KeepAlive = False
             If Not objHTTPrequest.TransferEncoding Is Nothing Then Debug.Print(objHTTPrequest.TransferEncoding.ToString)
             objHTTPrequest.ContentType = "text/xml; charset=""utf-8"""
-            objHTTPrequest.SendChunked = True
+            ' The body's length is known and sent as Content-Length; a chunked body could hang in
+            ' Mono's request stream.
+            objHTTPrequest.SendChunked = False
 
             ' Header for command request
             objHTTPrequest.Headers.Add("SOAPAction", """" & soapAction.Name.NamespaceName & "#" & soapAction.Name.LocalName & """")

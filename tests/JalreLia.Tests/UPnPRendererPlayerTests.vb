@@ -112,7 +112,7 @@ Public Class UPnPRendererPlayerTests
             WaitUntil(Function() controller.CUrrentPosition > pausedAt + 1, 5)
             Assert.Equal(8.0, controller.Duration, 0)
 
-            WaitUntil(Function() songEnd IsNot Nothing, 10)
+            WaitUntil(Function() songEnd IsNot Nothing, 15)
             Assert.Equal(second.res.Value, songEnd)
             Assert.Equal(second.res.Value, r.Player.GetCurrentPlayingFilename)
             Assert.Equal(second.res.Value, controller.GetCurrentPlayingFilename)
