@@ -39,7 +39,8 @@ Public Class UPnPUserConnection
         Dim Data As String
         Try
             If client.Available = 0 Then
-                If client.Client.Poll(0, SelectMode.SelectRead) Then Close()
+                ' Readable with nothing to read is a closed peer; data may also have come in since.
+                If client.Client.Poll(0, SelectMode.SelectRead) AndAlso client.Available = 0 Then Close()
                 Exit Sub
             End If
             STATE = CLIENTSTATE.STATE_RUN
