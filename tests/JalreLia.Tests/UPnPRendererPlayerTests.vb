@@ -10,7 +10,7 @@ Public Class UPnPRendererPlayerTests
     ''' The renderer as frmMain.StartMediaRenderer starts it, with frmMain's part done at once: the
     ''' play controls are carried out, and the local player's events forwarded.
     ''' </summary>
-    Friend Class Renderer
+    Private Class Renderer
         Public WithEvents Server As New UPnPHttpServer
         Public Player As New AudioPlayerDirectSound_Streamming
         Public Network As New UPnPNetworkPlayer(Nothing, Nothing)
