@@ -57,6 +57,11 @@ Public Class UPnPHttpServer
         Return IPAddress
     End Function
 
+    ''' <summary>
+    ''' The last of the control actions queued by UPnPHttpServer_DataReceived.
+    ''' </summary>
+    Private ActionsInOrder As Task = Task.CompletedTask
+
     Private Sub UPnPHttpServer_DataReceived(ByRef sender As UPnPUserConnection, Data As String) Handles MyBase.DataReceived
         Dim connection As UPnPUserConnection = sender
         ' SOAP actions other than the Get queries are carried out one after another in arrival
@@ -67,7 +72,6 @@ Public Class UPnPHttpServer
         End If
         ThreadPool.QueueUserWorkItem(Sub() ProcessRequest(connection, Data))
     End Sub
-    Private ActionsInOrder As Task = Task.CompletedTask
 
     Private Sub ProcessRequest(sender As UPnPUserConnection, Data As String)
         Try
