@@ -15,13 +15,18 @@ Public Class AsyncRequest
         Public Request As HttpWebRequest
         Public ListIndex As Integer
         Public Finished As Integer = 0
+        Public Done As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
     End Class
 
-    Public Sub ReadAsync(Request As HttpWebRequest, ListIndex As Integer)
+    ''' <summary>
+    ''' The task ends once ReadComplete or ReadFail has been raised for the request.
+    ''' </summary>
+    Public Function ReadAsync(Request As HttpWebRequest, ListIndex As Integer) As Task
         Dim state As New RequestState With {.Request = Request, .ListIndex = ListIndex}
         Dim async As IAsyncResult = Request.BeginGetResponse(AddressOf ReadCallBack, state)
         ThreadPool.RegisterWaitForSingleObject(async.AsyncWaitHandle, AddressOf TimeoutCallback, state, Request.Timeout, True)
-    End Sub
+        Return state.Done.Task
+    End Function
 
     Private Sub TimeoutCallback(state As Object, timeOut As Boolean)
         If Not timeOut Then Exit Sub
@@ -29,6 +34,7 @@ Public Class AsyncRequest
         If Interlocked.Exchange(s.Finished, 1) = 1 Then Exit Sub
         s.Request.Abort()
         RaiseEvent ReadFail(s.Request, s.ListIndex)
+        s.Done.SetResult(True)
     End Sub
 
     Private Sub ReadCallBack(result As IAsyncResult)
@@ -42,9 +48,15 @@ Public Class AsyncRequest
             End Using
         Catch ex As Exception
             Debug.Print("AsyncRequest error:{0}", ex.Message)
-            If Interlocked.Exchange(s.Finished, 1) = 0 Then RaiseEvent ReadFail(s.Request, s.ListIndex)
+            If Interlocked.Exchange(s.Finished, 1) = 0 Then
+                RaiseEvent ReadFail(s.Request, s.ListIndex)
+                s.Done.SetResult(True)
+            End If
             Exit Sub
         End Try
-        If Interlocked.Exchange(s.Finished, 1) = 0 Then RaiseEvent ReadComplete(returnString, s.Request, s.ListIndex)
+        If Interlocked.Exchange(s.Finished, 1) = 0 Then
+            RaiseEvent ReadComplete(returnString, s.Request, s.ListIndex)
+            s.Done.SetResult(True)
+        End If
     End Sub
 End Class

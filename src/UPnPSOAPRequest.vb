@@ -333,18 +333,41 @@ Public Class UPnPSOAPRequest
         ' Initialize new Asynchronous Handler-Instance 
         If AsyncSOAPSender Is Nothing Then AsyncSOAPSender = New AsyncRequest
 
+        ' Control actions (all but the Get queries) go out one after another, each once the reply
+        ' to the one before has come: a Play sent on its own connection could otherwise reach the
+        ' renderer before the SetAVTransportURI sent just before it. With none pending, the action
+        ' goes out at once, on the caller's thread.
+        If Not soapAction.Name.LocalName.StartsWith("Get") Then
+            Dim uri As Uri = requestUri
+            SyncLock AsyncSOAPSender
+                If ControlActionsInOrder.IsCompleted Then
+                    ControlActionsInOrder = SendRequest(uri, soapAction, args, SOAPActionRequestMethodType)
+                Else
+                    ControlActionsInOrder = ControlActionsInOrder.ContinueWith(Function(t) SendRequest(uri, soapAction, args, SOAPActionRequestMethodType)).Unwrap()
+                End If
+            End SyncLock
+            Exit Sub
+        End If
+        SendRequest(requestUri, soapAction, args, SOAPActionRequestMethodType)
+    End Sub
+
+    ''' <summary>
+    ''' The last of the control actions queued by SendAsyncRequest.
+    ''' </summary>
+    Private ControlActionsInOrder As Task = Task.CompletedTask
+
+    Private Function SendRequest(requestUri As Uri, soapAction As XElement, args As String(), SOAPActionRequestMethodType As SOAPActionRequestMethodType_Enum) As Task
         ' Generate Webrequest from SoapAction and Arguments
         Dim newRequest As HttpWebRequest = MakeSoapRequest(requestUri, soapAction, args)
 
         ' if fail to build Request then return
-        If newRequest Is Nothing Then Exit Sub
+        If newRequest Is Nothing Then Return Task.CompletedTask
 
         newRequest.Timeout = requestTimeOut
 
         ' According the Actionmethod code send the newly built Request
-        AsyncSOAPSender.ReadAsync(newRequest, SOAPActionRequestMethodType)
-
-    End Sub
+        Return AsyncSOAPSender.ReadAsync(newRequest, SOAPActionRequestMethodType)
+    End Function
 
 #End Region
 
