@@ -122,6 +122,26 @@ Public Class MainFormTests
         tm.Start()
     End Sub
 
+    ''' <summary>
+    ''' Answers the next file dialog of this title with the given name, as typed into its file name box.
+    ''' </summary>
+    Private Shared Sub AnswerNextFileDialog(title As String, fileName As String)
+        Dim tm As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler tm.Tick, Sub()
+                                For Each d In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Text = title AndAlso x.Visible).ToList()
+                                    tm.Stop()
+                                    Dim box = AllControls(d).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
+                                    box.Text = fileName
+                                    CType(d.AcceptButton, Button).PerformClick()
+                                Next
+                            End Sub
+        tm.Start()
+    End Sub
+
+    Private Shared Function AllControls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(AllControls(x)))
+    End Function
+
     ''' <summary>Writes a stereo 16-bit WAV file of noise and returns its PCM bytes.</summary>
     Private Function WriteWav(file As String, seconds As Double) As Byte()
         Directory.CreateDirectory(Path.GetDirectoryName(file))
@@ -240,7 +260,13 @@ Public Class MainFormTests
 
                 ' .pls: the cue tracks keep their place in the file through save and open.
                 Dim pls = Path.Combine(Dir, "list.pls")
-                Assert.True(f.SavePlayList(pls))
+                ' The folders the dialogs open in, as remembered from an earlier use: the stand-in
+                ' display has no Desktop folder to start in.
+                JalreLia.My.MySettings.Default.InitialPlaylistDirectory = Dir
+                JalreLia.My.MySettings.Default.InitialAudioFileDirectory = Dir
+                AnswerNextFileDialog("Save Playlist File Dialog", pls)
+                f.SavePlaylistToolStripMenuItem.PerformClick()
+                Assert.True(File.Exists(pls))
 
                 ' Clear asks first: No keeps the list, Yes clears it.
                 AnswerNextQuestion(DialogResult.No)
@@ -255,13 +281,17 @@ Public Class MainFormTests
                 f.NewPlaylistToolStripMenuItem.PerformClick()
                 Assert.Equal(0, f.ListView.Items.Count)
 
-                ' What OpenPlaylistFile does with the chosen file.
-                CallPrivate(f, "AddPlayListWithFileList", f.OpenPlayList(pls))
+                AnswerNextFileDialog("Open Playlist File Dialog", pls)
+                f.OpenPlaylistToolStripMenuItem.PerformClick()
                 Assert.Equal({"2 Two", "Band/Record: Opening", "Intro", "Song"}, PlaylistTitles(f))
                 Dim song = PlaylistFormatter.Decode(Field(Of List(Of String))(f, "PlayListFilepath")(3))
                 Assert.Equal(Path.Combine(live, "live.wav"), song.Filepath)
                 Assert.Equal(1.0, song.StartTime, 3)
                 Assert.Equal(2.0, song.Duration, 3)
+
+                AnswerNextFileDialog("Select Audio Files", Path.Combine(album, "10 Ten.wav"))
+                f.AddFilesToolStripMenuItem.PerformClick()
+                Assert.Equal({"2 Two", "Band/Record: Opening", "Intro", "Song", "10 Ten"}, PlaylistTitles(f))
             End Sub)
     End Sub
 
@@ -379,5 +409,64 @@ Public Class MainFormTests
                 WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY after the reset")
                 Assert.IsType(Of AudioPlayerDirectSound_Streamming)(f.AudioPlayer)
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NetworkOutputPlaysThePlaylistOnTheRendererPickedInTheSearch()
+        Dim pcm = WriteWav(Path.Combine(Dir, "net.wav"), 2)
+        Dim configFile = Path.Combine(Home, "XDG_CONFIG_HOME", "JalreLia", "Config.xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(configFile))
+        Dim saved = If(File.Exists(configFile), File.ReadAllBytes(configFile), Nothing)
+        Dim setup As New Config(configFile)
+        setup.Load()
+        setup.an.SoundOutput = Config.SoundOutputEnum.LocalNetwork
+        setup.an.EnableMediaServer = True
+        setup.an.UPnPServerAddress = "127.0.0.1"
+        setup.an.SSDPMulticastAddress = "127.0.0.1"
+        setup.Save()
+        Dim r As UPnPRendererPlayerTests.Renderer = Nothing
+        Dim ssdp As UPnPSSDP = Nothing
+        Try
+            RunForm(
+                Sub(f)
+                    ' Unicast SSDP on 127.0.0.1 reaches one listening socket only: the program's own
+                    ' media server stops answering searches, so the renderer below is the one found.
+                    Dim serverSSDP = GetType(frmMain).GetField("MediaServerSSDP", BindingFlags.Instance Or BindingFlags.NonPublic)
+                    CType(serverSSDP.GetValue(f), UPnPSSDP).CloseSocket()
+                    serverSSDP.SetValue(f, Nothing)
+                    r = New UPnPRendererPlayerTests.Renderer
+                    ssdp = New UPnPSSDP(r.Network.MyRenderer)
+                    f.NewPlaylistToolStripMenuItem.PerformClick()
+                    DropFiles(f, Path.Combine(Dir, "net.wav"))
+
+                    ' Play opens the search window; OK picks the one renderer found.
+                    Dim tm As New Windows.Forms.Timer With {.Interval = 50}
+                    AddHandler tm.Tick, Sub()
+                                            For Each search In Application.OpenForms.OfType(Of frmUPnpSearchDevice).ToList()
+                                                If search.cmdOK.Enabled Then
+                                                    tm.Stop()
+                                                    search.cmdOK.PerformClick()
+                                                End If
+                                            Next
+                                        End Sub
+                    tm.Start()
+                    File.Delete(CaptureFile)
+                    f.cmdPlay.PerformClick()
+                    Assert.IsType(Of AudioPlayerUPnPController)(f.AudioPlayer)
+                    Assert.Equal("Sound output: UPnP/DLNA Network", f.LabelNote1.Text)
+                    WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY", 10000)
+                    Assert.True(r.Player.Playing)
+                    Assert.Equal("net", f.lblSongTitle.Text)
+                    WaitFor(Function() IndexOf(Captured(), pcm.Take(8000).ToArray()) >= 0, "the renderer playing the track", 10000)
+                    f.cmdStop.PerformClick()
+                    WaitFor(Function() r.Player.Stopped, "the renderer stopping")
+                    CallPrivate(f, "RemoveSoundDriver")
+                    f.StopMediaServer()
+                End Sub)
+        Finally
+            ssdp?.CloseSocket()
+            r?.Close()
+            If saved Is Nothing Then File.Delete(configFile) Else File.WriteAllBytes(configFile, saved)
+        End Try
     End Sub
 End Class

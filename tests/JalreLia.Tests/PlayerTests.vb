@@ -102,7 +102,8 @@ Public Class PlayerTests
         PlayToEnd = Player.GetCurrentPlayingFilename
         ' As frmMain's UpdateUI does once the player has stopped by itself.
         Player.StopAudio()
-        Assert.InRange(clock.Elapsed.TotalSeconds - startDelay, totalSeconds, totalSeconds + 0.3)
+        ' startDelay carries the same 0.08 s reading error as the positions above.
+        Assert.InRange(clock.Elapsed.TotalSeconds - startDelay, totalSeconds - 0.08, totalSeconds + 0.3)
     End Function
 
     Private Sub AssertCapturedStartsWith(expected As Byte())

@@ -10,7 +10,7 @@ Public Class UPnPRendererPlayerTests
     ''' The renderer as frmMain.StartMediaRenderer starts it, with frmMain's part done at once: the
     ''' play controls are carried out, and the local player's events forwarded.
     ''' </summary>
-    Private Class Renderer
+    Friend Class Renderer
         Public WithEvents Server As New UPnPHttpServer
         Public Player As New AudioPlayerDirectSound_Streamming
         Public Network As New UPnPNetworkPlayer(Nothing, Nothing)
@@ -86,7 +86,7 @@ Public Class UPnPRendererPlayerTests
     Public Sub TheControllerDrivesTheRendererThroughPauseAndTheNextTrack()
         Dim root As UPnPRootDevice = Nothing
         Dim server = UPnPServerTests.StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type) From {
-            UPnPServerTests.Track(UPnPServerTests.MakeWav("c1.wav", 8)), UPnPServerTests.Track(UPnPServerTests.MakeWav("c2.wav", 1))}, root)
+            UPnPServerTests.Track(UPnPServerTests.MakeWav("c1.wav", 8)), UPnPServerTests.Track(UPnPServerTests.MakeWav("c2.wav", 3))}, root)
         Dim r As New Renderer
         Dim controller As New AudioPlayerUPnPController
         Dim first = root.ContentDirectory.Content.Find("0/1/1I"), second = root.ContentDirectory.Content.Find("0/1/2I")
