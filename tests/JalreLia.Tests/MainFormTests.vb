@@ -142,6 +142,27 @@ Public Class MainFormTests
         Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(AllControls(x)))
     End Function
 
+    ''' <summary>
+    ''' Runs the steps with the saved setup changed as given and the UPnP addresses on 127.0.0.1;
+    ''' the setup that was saved before is put back afterwards.
+    ''' </summary>
+    Private Shared Sub WithSetup(change As Action(Of Config.ConfigValues_type), steps As Action)
+        Dim configFile = Path.Combine(Home, "XDG_CONFIG_HOME", "JalreLia", "Config.xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(configFile))
+        Dim saved = If(File.Exists(configFile), File.ReadAllBytes(configFile), Nothing)
+        Dim setup As New Config(configFile)
+        setup.Load()
+        setup.an.UPnPServerAddress = "127.0.0.1"
+        setup.an.SSDPMulticastAddress = "127.0.0.1"
+        change(setup.an)
+        setup.Save()
+        Try
+            steps()
+        Finally
+            If saved Is Nothing Then File.Delete(configFile) Else File.WriteAllBytes(configFile, saved)
+        End Try
+    End Sub
+
     ''' <summary>Writes a stereo 16-bit WAV file of noise and returns its PCM bytes.</summary>
     Private Function WriteWav(file As String, seconds As Double) As Byte()
         Directory.CreateDirectory(Path.GetDirectoryName(file))
@@ -412,22 +433,56 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub SetupStartsTheRendererAndServerAndAControlPointPlaysThroughTheLocalPlayer()
+        Dim pcm = WriteWav(Path.Combine(Dir, "cp.wav"), 2)
+        WithSetup(
+            Sub(setup)
+                setup.SoundOutput = Config.SoundOutputEnum.DirectSoundLongBuffer
+                setup.EnableMediaRenderer = True
+                setup.EnableMediaServer = True
+            End Sub,
+            Sub() RunForm(
+                Sub(f)
+                    f.NewPlaylistToolStripMenuItem.PerformClick()
+                    DropFiles(f, Path.Combine(Dir, "cp.wav"))
+                    ' The control point takes the track's URL from the program's own server.
+                    Dim server = Field(Of UPnPRootDevice)(f, "MediaServerRootDevice")
+                    Dim url = server.ContentDirectory.Content.Find("0/1/1I").res.Value
+                    Dim control As New Uri(f.MediaRendererWebServer.GetLocationURI, f.MediaRendererWebServer.RootDevice.GetServiceURL(UPnPDevice.service.ServiceType_Enum.AVTransport, UPnPDevice.service.URLType_Enum.control))
+                    Const AVT = "urn:schemas-upnp-org:service:AVTransport:1"
+                    ' The renderer answers Play once the window's timer has started the track, so the
+                    ' requests go from another thread while this one keeps the window running.
+                    Dim send = Sub(action As String, args As String)
+                                   Dim request = Task.Run(Function() UPnPServerTests.Soap(control, AVT, action, args))
+                                   WaitFor(Function() request.IsCompleted, action, 10000)
+                                   request.Wait()
+                               End Sub
+                    File.Delete(CaptureFile)
+                    send("SetAVTransportURI", "<InstanceID>0</InstanceID><CurrentURI>" & Security.SecurityElement.Escape(url) & "</CurrentURI><CurrentURIMetaData></CurrentURIMetaData>")
+                    send("Play", "<InstanceID>0</InstanceID><Speed>1</Speed>")
+                    WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY")
+                    Assert.Equal(Integer.MaxValue, f.PlayingTrackno)
+                    Assert.Equal(url, f.AudioPlayer.GetCurrentPlayingFilename)
+                    WaitFor(Function() IndexOf(Captured(), pcm.Take(8000).ToArray()) >= 0, "the track playing", 10000)
+                    send("Stop", "<InstanceID>0</InstanceID>")
+                    Assert.True(f.AudioPlayer.Stopped)
+                    f.StopMediaRenderer()
+                    f.StopMediaServer()
+                End Sub))
+    End Sub
+
+    <Fact>
     Public Sub NetworkOutputPlaysThePlaylistOnTheRendererPickedInTheSearch()
         Dim pcm = WriteWav(Path.Combine(Dir, "net.wav"), 2)
-        Dim configFile = Path.Combine(Home, "XDG_CONFIG_HOME", "JalreLia", "Config.xml")
-        Directory.CreateDirectory(Path.GetDirectoryName(configFile))
-        Dim saved = If(File.Exists(configFile), File.ReadAllBytes(configFile), Nothing)
-        Dim setup As New Config(configFile)
-        setup.Load()
-        setup.an.SoundOutput = Config.SoundOutputEnum.LocalNetwork
-        setup.an.EnableMediaServer = True
-        setup.an.UPnPServerAddress = "127.0.0.1"
-        setup.an.SSDPMulticastAddress = "127.0.0.1"
-        setup.Save()
         Dim r As UPnPRendererPlayerTests.Renderer = Nothing
         Dim ssdp As UPnPSSDP = Nothing
         Try
-            RunForm(
+            WithSetup(
+                Sub(setup)
+                    setup.SoundOutput = Config.SoundOutputEnum.LocalNetwork
+                    setup.EnableMediaServer = True
+                End Sub,
+                Sub() RunForm(
                 Sub(f)
                     ' Unicast SSDP on 127.0.0.1 reaches one listening socket only: the program's own
                     ' media server stops answering searches, so the renderer below is the one found.
@@ -462,11 +517,10 @@ Public Class MainFormTests
                     WaitFor(Function() r.Player.Stopped, "the renderer stopping")
                     CallPrivate(f, "RemoveSoundDriver")
                     f.StopMediaServer()
-                End Sub)
+                End Sub))
         Finally
             ssdp?.CloseSocket()
             r?.Close()
-            If saved Is Nothing Then File.Delete(configFile) Else File.WriteAllBytes(configFile, saved)
         End Try
     End Sub
 End Class
