@@ -86,7 +86,7 @@ Public Class UPnPRendererPlayerTests
     Public Sub TheControllerDrivesTheRendererThroughPauseAndTheNextTrack()
         Dim root As UPnPRootDevice = Nothing
         Dim server = UPnPServerTests.StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type) From {
-            UPnPServerTests.Track(UPnPServerTests.MakeWav("c1.wav", 8)), UPnPServerTests.Track(UPnPServerTests.MakeWav("c2.wav", 3))}, root)
+            UPnPServerTests.Track(UPnPServerTests.MakeWav("c1.wav", 8)), UPnPServerTests.Track(UPnPServerTests.MakeWav("c2.wav", 1))}, root)
         Dim r As New Renderer
         Dim controller As New AudioPlayerUPnPController
         Dim first = root.ContentDirectory.Content.Find("0/1/1I"), second = root.ContentDirectory.Content.Find("0/1/2I")
