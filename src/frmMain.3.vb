@@ -51,7 +51,8 @@ Partial Public Class frmMain
 
             ' target 위치에 삭제한 Item을 삽입
             For Each sItem In selectedItems
-                Dim addItem = CType(sItem.Clone(), ListViewItem)
+                ' A row built from the texts: under Mono a Clone put into the list is drawn with its old sub-items.
+                Dim addItem As New ListViewItem(ConvListViewItemToStringArray(sItem))
                 If target Is Nothing Then
                     targetListView.Items.Add(addItem)
                 Else
@@ -162,8 +163,8 @@ Partial Public Class frmMain
     End Function
 
     Private Sub ItemSwap(x As Integer, y As Integer)
-        Dim ListViewItem1 As ListViewItem = ListView.Items(x).Clone
-        Dim ListViewItem2 As ListViewItem = ListView.Items(y).Clone
+        Dim ListViewItem1 As New ListViewItem(ConvListViewItemToStringArray(ListView.Items(x)))
+        Dim ListViewItem2 As New ListViewItem(ConvListViewItemToStringArray(ListView.Items(y)))
 
         ListView.Items(y) = CType(ListViewItem1, System.Windows.Forms.ListViewItem)
         ListView.Items(x) = CType(ListViewItem2, System.Windows.Forms.ListViewItem)

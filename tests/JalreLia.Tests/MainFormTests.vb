@@ -100,6 +100,11 @@ Public Class MainFormTests
         Return f.ListView.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text).ToArray()
     End Function
 
+    ''' <summary>The title found at each row's place in the title column, as a click there finds it.</summary>
+    Private Shared Function ShownTitles(f As frmMain) As String()
+        Return f.ListView.Items.Cast(Of ListViewItem).Select(Function(i) f.ListView.HitTest(f.ListView.Columns(0).Width + 5, i.Bounds.Y + 3).SubItem?.Text).ToArray()
+    End Function
+
     ''' <summary>The titles that PlayListFilepath holds, in its order.</summary>
     Private Shared Function PlaylistTitles(f As frmMain) As String()
         Return Field(Of List(Of String))(f, "PlayListFilepath").Select(Function(e) PlaylistFormatter.Decode(e).Title).ToArray()
@@ -254,7 +259,7 @@ Public Class MainFormTests
                 Dim target = f.ListView.PointToScreen(f.ListView.Items(2).Bounds.Location + New Size(5, 3))
                 CallPrivate(f, "ListViewDragDrop", f.ListView, New DragEventArgs(New DataObject("System.Collections.Generic.List(Of System.Windows.Forms.ListViewItem)", dragged), 0, target.X, target.Y, DragDropEffects.Move, DragDropEffects.Move))
                 Dim moved = {"10 Ten", "Band/Record: Opening", "2 Two", "Intro", "Song"}
-                Assert.Equal(moved, Titles(f))
+                Assert.Equal(moved, ShownTitles(f))
                 Assert.Equal(moved, PlaylistTitles(f))
                 f.UndoToolStripMenuItem.PerformClick()
                 Assert.Equal(all, PlaylistTitles(f))
@@ -265,10 +270,12 @@ Public Class MainFormTests
                 f.ListView.Items(2).Selected = True
                 CallPrivate(f, "cmdItemUp_Click", f.cmdItemUp, EventArgs.Empty)
                 Assert.Equal({"10 Ten", "2 Two", "Band/Record: Opening", "Intro", "Song"}, PlaylistTitles(f))
+                Assert.Equal(PlaylistTitles(f), ShownTitles(f))
                 f.ListView.SelectedItems.Clear()
                 f.ListView.Items(0).Selected = True
                 CallPrivate(f, "cmdItemDown_Click", f.cmdItemDown, EventArgs.Empty)
                 Assert.Equal({"2 Two", "10 Ten", "Band/Record: Opening", "Intro", "Song"}, PlaylistTitles(f))
+                Assert.Equal(PlaylistTitles(f), ShownTitles(f))
 
                 ' Delete key, Ctrl+A.
                 f.ListView.SelectedItems.Clear()
