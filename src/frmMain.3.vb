@@ -827,7 +827,7 @@ PartialFormatSkip:
         ' SubItems(3) holds the entry string. Only the first selected row's folder opens.
         Dim x As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(ListView.SelectedItems(0).SubItems(3).Text)
 
-        Process.Start(IO.Path.GetDirectoryName(x.Filepath))
+        OpenWithDesktop(IO.Path.GetDirectoryName(x.Filepath))
 
     End Sub
 
@@ -860,7 +860,7 @@ PartialFormatSkip:
 
     Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel1.LinkClicked
         Dim URL As String = "http://www.vendor.example"
-        Process.Start(URL)
+        OpenWithDesktop(URL)
     End Sub
 
     Private Sub ListView_Resize(sender As Object, e As EventArgs) Handles ListView.Resize

@@ -32,6 +32,18 @@ Module mCommon
         MessageBox.Show(Message, Title, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 
+    ''' <summary>
+    ''' Opens a folder or URL with the desktop's program: Process.Start on Windows; elsewhere xdg-open,
+    ''' because Mono's shell execution does not hand the name over.
+    ''' </summary>
+    Public Sub OpenWithDesktop(Name As String)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            Process.Start(Name)
+        Else
+            Process.Start(New ProcessStartInfo("xdg-open", """" & Name & """") With {.UseShellExecute = False})
+        End If
+    End Sub
+
     Public Function ResizeImage(Source As Image, DestSize As Size, KeepAspectRatio As Boolean) As Image
         If KeepAspectRatio Then Return New XMLImageLoadAndResize_SUB().ResizeImageWithAspectRatio(Source, DestSize)
         Return New Bitmap(Source, DestSize)

@@ -277,6 +277,24 @@ Public Class MainFormTests
                 Assert.Equal({"2 Two", "10 Ten", "Band/Record: Opening", "Intro", "Song"}, PlaylistTitles(f))
                 Assert.Equal(PlaylistTitles(f), ShownTitles(f))
 
+                ' View Folder and the vendor link hand the folder and the URL to the desktop's xdg-open.
+                Dim bin = Path.Combine(Dir, "bin"), opened = Path.Combine(Dir, "opened.txt")
+                Directory.CreateDirectory(bin)
+                File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & opened & "'" & vbLf)
+                Process.Start("chmod", "+x """ & Path.Combine(bin, "xdg-open") & """").WaitForExit()
+                Dim oldPath = Environment.GetEnvironmentVariable("PATH")
+                Environment.SetEnvironmentVariable("PATH", bin & ":" & oldPath)
+                Try
+                    f.ListView.SelectedItems.Clear()
+                    f.ListView.Items(2).Selected = True
+                    f.PlaylistOpenFolderInWindowsExplorerToolStripMenuItem.PerformClick()
+                    CallPrivate(f, "LinkLabel1_LinkClicked", f.LinkLabel1, New LinkLabelLinkClickedEventArgs(f.LinkLabel1.Links(0)))
+                    WaitFor(Function() File.Exists(opened) AndAlso File.ReadAllLines(opened).Length = 2, "xdg-open")
+                Finally
+                    Environment.SetEnvironmentVariable("PATH", oldPath)
+                End Try
+                Assert.Equal({cd, "http://www.vendor.example"}, File.ReadAllLines(opened))
+
                 ' Delete key, Ctrl+A.
                 f.ListView.SelectedItems.Clear()
                 f.ListView.Items(1).Selected = True
