@@ -2,7 +2,7 @@
 ''' Reads the header of a DSD file: DSF ("DSD " + "fmt " + "data" chunks, little-endian, each
 ''' channel in blocks of 4096 bytes, LSB first) or DFF (DSDIFF: "FRM8" with PROP/SND "FS  " and
 ''' "CHNL", then the "DSD " chunk, big-endian, channels interleaved byte by byte, MSB first).
-''' A missing or other file throws.
+''' A missing or other file reads as ChannelNum = 0.
 ''' </summary>
 Public Class DSDBaiscFormatReader
     ''' <summary>The fields of the DSF "fmt " chunk; a DFF header is mapped onto them.</summary>
@@ -25,16 +25,20 @@ Public Class DSDBaiscFormatReader
 
     Public Sub ReadHeader(Filename As String)
         m_Format = New DSDFormat_type
-        Using br As New IO.BinaryReader(IO.File.OpenRead(Filename))
-            Select Case New String(br.ReadChars(4))
-                Case "DSD "
-                    ReadDSF(br)
-                Case "FRM8"
-                    ReadDFF(br)
-                Case Else
-                    Throw New IO.InvalidDataException("Not a DSF or DFF file: " & Filename)
-            End Select
-        End Using
+        Try
+            Using br As New IO.BinaryReader(IO.File.OpenRead(Filename))
+                Select Case New String(br.ReadChars(4))
+                    Case "DSD "
+                        ReadDSF(br)
+                    Case "FRM8"
+                        ReadDFF(br)
+                    Case Else
+                        Throw New IO.InvalidDataException("Not a DSF or DFF file: " & Filename)
+                End Select
+            End Using
+        Catch ex As Exception
+            m_Format.ChannelNum = 0
+        End Try
         Duration = m_Format.SampleCount / m_Format.SamplesPerSec
     End Sub
 

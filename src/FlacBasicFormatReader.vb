@@ -2,8 +2,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Reads the format of a FLAC file from its STREAMINFO block, the first metadata block after the
-''' "fLaC" marker. A file that is not FLAC throws InvalidDataException; a missing file throws
-''' FileNotFoundException.
+''' "fLaC" marker. A missing file or one that is not FLAC reads as Channels = 0.
 ''' </summary>
 Public Class FlacBasicFormatReader
     Public Channels As Integer
@@ -13,6 +12,14 @@ Public Class FlacBasicFormatReader
     Public Duration As Double
 
     Public Sub ReadMetadata(Filename As String)
+        Try
+            ReadStreamInfo(Filename)
+        Catch ex As Exception
+            Channels = 0
+        End Try
+    End Sub
+
+    Private Sub ReadStreamInfo(Filename As String)
         Dim head(3 + 4 + 34) As Byte
         Using fs As New FileStream(Filename, FileMode.Open, FileAccess.Read)
             If fs.Read(head, 0, head.Length) <> head.Length OrElse Text.Encoding.ASCII.GetString(head, 0, 4) <> "fLaC" Then

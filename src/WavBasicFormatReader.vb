@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Reads the format of a WAV file (fmt and data chunks) without reading its samples. A missing or
-''' damaged file throws; a mono file reads as Channels = 1 and the callers refuse it.
+''' damaged file reads as Channels = 0 and a mono file as Channels = 1; the callers refuse both.
 ''' </summary>
 Public Class WavBasicFormatReader
     Public Channels As Integer
@@ -10,11 +10,15 @@ Public Class WavBasicFormatReader
     Public Duration As Double
 
     Public Sub ReadHeaderFormat(Filename As String)
-        Using wr As New NAudio.Wave.WaveFileReader(Filename)
-            Channels = wr.WaveFormat.Channels
-            SampleRate = wr.WaveFormat.SampleRate
-            BitDepth = wr.WaveFormat.BitsPerSample
-            Duration = wr.Length / wr.WaveFormat.AverageBytesPerSecond
-        End Using
+        Try
+            Using wr As New NAudio.Wave.WaveFileReader(Filename)
+                Channels = wr.WaveFormat.Channels
+                SampleRate = wr.WaveFormat.SampleRate
+                BitDepth = wr.WaveFormat.BitsPerSample
+                Duration = wr.Length / wr.WaveFormat.AverageBytesPerSecond
+            End Using
+        Catch ex As Exception
+            Channels = 0
+        End Try
     End Sub
 End Class

@@ -27,16 +27,17 @@ Public Class FormatsTests
         Assert.Equal(1.5, reader.Duration, 3)
     End Sub
 
-    ''' <summary>The callers drop a file whose Channels is not 2, or whose reading throws.</summary>
+    ''' <summary>The callers drop a file whose Channels is not 2; one that cannot be read has none.</summary>
     <Fact>
-    Public Sub MonoFlacShowsOneChannelAndAMissingFileThrows()
+    Public Sub MonoFlacShowsOneChannelAndAMissingFileNone()
         Dim dir = NewTempDir()
         Dim f = Path.Combine(dir, "mono.flac")
         Ffmpeg("-f lavfi -i sine=duration=0.2 -ac 1 -ar 44100 -sample_fmt s16 """ & f & """")
         Dim reader As New FlacBasicFormatReader
         reader.ReadMetadata(f)
         Assert.Equal(1, reader.Channels)
-        Assert.Throws(Of FileNotFoundException)(Sub() reader.ReadMetadata(Path.Combine(dir, "none.flac")))
+        reader.ReadMetadata(Path.Combine(dir, "none.flac"))
+        Assert.Equal(0, reader.Channels)
     End Sub
 
     <Fact>

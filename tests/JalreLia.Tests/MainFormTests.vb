@@ -216,8 +216,9 @@ Public Class MainFormTests
                     Assert.Equal(New Point(40, 30), f.Location)
                     Assert.Equal({"01 First"}, Titles(f))
 
-                    ' What the command line and a second launch hand over.
-                    f.NewArgumentsReceived({second})
+                    ' What the command line and a second launch hand over; a damaged file is left out.
+                    File.WriteAllText(Path.Combine(Dir, "bogus.wav"), "not a wav")
+                    f.NewArgumentsReceived({Path.Combine(Dir, "bogus.wav"), second})
                     Assert.Equal({"02 Second"}, Titles(f))
                     WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY")
                     Assert.Equal(0, f.PlayingTrackno)

@@ -87,7 +87,8 @@ Public Class StreamsTests
         Assert.Equal(1.0, h.Duration, 6)
         h.ReadHeaderFormat(WriteWav("mono.wav", 44100, 16, 1, RandomBytes(100, 2)))
         Assert.Equal(1, h.Channels)
-        Assert.ThrowsAny(Of IOException)(Sub() h.ReadHeaderFormat(Path.Combine(Dir, "missing.wav")))
+        h.ReadHeaderFormat(Path.Combine(Dir, "missing.wav"))
+        Assert.Equal(0, h.Channels)
 
         Using s As New WavReaderStream(wav, 0.25, 0.5)
             Assert.Equal(44100, s.Format.SampleRate)
