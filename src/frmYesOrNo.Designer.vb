@@ -61,7 +61,6 @@ Partial Class frmYesOrNo
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.CancelButton = Me.ButtonNo
         Me.ClientSize = New System.Drawing.Size(360, 126)
-        Me.ControlBox = False
         Me.Controls.Add(Me.ButtonNo)
         Me.Controls.Add(Me.ButtonYes)
         Me.Controls.Add(Me.LabelMessage)
