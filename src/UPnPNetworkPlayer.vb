@@ -146,19 +146,35 @@ Public Class UPnPNetworkPlayer
 
     ''' <summary>
     ''' The local player has switched to the preloaded URI: it becomes the current one. Any other
-    ''' end (no next URI, or one of another PCM format) stops the transport.
+    ''' end (no next URI, or one of another PCM format) is left to AudioPlayer_Stopped.
     ''' </summary>
     Public Sub AudioPlayer_SongEnd(NextSongFilename As String)
+        If NextSongFilename <> "" AndAlso NextSongFilename = AVTransport.Currentvalues.NextAVTransportURI Then
+            MoveToNextURI()
+            RaiseEvent PreLoadPlayStart()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The local player has stopped at the end of the renderer's track. A next URI that it did not
+    ''' switch to (set late, or of another PCM format) plays now, and True is returned; without one
+    ''' the transport stops.
+    ''' </summary>
+    Public Function AudioPlayer_Stopped() As Boolean
+        If Uri.TryCreate(AVTransport.Currentvalues.NextAVTransportURI, UriKind.Absolute, Nothing) Then
+            MoveToNextURI()
+            If PlayAudio("") Then Return True
+        End If
+        AVTransport.Currentvalues.TransportState = UPnPAVTransportActions.TransportState_Enum.STOPPED
+        Return False
+    End Function
+
+    Private Sub MoveToNextURI()
         With AVTransport.Currentvalues
-            If NextSongFilename <> "" AndAlso NextSongFilename = .NextAVTransportURI Then
-                .AVTransportURI = .NextAVTransportURI
-                .AVTransportURIMetaData = .NextAVTransportURIMetaData
-                .NextAVTransportURI = ""
-                .NextAVTransportURIMetaData = ""
-                RaiseEvent PreLoadPlayStart()
-            Else
-                .TransportState = UPnPAVTransportActions.TransportState_Enum.STOPPED
-            End If
+            .AVTransportURI = .NextAVTransportURI
+            .AVTransportURIMetaData = .NextAVTransportURIMetaData
+            .NextAVTransportURI = ""
+            .NextAVTransportURIMetaData = ""
         End With
     End Sub
 #End Region

@@ -599,6 +599,19 @@ Partial Public Class frmMain
             ' A player that can preload and has stopped after advancing past position 0 has run
             ' out of tracks, so the UI is put into the stopped state.
             If AudioPlayer.CUrrentPosition > 0 And AudioPlayer.State = AudioStateFlags.Stopped Then
+                ' The renderer's track has ended: a next URI that the player did not switch to plays
+                ' now, else the transport stops; either way the subscribers hear it.
+                If isNetworkFilePlaying() Then
+                    Dim bNextURIPlaying As Boolean
+                    SyncLock networkPlayer
+                        bNextURIPlaying = networkPlayer.AudioPlayer_Stopped()
+                    End SyncLock
+                    sendMediaRendererEventNotify()
+                    If bNextURIPlaying Then
+                        DIsplaySongInfo(Integer.MaxValue)
+                        Exit Sub
+                    End If
+                End If
                 Me.StopAudio()
                 Exit Sub
             End If

@@ -478,11 +478,11 @@ Public Class MainFormTests
                     Const AVT = "urn:schemas-upnp-org:service:AVTransport:1"
                     ' The renderer answers Play once the window's timer has started the track, so the
                     ' requests go from another thread while this one keeps the window running.
-                    Dim send = Sub(action As String, args As String)
+                    Dim send = Function(action As String, args As String)
                                    Dim request = Task.Run(Function() UPnPServerTests.Soap(control, AVT, action, args))
                                    WaitFor(Function() request.IsCompleted, action, 10000)
-                                   request.Wait()
-                               End Sub
+                                   Return request.Result
+                               End Function
                     File.Delete(CaptureFile)
                     send("SetAVTransportURI", "<InstanceID>0</InstanceID><CurrentURI>" & Security.SecurityElement.Escape(url) & "</CurrentURI><CurrentURIMetaData></CurrentURIMetaData>")
                     send("Play", "<InstanceID>0</InstanceID><Speed>1</Speed>")
@@ -490,6 +490,14 @@ Public Class MainFormTests
                     Assert.Equal(Integer.MaxValue, f.PlayingTrackno)
                     Assert.Equal(url, f.AudioPlayer.GetCurrentPlayingFilename)
                     WaitFor(Function() IndexOf(Captured(), pcm.Take(8000).ToArray()) >= 0, "the track playing", 10000)
+
+                    ' At the end of the track with no next URI the transport stops, and the subscribers hear it.
+                    WaitFor(Function() f.lblPlayerStatus.Text = "STOP", "the end of the track", 5000)
+                    Assert.Contains("<CurrentTransportState>STOPPED</CurrentTransportState>", send("GetTransportInfo", "<InstanceID>0</InstanceID>"))
+                    Assert.Equal(UPnPAVTransportActions.TransportState_Enum.STOPPED, Field(Of UPnPEventNotify)(f, "MediaRendererUPnPEvent").AVTransport.Message.Oldvalues.TransportState)
+
+                    send("Play", "<InstanceID>0</InstanceID><Speed>1</Speed>")
+                    WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY again")
                     send("Stop", "<InstanceID>0</InstanceID>")
                     Assert.True(f.AudioPlayer.Stopped)
                     f.StopMediaRenderer()

@@ -22,7 +22,22 @@ Public Class UPnPRendererPlayerTests
             Network.SetLocationURI(Server.GetLocationURI)
             AddHandler Player.PreLoadRequest, AddressOf Network.AudioPlayer_PreLoadRequest
             AddHandler Player.SongEnd, AddressOf Network.AudioPlayer_SongEnd
+            Call New Thread(AddressOf WatchEndOfTrack) With {.IsBackground = True}.Start()
         End Sub
+
+        ''' <summary>
+        ''' frmMain's timer, on a thread of its own so that the pool stays free for the HTTP replies:
+        ''' the local player has stopped by itself at the end of the track.
+        ''' </summary>
+        Private Sub WatchEndOfTrack()
+            Do Until Closed
+                SyncLock Network
+                    If Player.CUrrentPosition > 0 AndAlso Player.Stopped AndAlso Not Network.AudioPlayer_Stopped() Then Player.StopAudio()
+                End SyncLock
+                Thread.Sleep(20)
+            Loop
+        End Sub
+        Private Closed As Boolean
 
         Private Sub Server_PlayControl(command As UPnPHttpServer.PlayControlCommand_enum) Handles Server.PlayControl
             Select Case command
@@ -40,6 +55,7 @@ Public Class UPnPRendererPlayerTests
         End Sub
 
         Public Sub Close()
+            Closed = True
             Server.StopServer()
             Player.Closing()
         End Sub
