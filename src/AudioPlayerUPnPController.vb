@@ -124,9 +124,10 @@ Public Class AudioPlayerUPnPController
 
                 Dim RemainTime As Double = Duration - NetworkPlayerCurrentPosition
                 If bPreLoadRequested = False Then
-                    ' The next track is requested once playback is past 1 s. The flag keeps the
-                    ' request to one per track until the switch is seen.
-                    If NetworkPlayerCurrentPosition > 1.0 Then
+                    ' The next track is requested once playback has reached 1 s; positions come in
+                    ' whole seconds. The flag keeps the request to one per track until the switch is
+                    ' seen.
+                    If NetworkPlayerCurrentPosition >= 1.0 Then
                         RaiseEvent PreLoadRequest()
                         bPreLoadRequested = True
                         Debug.Print("다음곡 요청")
@@ -293,6 +294,10 @@ Public Class AudioPlayerUPnPController
         p.AddPattern(SimpleParser.ParserPattern_Enum.Keyword, ":")
         p.AddPattern(SimpleParser.ParserPattern_Enum.Value_digit)
         Dim err As String = ""
+        ' A renderer with no track playing answers 0:00:00 for both. The position and duration the
+        ' track reached are kept, as the local player keeps its own at the end, so that frmMain
+        ' sees that the track has ended.
+        If p.Parsing(Duration, err) AndAlso p.GetValue(0) + p.GetValue(2) + p.GetValue(4) = 0 Then Exit Sub
         If p.Parsing(Position, err) = True Then
             ' Pattern indexes 0, 2 and 4 hold the numbers, and 1 and 3 hold the colons. For
             ' example, "01:02:03" gives 3600 + 120 + 3 = 3723 s. If parsing fails, the previous

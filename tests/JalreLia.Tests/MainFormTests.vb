@@ -507,7 +507,8 @@ Public Class MainFormTests
 
     <Fact>
     Public Sub NetworkOutputPlaysThePlaylistOnTheRendererPickedInTheSearch()
-        Dim pcm = WriteWav(Path.Combine(Dir, "net.wav"), 2)
+        Dim pcm = WriteWav(Path.Combine(Dir, "net", "1 net.wav"), 2)
+        Dim pcm2 = WriteWav(Path.Combine(Dir, "net", "2 next.wav"), 2)
         Dim r As UPnPRendererPlayerTests.Renderer = Nothing
         Dim ssdp As UPnPSSDP = Nothing
         Try
@@ -526,7 +527,7 @@ Public Class MainFormTests
                     r = New UPnPRendererPlayerTests.Renderer
                     ssdp = New UPnPSSDP(r.Network.MyRenderer)
                     f.NewPlaylistToolStripMenuItem.PerformClick()
-                    DropFiles(f, Path.Combine(Dir, "net.wav"))
+                    DropFiles(f, Path.Combine(Dir, "net"))
 
                     ' Play opens the search window; OK picks the one renderer found.
                     Dim tm As New Windows.Forms.Timer With {.Interval = 50}
@@ -545,8 +546,17 @@ Public Class MainFormTests
                     Assert.Equal("Sound output: UPnP/DLNA Network", f.LabelNote1.Text)
                     WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY", 10000)
                     Assert.True(r.Player.Playing)
-                    Assert.Equal("net", f.lblSongTitle.Text)
-                    WaitFor(Function() IndexOf(Captured(), pcm.Take(8000).ToArray()) >= 0, "the renderer playing the track", 10000)
+                    Assert.Equal("1 net", f.lblSongTitle.Text)
+
+                    ' The window follows the renderer on to the second track and to its end.
+                    WaitFor(Function() f.PlayingTrackno = 1 AndAlso f.ListView.Items(1).Font.Bold, "the second track", 10000)
+                    Assert.Equal("2 next", f.lblSongTitle.Text)
+                    WaitFor(Function() f.lblPlayerStatus.Text = "STOP" AndAlso f.PlayingTrackno = -1, "the end of the playlist", 10000)
+                    Dim played = Captured(), at1 = IndexOf(played, pcm.Skip(100000).Take(8000).ToArray())
+                    Assert.True(at1 >= 0 AndAlso at1 < IndexOf(played, pcm2.Skip(100000).Take(8000).ToArray()), "the renderer did not play both tracks")
+
+                    f.cmdPlay.PerformClick()
+                    WaitFor(Function() r.Player.Playing, "the renderer playing again", 10000)
                     f.cmdStop.PerformClick()
                     WaitFor(Function() r.Player.Stopped, "the renderer stopping")
                     CallPrivate(f, "RemoveSoundDriver")
