@@ -14,6 +14,7 @@ Public Class UPnPRendererPlayerTests
         Public WithEvents Server As New UPnPHttpServer
         Public Player As New AudioPlayerDirectSound_Streamming
         Public Network As New UPnPNetworkPlayer(Nothing, Nothing)
+        Private Closed As Boolean
 
         Public Sub New()
             Network.SetAudioPlayer(Player)
@@ -37,7 +38,6 @@ Public Class UPnPRendererPlayerTests
                 Thread.Sleep(20)
             Loop
         End Sub
-        Private Closed As Boolean
 
         Private Sub Server_PlayControl(command As UPnPHttpServer.PlayControlCommand_enum) Handles Server.PlayControl
             Select Case command
