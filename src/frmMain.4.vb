@@ -739,8 +739,8 @@ Task_Skip:
         Me.LabelDragDropHelp.Text = rm.GetString("frmMain.LabelDragDropHelp")
 
         lblPCMFormat.Text = ""
-        ' Under Mono the form's font scaling leaves the title lower than its own font, and a
-        ' label line that does not fit is not drawn.
+        ' Under Mono the form's font scaling makes the title's label shorter than its own font,
+        ' and a label line that does not fit is not drawn.
         lblSongTitle.Height = Math.Max(lblSongTitle.Height, lblSongTitle.Font.Height)
 
         ClearUndoRedo()
