@@ -47,6 +47,8 @@ Partial Public Class frmMain
             For Each sItem In selectedItems
                 targetListView.Items.Remove(sItem)
             Next
+            ' Rows taken from above the target moved it up, so its index is read again.
+            If target IsNot Nothing Then target_index = target.Index
             Dim OldPlaylist As List(Of String) = PlayListFilepath.ToList
 
             ' target 위치에 삭제한 Item을 삽입
@@ -59,7 +61,7 @@ Partial Public Class frmMain
                     targetListView.Items.Insert(target_index, addItem)
                     targetListView.Items.Remove(sItem)
                     ' Advancing the index keeps several dropped rows in their original relative
-                    ' order after the target.
+                    ' order before the target.
                     target_index = target_index + 1
                 End If
             Next

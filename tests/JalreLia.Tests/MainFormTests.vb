@@ -255,9 +255,9 @@ Public Class MainFormTests
                 Assert.Equal("00:02", f.ListView.Items(4).SubItems(2).Text)
                 Assert.False(f.LabelDragDropHelp.Visible)
 
-                ' A row dragged onto the third row.
+                ' A row dragged onto the fourth row lands before it.
                 Dim dragged As New List(Of ListViewItem) From {f.ListView.Items(0)}
-                Dim target = f.ListView.PointToScreen(f.ListView.Items(2).Bounds.Location + New Size(5, 3))
+                Dim target = f.ListView.PointToScreen(f.ListView.Items(3).Bounds.Location + New Size(5, 3))
                 CallPrivate(f, "ListViewDragDrop", f.ListView, New DragEventArgs(New DataObject("System.Collections.Generic.List(Of System.Windows.Forms.ListViewItem)", dragged), 0, target.X, target.Y, DragDropEffects.Move, DragDropEffects.Move))
                 Dim moved = {"10 Ten", "Band/Record: Opening", "2 Two", "Intro", "Song"}
                 Assert.Equal(moved, ShownTitles(f))
@@ -265,6 +265,15 @@ Public Class MainFormTests
                 f.UndoToolStripMenuItem.PerformClick()
                 Assert.Equal(all, PlaylistTitles(f))
                 f.RedoToolStripMenuItem.PerformClick()
+                Assert.Equal(moved, PlaylistTitles(f))
+
+                ' Two rows dragged from above onto the last row land before it, in their order.
+                dragged = New List(Of ListViewItem) From {f.ListView.Items(0), f.ListView.Items(1)}
+                target = f.ListView.PointToScreen(f.ListView.Items(4).Bounds.Location + New Size(5, 3))
+                CallPrivate(f, "ListViewDragDrop", f.ListView, New DragEventArgs(New DataObject("System.Collections.Generic.List(Of System.Windows.Forms.ListViewItem)", dragged), 0, target.X, target.Y, DragDropEffects.Move, DragDropEffects.Move))
+                Assert.Equal({"2 Two", "Intro", "10 Ten", "Band/Record: Opening", "Song"}, ShownTitles(f))
+                Assert.Equal(ShownTitles(f), PlaylistTitles(f))
+                f.UndoToolStripMenuItem.PerformClick()
                 Assert.Equal(moved, PlaylistTitles(f))
 
                 ' Up and down.
