@@ -15,6 +15,8 @@ Public Class UndoRedoClass(Of T)
     End Sub
     Public Sub AddItem(ByVal item As T)
         UndoStack.Push(item)
+        ' A new edit starts a new history, so what was undone before can no longer be redone.
+        RedoStack.Clear()
     End Sub
     ''' <summary>
     ''' Call only when CanUndo is True. On an empty stack Pop gives Nothing, which is still pushed

@@ -276,11 +276,13 @@ Public Class MainFormTests
                 f.UndoToolStripMenuItem.PerformClick()
                 Assert.Equal(moved, PlaylistTitles(f))
 
-                ' Up and down.
+                ' Up and down; the undone drop cannot be redone after this new edit.
                 f.ListView.Items(2).Selected = True
                 CallPrivate(f, "cmdItemUp_Click", f.cmdItemUp, EventArgs.Empty)
                 Assert.Equal({"10 Ten", "2 Two", "Band/Record: Opening", "Intro", "Song"}, PlaylistTitles(f))
                 Assert.Equal(PlaylistTitles(f), ShownTitles(f))
+                CallPrivate(f, "PlaylistToolStripMenuItem_Click", f.PlaylistToolStripMenuItem, EventArgs.Empty)
+                Assert.False(f.RedoToolStripMenuItem.Enabled)
                 f.ListView.SelectedItems.Clear()
                 f.ListView.Items(0).Selected = True
                 CallPrivate(f, "cmdItemDown_Click", f.cmdItemDown, EventArgs.Empty)
