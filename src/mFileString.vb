@@ -7,12 +7,12 @@ Module mFileString
     End Function
 
     ''' <summary>
-    ''' With no backslash the whole name comes back, not an empty string.
+    ''' With no backslash the name has no path, so an empty string comes back.
     ''' </summary>
     Function GetFilePath(ByRef name As String) As String
         Dim p As Integer
         p = InStrRev(name, "\")
-        If p = 0 Then Return name
+        If p = 0 Then Return ""
         Return Left(name, p - 1)
     End Function
 
@@ -95,9 +95,9 @@ Module mFileString
         Dim r As String = GetBeforeString(name, ".")
         If InStr(r, MatchString) <> 1 Then Return 0
         ' The last four characters before the first dot become the number, so "cover0012.jpg"
-        ' gives 12.
+        ' gives 12. Val turns non-digits into 0, so "cover1.jpg" gives 0.
         r = Right(r, 4)
         If r = "" Then Return 0
-        Return r
+        Return Val(r)
     End Function
 End Module

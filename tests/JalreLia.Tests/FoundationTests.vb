@@ -56,4 +56,13 @@ Public Class FoundationTests
         Dim frmResources As New System.ComponentModel.ComponentResourceManager(GetType(frmMain))
         Assert.NotNull(frmResources.GetObject("$this.Icon"))
     End Sub
+
+    <Fact>
+    Public Sub FileNameHelpersTakeABareNameAndAShortImageNumber()
+        Assert.Equal("a.mp3", mFileString.GetFileNameOnly("C:\Music\a.mp3"))
+        Assert.Equal("a.mp3", mFileString.GetFileNameOnly("a.mp3"))
+        Assert.Equal("a", mFileString.GetFileNameWOExtension("a.mp3"))
+        Assert.Equal(12, mFileString.GetAlbumnImageNoInString("cover0012.jpg", "cover"))
+        Assert.Equal(0, mFileString.GetAlbumnImageNoInString("cover1.jpg", "cover"))
+    End Sub
 End Class
