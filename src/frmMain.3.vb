@@ -315,14 +315,11 @@ Partial Public Class frmMain
     ''' </summary>
     Public Function SavePlayList(Filepath As String) As Boolean
 
-        Dim objStreamWriter As IO.StreamWriter
-
         Try
-            objStreamWriter = New IO.StreamWriter(Filepath)
-            Dim x As New Xml.Serialization.XmlSerializer(PlayListFilepath.GetType)
-            x.Serialize(objStreamWriter, PlayListFilepath)
-
-            objStreamWriter.Close()
+            Using objStreamWriter As New IO.StreamWriter(Filepath)
+                Dim x As New Xml.Serialization.XmlSerializer(PlayListFilepath.GetType)
+                x.Serialize(objStreamWriter, PlayListFilepath)
+            End Using
         Catch e As Exception
             Debug.WriteLine(e.Message)
             Return False
@@ -336,7 +333,7 @@ Partial Public Class frmMain
     ''' </summary>
     Public Function OpenPlayList(Filepath As String) As List(Of String)
 
-        Dim objStreamReader As IO.StreamReader
+        Dim objStreamReader As IO.StreamReader = Nothing
 
         Try
             If Not IO.File.Exists(Filepath) Then
@@ -355,6 +352,8 @@ Partial Public Class frmMain
 
         Catch ex As Exception
             Return Nothing
+        Finally
+            If objStreamReader IsNot Nothing Then objStreamReader.Close()
         End Try
 
     End Function
@@ -806,12 +805,14 @@ PartialFormatSkip:
         End If
 
         If makeNewItemPoint = "" Then
+            ofdAddWavFiles.Dispose()
             Return
         End If
 
         Dim OldPlaylist = PlayListFilepath.ToList
 
         AddPlayListWithFileList(ofdAddWavFiles.FileNames.ToList)
+        ofdAddWavFiles.Dispose()
 
         'Remember last folder
         My.Settings.InitialAudioFileDirectory = IO.Path.GetDirectoryName(makeNewItemPoint)
