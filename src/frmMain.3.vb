@@ -363,7 +363,7 @@ Partial Public Class frmMain
 
             'Voyager UI에서는 Max track은 12개이다. 그 개수를 넘어서면 중지
             'List array처리 속도 문제로 如此높은 수치를 넣었음
-            If ListView.Items.Count > MaxTrackCount Then
+            If ListView.Items.Count >= MaxTrackCount Then
                 Continue For
             End If
 
@@ -741,7 +741,7 @@ PartialFormatSkip:
             PlaylistOpenFolderInWindowsExplorerToolStripMenuItem.Enabled = True
         End If
 
-        If ListView.SelectedItems.Count >= MaxTrackCount Then
+        If ListView.Items.Count >= MaxTrackCount Then
             PlaylistAddToolStripMenuItem.Enabled = False
         Else
             PlaylistAddToolStripMenuItem.Enabled = True
