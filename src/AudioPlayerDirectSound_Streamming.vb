@@ -322,6 +322,7 @@ Public Class AudioPlayerDirectSound_Streamming
         Me.b다음곡이있으나_장치초기화를_위해_중지됨 = False
         Me.PlayThreadSubErrorString = ""
         Dim LastByteRemain As Boolean
+        Dim bStartUpLastByte As Boolean = False
         Dim ReadPosBytes As Long = 0
         Dim ReadCount As Integer = 0
         Me.PlaybackState = AudioStateFlags.Running
@@ -341,14 +342,16 @@ Public Class AudioPlayerDirectSound_Streamming
             Me.FillDeviceBuffer(Me.NotifyEventNo Mod 2, LastByteRemain)
             Me.NotifyEventNo += 1
             ''이미 1차로 재생 완료되고 남은 데이타 재생 시도
+            ' A stream that ends in either start-up half still plays; the loop below ends it after
+            ' its first refill, as it ends any other stream.
             If LastByteRemain = True Then
-                Me.playThreadLoopBegin = True
+                bStartUpLastByte = True
                 Debug.Print("DirectSound: 전체 스트림 재생 완료됨.")
-                Exit Sub
             End If
 
             Me.FillDeviceBuffer(Me.NotifyEventNo Mod 2, LastByteRemain)
             Me.NotifyEventNo += 1
+            If LastByteRemain = True Then bStartUpLastByte = True
             Me.SecondaryBuffer.Play(0, PlayFlags.Looping)
         Catch ex As System.Threading.ThreadAbortException
 
@@ -357,7 +360,9 @@ Public Class AudioPlayerDirectSound_Streamming
             Debug.Print("DirectSound: PlayThreadSub 오류" & ex.Message)
             Dim b As Boolean = False
             PlayThreadSubErrorString = ex.Message
+            Me.PlaybackState = AudioStateFlags.Stopped
             Me.playThreadLoopBegin = True
+            RaiseEvent FatalError(ex.Message)
             Exit Sub
         End Try
 
@@ -399,7 +404,8 @@ Public Class AudioPlayerDirectSound_Streamming
             Me.FillDeviceBuffer(Me.NotifyEventNo, LastByteRemain)
             Me.NotifyEventNo += 1
 
-            If LastByteRemain = True Then
+            If LastByteRemain = True Or bStartUpLastByte = True Then
+                bStartUpLastByte = False
                 ' RaiseSongEndEvent reads fsNext itself, so it has to run before fsCloseAndSwitch
                 ' replaces it.
                 If Me.AudioBufferAsync.fsNext IsNot Nothing Then
