@@ -42,15 +42,15 @@ Public Class Sinc_Interpolator
         Dim InulseReadPos As Long = 0
         AddToStoredInputData(InputData)
 
-        ' Each output advances CurrentSamplePos by the rate ratio. Once it reaches 1, one stored
-        ' input sample is shifted into the window, so stored input must cover every such step or
-        ' the read index runs past the buffer.
+        ' Each output advances CurrentSamplePos by the rate ratio. For each whole step it reaches,
+        ' one stored input sample is shifted into the window, so stored input must cover every such
+        ' step or the read index runs past the buffer.
         For s As Integer = 0 To OutputData.Count - 1  'go over each output waveform
-            If CurrentSamplePos >= 1 Then
+            Do While CurrentSamplePos >= 1
                 CurrentSamplePos -= 1
                 InsertNewOneData(StoredInputBuffer(CInt(InulseReadPos)))
                 InulseReadPos += 1
-            End If
+            Loop
 
             Dim inc As Integer = 0
             Dim Windowd As Double, Sinced As Double
@@ -80,14 +80,14 @@ Public Class Sinc_Interpolator
         RemoveStoredInputData(CInt(InulseReadPos))
     End Sub
     Public Sub OneOperationforCodeCaching()
-        ' This ramp runs through Calc once, and the window history is then reset. Stored input
-        ' left over from the ramp is not cleared here.
-        Dim a(100000) As Double, b(100000) As Double
+        ' This ramp runs through Calc once, and the window history and the stored input left over
+        ' from the ramp are then reset. The ramp is long enough for the outputs when downsampling.
+        Dim a(100000 * Math.Max(OneInputSampleRatio, 1) + 1) As Double, b(100000) As Double
         For i As Integer = 0 To a.Count - 1
             a(i) = i
         Next
         Calc(a, b)
-        ClearSampledata()
+        Clear()
     End Sub
 
     Public Sub New(inputSampleRate As Integer, OutputSampleRate As Integer, cutFrequency As Integer, winWidth As Integer, GainCorrection As Double)
@@ -157,13 +157,13 @@ Public Class Spline_Interpolator_AnyRate 'Equspace Sample + CatMull Rom Spline
         AddToStoredInputData(InputData)
 
         For s As Integer = 0 To OutputData.Count - 1  'go over each output waveform
-            If CurrentSamplePos >= 1 Then
+            Do While CurrentSamplePos >= 1
                 CurrentSamplePos -= 1
                 ' Gain is applied when a sample enters the history, so the spline works on scaled
                 ' values.
                 InsertNewOneData(StoredInputBuffer(CInt(InulseReadPos)) * gainCorrectionFactor)
                 InulseReadPos += 1
-            End If
+            Loop
 
             OutputData(s) = CatMullRomSpline(CurrentSamplePos)
             CurrentSamplePos += OneInputSampleRatio
