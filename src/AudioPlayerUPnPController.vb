@@ -106,12 +106,13 @@ Public Class AudioPlayerUPnPController
         FastThreadStop = False
 
         ' Waits for the renderer to leave TRANSITIONING or STOPPED. This is at most 51 polls of
-        ' 100 ms, about 5 s, and polling carries on even if it never leaves.
+        ' 100 ms, about 5 s, and polling carries on even if it never leaves. CloseThread ends it.
         Thread.Sleep(100)
         Dim i As Integer = 0
         Do
             SOAPRequest.SendGetTransportInfo()
             Thread.Sleep(100)
+            If FastThreadStop = True Then Return
             i = i + 1
             If (i > 50) Then Exit Do
         Loop While (State = AudioStateFlags.TRANSITIONING Or State = AudioStateFlags.Stopped)
@@ -153,8 +154,8 @@ Public Class AudioPlayerUPnPController
                         End If
 
                         If NextFileIsPlaying = True Then
-                            ' Must come before NextPlayingFilenInfo is cleared, because SongEnd
-                            ' takes its filename from that field.
+                            ' Must come before NextPlayingFilenInfo is cleared, because frmMain's
+                            ' SongEnd handler checks PreLoadFilename, which reads that field.
                             RaiseSongEndEvent(PreLoadUri)
 
                             currentPlayingFileInfo = Me.NextPlayingFilenInfo
@@ -195,11 +196,11 @@ Public Class AudioPlayerUPnPController
                 If PlayBackState = AudioStateFlags.Stopped Then Exit Do
             Loop
         Catch exAbort As Threading.ThreadAbortException
-            ' CloseThread's Abort lands here. Any other exception also ends polling, and no event
-            ' is raised.
+            ' CloseThread's Abort lands here. Any other exception also ends polling, and is reported
+            ' as FatalError.
             Debug.Print("Thread가 About 되어 강제 종료 됨(심각한 오류가 아님)" + exAbort.Message)
         Catch ex As Exception
-
+            RaiseEvent FatalError(ex.Message)
         End Try
     End Sub
 
@@ -374,10 +375,10 @@ Public Class AudioPlayerUPnPController
         End Get
     End Property
 
-    Public Sub RaiseEventThreadSafe()
-        ' The filename comes from NextPlayingFilenInfo, not from the delegate argument, so that
-        ' field must not be Nothing here.
-        RaiseEvent SongEnd(Me.NextPlayingFilenInfo.res.Value)
+    Public Sub RaiseEventThreadSafe(NextSongFilename As String)
+        ' The filename comes from the delegate argument, so a CancelPreLoad on another thread
+        ' cannot take it away here.
+        RaiseEvent SongEnd(NextSongFilename)
     End Sub
     Private Sub RaiseSongEndEvent(NextSongFilename As String)
         ' Invoking the delegate directly runs it synchronously on the calling thread. SongEnd
