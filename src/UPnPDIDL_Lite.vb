@@ -210,7 +210,10 @@ Public Class UPnPDIDL_Lite
             Dim myArr As String() = src.Split(vbCrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
             Dim index As Integer = 0
             myArr = (myArr.Take(index).Concat(myArr.Skip(index + 1))).ToArray
+            ' A document with no entries comes as one self-closing root tag, which needs its end tag.
+            Dim bEmpty As Boolean = myArr(0).EndsWith("/>")
             myArr(0) = "<DIDL-Lite xmlns=""urn:schemas-upnp-org:metadata-1-0/DIDL-Lite/"" xmlns:dc=""http://purl.org/dc/elements/1.1/"" xmlns:upnp=""urn:schemas-upnp-org:metadata-1-0/upnp/"" xmlns:dlna=""urn:schemas-dlna-org:metadata-1-0/"">"
+            If bEmpty Then myArr(0) &= "</DIDL-Lite>"
             Dim result As String = String.Join(vbCrLf, myArr)
 
             Return result

@@ -78,6 +78,8 @@ Public Class UPnPServerTests
         Try
             ' A playlist edit builds the container again.
             root.ContentDirectory.CreatePlaylistContainerAndItems(server.GetLocationURI, New List(Of PlaylistFormatter.TrackInfo_Type) From {Track(a), Track(b)})
+            ' A track has no children: the empty result is still a whole document.
+            Assert.NotNull(Browse(root, "0/1/1I"))
 
             Dim top = Browse(root, "0")
             Assert.Equal("0/1", top.containerList.Single().id)
