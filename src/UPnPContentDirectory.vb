@@ -123,7 +123,7 @@ Public Class UPnPContentDirectory
                             .SetValue(info.Length, bitPerSample, sampleRate, 2)
                             ' This prefixes an hour field of 0 to TrackTime.
                             .duration = "0:" & AlbumInfo.TrackTime(i)
-                            .protocolInfo = UPnPCommon.GetProtocolInfo(AlbumInfo.TrackFileExtension(i))
+                            .protocolInfo = UPnPCommon.GetProtocolInfo(mFileString.GetFileExtension(MusicTrackURI))
                         End With
 
                         ' ID counts only the tracks actually added, so item IDs run 0I, 1I and so
@@ -176,6 +176,8 @@ Public Class UPnPContentDirectory
 
                 Dim resourceinfo As New UPnPDIDL_Lite.ContainerItem.res_Class
                 resourceinfo.Value = MusicTrackURI
+                ' The type is that of the stream, so a track converted to WAV is announced as WAV.
+                Dim StreamExt As String = mFileString.GetFileExtension(mFileString.GetBeforeString(MusicTrackURI, "?"))
                 Select Case .FileType.ToUpper
                     Case "MP3"
                         resourceinfo.size = .Filesize
@@ -194,7 +196,7 @@ Public Class UPnPContentDirectory
                         resourceinfo.SetValue(resourceinfo.size, .BitPerSample, .SampleRate, 2)
                         resourceinfo.duration = UPnPCommon.GetHHMMSS(.Duration)
                 End Select
-                resourceinfo.protocolInfo = UPnPCommon.GetProtocolInfo(mFileString.GetFileExtension(.Filepath))
+                resourceinfo.protocolInfo = UPnPCommon.GetProtocolInfo(StreamExt)
 
                 ' Track IDs use the 1-based playlist position plus "I", so the third entry is
                 ' "0/1/3I".
