@@ -53,6 +53,7 @@ Public Class UPnPContentDirectory
 
     Public Sub CreateMusicAlbumContainerAndItems(ServerLocationURI As Uri)
         Dim MusicAlbumns_id As String = Content.Container_MusicAlbumns.id
+        Content.Add(New ContentDirectory_type.DirectoryStructure_type(Content.Container_MusicAlbumns, Nothing, Nothing))
 
         For AlbumID = 0 To AlbumnInfo.AlbumnInfoList.Count - 1
             With AlbumnInfo.AlbumnInfoList(AlbumID)
@@ -100,7 +101,7 @@ Public Class UPnPContentDirectory
                                 bitPerSample = "1"
                                 sampleRate = 64 * 44100
                             Else
-                                bitPerSample = mFileString.GetBeforeStringModify(.HQAudioFormat, "bit")
+                                bitPerSample = mFileString.GetBeforeString(.HQAudioFormat, "bit")
                                 sampleRate = Val(mFileString.GetStringBetweenTwoString(.HQAudioFormat, "bit", "kHz").Trim) * 1000
                             End If
 
@@ -522,11 +523,11 @@ Public Class UPnPContentDirectory
             Dim matchIndex As UInteger = 0
             Dim copiedCount As UInteger = 0
             For i = 0 To List.Count - 1
-                ' Children are the entries exactly one level deeper whose ID starts with ObjectID.
+                ' Children are the entries exactly one level deeper whose ID starts with ObjectID and "/".
                 ' TotalMatches counts all of them, but only matches from StartIndex on, up to
                 ' RequestedCount, are returned. With 25 children, StartIndex 10 and RequestedCount
                 ' 10 return items 10 to 19, with TotalMatches 25.
-                If List(i).ObjectID.StartsWith(ObjectID) And List(i).TreeLevel = ParentLevel + 1 Then
+                If List(i).ObjectID.StartsWith(ObjectID & "/") And List(i).TreeLevel = ParentLevel + 1 Then
                     TotalMatches += 1
                     If matchIndex >= StartIndex And copiedCount < RequestedCount Then
                         result.Add(List(i).Container)
@@ -548,7 +549,7 @@ Public Class UPnPContentDirectory
 
             With List
                 ' Only the root and the playlist container are listed at the start. The Create
-                ' methods add everything else.
+                ' methods add everything else, the music albums container included.
                 .add(New DirectoryStructure_type(Container_Root, Nothing, Nothing))
                 .add(New DirectoryStructure_type(Container_Playlist, Nothing, Nothing))
             End With

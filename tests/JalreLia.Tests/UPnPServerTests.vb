@@ -99,6 +99,33 @@ Public Class UPnPServerTests
     End Sub
 
     <Fact>
+    Public Sub TheAlbumsContainerListsEachAlbumWithOnlyItsOwnTracks()
+        AlbumnInfo.AlbumnInfoList.Clear()
+        For n = 0 To 10
+            Directory.CreateDirectory(Path.Combine(Dir, "album" & n))
+            MakeWav(Path.Combine("album" & n, "Track01.WAV"), 0.1) : MakeWav(Path.Combine("album" & n, "Track02.WAV"), 0.1)
+            AlbumnInfo.AlbumnInfoList.Add(New AlbumnInfo.AlbumnInfo_Type With {.CDID = "CD" & n, .Title = "Album " & n, .HQAudioFormat = "24bit 96kHz",
+                .FolderName = Path.Combine(Dir, "album" & n), .TrackCount = 2, .TrackbExtract = {False, True, True}, .TrackTitle = {"", "One", "Two"},
+                .TrackStartTime = {0, 0, 0}, .TrackDuration = {0, 0.1, 0.1}, .TrackTime = {"", "00:00", "00:00"}, .TrackFileExtension = {"", "WAV", "WAV"}})
+        Next
+        Dim root As UPnPRootDevice = Nothing
+        Dim server = StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type), root)
+        Try
+            root.ContentDirectory.CreateMusicAlbumContainerAndItems(server.GetLocationURI)
+            Assert.Equal({"0/0", "0/1"}, Browse(root, "0").containerList.Select(Function(c) c.id).OrderBy(Function(id) id).ToArray)
+            Assert.Equal(11, Browse(root, "0/0").containerList.Count)
+            Dim tracks = Browse(root, "0/0/1").ItemList
+            Assert.Equal({"0/0/1/0I", "0/0/1/1I"}, tracks.Select(Function(i) i.id).ToArray)
+            ' Each track of a "24bit 96kHz" album is announced so.
+            Assert.Equal({"24", "24"}, tracks.Select(Function(i) i.res.bitsPerSample).ToArray)
+            Assert.Equal({"96000", "96000"}, tracks.Select(Function(i) i.res.sampleFrequency).ToArray)
+        Finally
+            server.StopServer()
+            AlbumnInfo.AlbumnInfoList.Clear()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ACueTrackIsServedAsItsWavTranscoding()
         Dim a = MakeWav("cue.wav", 3)
         Dim root As UPnPRootDevice = Nothing
