@@ -58,7 +58,7 @@ Public Class UPnPContentDirectory
         For AlbumID = 0 To AlbumnInfo.AlbumnInfoList.Count - 1
             With AlbumnInfo.AlbumnInfoList(AlbumID)
                 Dim TrackExtractCount As Integer = 0
-                For tID = 0 To .TrackCount - 1
+                For tID = 1 To .TrackCount
                     If .TrackbExtract(tID) Then TrackExtractCount += 1
                 Next
                 ' An album with no extracted track gets no container.
