@@ -177,9 +177,9 @@ Public Class UPnPContentDirectory
 
                 Dim resourceinfo As New UPnPDIDL_Lite.ContainerItem.res_Class
                 resourceinfo.Value = MusicTrackURI
-                ' The type is that of the stream, so a track converted to WAV is announced as WAV.
+                ' Size and type are those of the stream, so a track converted to WAV is announced as WAV.
                 Dim StreamExt As String = mFileString.GetFileExtension(mFileString.GetBeforeString(MusicTrackURI, "?"))
-                Select Case .FileType.ToUpper
+                Select Case StreamExt.ToUpper
                     Case "MP3"
                         resourceinfo.size = .Filesize
                         resourceinfo.SetValue(resourceinfo.size, .BitPerSample, .SampleRate, 2)
@@ -191,8 +191,8 @@ Public Class UPnPContentDirectory
                         resourceinfo.duration = UPnPCommon.GetHHMMSS(.Duration)
                     Case Else
                         ' This estimates the size as 2-channel PCM plus a 44-byte WAV header, for
-                        ' every type except MP3, DSF and DFF. For 16 bit, 44100 Hz and 180 s it
-                        ' gives 2 * 2 * 7938000 + 44 = 31752044 bytes.
+                        ' every stream except MP3, DSF and DFF served as they are. For 16 bit,
+                        ' 44100 Hz and 180 s it gives 2 * 2 * 7938000 + 44 = 31752044 bytes.
                         resourceinfo.size = (.BitPerSample \ 8) * 2 * CLng(.SampleRate * .Duration) + 44
                         resourceinfo.SetValue(resourceinfo.size, .BitPerSample, .SampleRate, 2)
                         resourceinfo.duration = UPnPCommon.GetHHMMSS(.Duration)

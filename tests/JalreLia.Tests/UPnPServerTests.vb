@@ -129,12 +129,13 @@ Public Class UPnPServerTests
     Public Sub ACueTrackIsServedAsItsWavTranscoding()
         Dim a = MakeWav("cue.wav", 3)
         Dim root As UPnPRootDevice = Nothing
-        ' The second is a cut of a file named .flac (its name alone decides the type announced).
-        Dim server = StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type) From {Track(a, 1, 1), Track(MakeWav("cue.flac", 3), 1, 1)}, root)
+        ' The second is a cut of a file named .mp3 (its name alone decides the type announced).
+        Dim server = StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type) From {Track(a, 1, 1), Track(MakeWav("cue.mp3", 3), 1, 1)}, root)
         Try
             Dim item = root.ContentDirectory.Content.Find("0/1/1I")
             Assert.EndsWith("?Trans=ConvertToWAV&StartTime=1&DurationTime=1", item.res.Value)
-            Assert.Equal("http-get:*:audio/wav:*", root.ContentDirectory.Content.Find("0/1/2I").res.protocolInfo)
+            Dim cut = root.ContentDirectory.Content.Find("0/1/2I")
+            Assert.Equal({"http-get:*:audio/wav:*", item.res.size}, {cut.res.protocolInfo, cut.res.size})
             Dim wav = New WebClient().DownloadData(item.res.Value)
             Assert.Equal("RIFF", Text.Encoding.ASCII.GetString(wav, 0, 4))
             ' One second from 1 s on: 8000 frames of 4 bytes, the samples counting up from 8000.
