@@ -77,7 +77,7 @@ Public Class UPnPDIDL_Lite
         Public Class res_Class
             <XmlAttribute("duration")> Public duration As String 'Track Play Time ex "00:06:50" 6min 50sec
             <XmlAttribute("size")> Public size As String  'byte
-            <XmlAttribute("bitrate")> Public bitrate As String 'per sec sample*chanels*bit
+            <XmlAttribute("bitrate")> Public bitrate As String 'bytes per sec sample*chanels*bit/8
 
             '필수항목.
             <XmlAttribute("bitsPerSample")> Public bitsPerSample As String  '-- 1 sample의 bit ex.16
@@ -88,12 +88,12 @@ Public Class UPnPDIDL_Lite
             <XmlText> Public Value As String
 
             ''' <summary>
-            ''' The bitrate is an Integer product of its inputs. For example, 44100 Hz × 2 channels
-            ''' × 16 bits gives "1411200".
+            ''' The bitrate is in bytes per second. For example, 44100 Hz × 2 channels × 16 bits / 8
+            ''' gives "176400".
             ''' </summary>
             Public Sub SetValue(ByVal filesize As UInteger, ByVal bits As Integer, ByVal sampleRate As Integer, ByVal Channels As Integer)
                 size = filesize.ToString
-                bitrate = (sampleRate * Channels * bits).ToString
+                bitrate = (sampleRate * Channels * bits \ 8).ToString
                 bitsPerSample = bits.ToString
                 sampleFrequency = sampleRate.ToString
                 nrAudioChannels = Channels.ToString
@@ -109,7 +109,7 @@ Public Class UPnPDIDL_Lite
                 size = filesize
                 bitsPerSample = bitdepth
                 sampleFrequency = sampleRate
-                bitrate = (sampleRate * Channels * bitdepth).ToString
+                bitrate = (sampleRate * Channels * bitdepth \ 8).ToString
                 nrAudioChannels = Channels
 
                 Me.duration = duration
