@@ -553,9 +553,6 @@ Partial Public Class frmMain
                         End If
                         DisplaySoundDriverName()
                     End If
-                    ' The play waiter is released here before PlayAudio runs. On failure it is set
-                    ' again after the error message is stored.
-                    PlayControl_WaitHandle.Set()
 
                     Dim ErrMsg As String = ""
                     If .PlayAudio(ErrMsg) Then
@@ -566,8 +563,9 @@ Partial Public Class frmMain
                     Else
                         .SetAlbumArtNothing()
                         PlayControl_ErrorMessage = ErrMsg
-                        PlayControl_WaitHandle.Set()
                     End If
+                    ' The play waiter is released once PlayAudio's result is stored.
+                    PlayControl_WaitHandle.Set()
                     sendMediaRendererEventNotify()
                 End With
             Case DelayedThreadJobEnum.MediaRenderer_PauseAudio

@@ -511,6 +511,12 @@ Public Class MainFormTests
                     WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY again")
                     send("Stop", "<InstanceID>0</InstanceID>")
                     Assert.True(f.AudioPlayer.Stopped)
+
+                    ' A Play whose URI cannot be opened is answered with its error, not OK.
+                    send("SetAVTransportURI", "<InstanceID>0</InstanceID><CurrentURI>http://127.0.0.1:9/none.wav</CurrentURI><CurrentURIMetaData></CurrentURIMetaData>")
+                    Dim failedPlay = Task.Run(Function() UPnPServerTests.Soap(control, AVT, "Play", "<InstanceID>0</InstanceID><Speed>1</Speed>"))
+                    WaitFor(Function() failedPlay.IsCompleted, "the failed Play", 10000)
+                    Assert.True(failedPlay.IsFaulted, "a Play that failed was answered OK")
                     f.StopMediaRenderer()
                     f.StopMediaServer()
                 End Sub))
