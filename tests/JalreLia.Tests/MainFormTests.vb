@@ -507,8 +507,26 @@ Public Class MainFormTests
                     Assert.Contains("<CurrentTransportState>STOPPED</CurrentTransportState>", send("GetTransportInfo", "<InstanceID>0</InstanceID>"))
                     Assert.Equal(UPnPAVTransportActions.TransportState_Enum.STOPPED, Field(Of UPnPEventNotify)(f, "MediaRendererUPnPEvent").AVTransport.Message.Oldvalues.TransportState)
 
+                    ' With no sound driver yet, the Play creates one and plays.
+                    CallPrivate(f, "RemoveSoundDriver")
                     send("Play", "<InstanceID>0</InstanceID><Speed>1</Speed>")
                     WaitFor(Function() f.lblPlayerStatus.Text = "PLAY", "PLAY again")
+
+                    ' A fatal error of the renderer's player closes it and is shown once.
+                    Dim errorsShown = 0
+                    Dim closer As New Windows.Forms.Timer With {.Interval = 50}
+                    AddHandler closer.Tick, Sub()
+                                                For Each box In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Text = "Error" AndAlso x.Visible).ToList()
+                                                    errorsShown += 1
+                                                    box.Close()
+                                                Next
+                                            End Sub
+                    closer.Start()
+                    CallPrivate(f, "networkPlayer_FatalError", "device lost")
+                    WaitFor(Function() errorsShown > 0, "the error message")
+                    Pump(1000)
+                    closer.Stop()
+                    Assert.Equal(1, errorsShown)
                     send("Stop", "<InstanceID>0</InstanceID>")
                     Assert.True(f.AudioPlayer.Stopped)
 
