@@ -45,7 +45,7 @@ Public Class DrawMasterVolumeBar
         If HostForm.WindowState = FormWindowState.Minimized Then Exit Sub
         If picCanvas.Width <= 0 Or picCanvas.Height <= 0 Then Exit Sub
 
-        ' g stays Nothing when Graphics.FromImage failed in the constructor.
+        ' g is Nothing when Graphics.FromImage failed in the constructor or a drawing call failed.
         If g Is Nothing Then Exit Sub
         Dim r As Rectangle         'DisplayRectangle
         For i As Integer = 1 To VolumeDisplayCount
@@ -63,7 +63,9 @@ Public Class DrawMasterVolumeBar
             End If
             Try
                 If Display Then
-                    g.FillRectangle(구간별_볼륨바_색상브러쉬(i / VolumeDisplayCount), r)
+                    Using b = 구간별_볼륨바_색상브러쉬(i / VolumeDisplayCount)
+                        g.FillRectangle(b, r)
+                    End Using
                 Else
                     g.FillRectangle(Brushes.LightGray, r)
                 End If
@@ -71,6 +73,7 @@ Public Class DrawMasterVolumeBar
                 Debug.Print("Volume Drawing GDI Error:" + ex.Message)
                 If g IsNot Nothing Then
                     g.Dispose()
+                    g = Nothing
                 End If
                 newBitmap = Nothing
                 Exit For
