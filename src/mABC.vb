@@ -107,10 +107,12 @@ Public Class ABCTab
         ' A Bitmap cannot be created with zero width or height.
         If picCanvas.Width <= 0 Or picCanvas.Height <= 0 Then Exit Sub
 
-        ' The bitmap is kept between draws and only rebuilt after Resize clears it. The Graphics
-        ' is recreated with it so drawing targets the new image.
+        ' The bitmap is kept between draws and only rebuilt after Resize clears it; the old one
+        ' that the box still shows is disposed then. The Graphics is recreated with it so drawing
+        ' targets the new image.
         If newBitmap Is Nothing Then
             newBitmap = New Bitmap(picCanvas.Width, picCanvas.Height)
+            If Not picCanvas.Image Is Nothing Then picCanvas.Image.Dispose()
             picCanvas.Image = newBitmap
             If Not g Is Nothing Then g.Dispose()
             g = Graphics.FromImage(picCanvas.Image)
