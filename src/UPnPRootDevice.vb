@@ -100,7 +100,7 @@ Public Class UPnPRootDevice
     ''' <summary>
     ''' Finds a service by the tail of its serviceId. For example,
     ''' "urn:upnp-org:serviceId:AVTransport" ends with "AVTransport", so the enum names must match
-    ''' the ids. An empty service list gives Nothing.
+    ''' the ids. An empty service list, or a type not in it, gives Nothing.
     ''' </summary>
     Public Function GetServiceURL(ServiceType As UPnPDevice.service.ServiceType_Enum,
                                   URLType As UPnPDevice.service.URLType_Enum) As String
@@ -120,7 +120,7 @@ Public Class UPnPRootDevice
                 End If
             End With
         Next
-        Return "Nothing To Matching 일치하는 정보가 없습니다"
+        Return Nothing
     End Function
     Public Sub ClearIconList()
         device.iconList = New List(Of UPnPDevice.icon)
