@@ -87,7 +87,7 @@ Public Class UPnPSearchDevice
                                  ByVal SearchTargetUDN As String) As List(Of UPnPRootDevice)
         ' Reset before sending so replies to an earlier search are not mixed in.
         SsdpResultReceive = New HashSet(Of Tuple(Of Uri, SsdpSearchTrarget_Enum))
-        Dim sendByte() As Byte = MakeSsdpRequest(SSDPEp.ToString, SsdpSearchTrarget_Enum.MediaRenderer, MXSecond)
+        Dim sendByte() As Byte = MakeSsdpRequest(SSDPEp.ToString, Target, MXSecond)
         ' Sent three times, 20 ms apart, because single UDP datagrams can be lost.
         MulticastSocket.SendTo(sendByte, SSDPEp)
         System.Threading.Thread.Sleep(20)
@@ -106,15 +106,18 @@ Public Class UPnPSearchDevice
             MyLocationURI = frmMain.MediaRendererWebServer.GetLocationURI
         End If
         UpnpRootDeviceList = New List(Of UPnPRootDevice)
-        For n = 0 To SsdpResultReceive.Count - 1
-            If SsdpResultReceive(n).Item1 = MyLocationURI Then
-                Debug.Print("내 자신을 Media Renderer로 처리할 수 없음")
-                Continue For
-            End If
-            ' Starts a read only. Devices are added later by AsyncTxtReader_ReadComplete, so the
-            ' list grows while the loop below runs.
-            GetDeviceDescriptionAsync(SsdpResultReceive(n).Item1)
-        Next
+        ' Late replies are still added by SocketReceive, so the set is locked while it is read.
+        SyncLock SsdpResultReceive
+            For n = 0 To SsdpResultReceive.Count - 1
+                If SsdpResultReceive(n).Item1 = MyLocationURI Then
+                    Debug.Print("내 자신을 Media Renderer로 처리할 수 없음")
+                    Continue For
+                End If
+                ' Starts a read only. Devices are added later by AsyncTxtReader_ReadComplete, so the
+                ' list grows while the loop below runs.
+                GetDeviceDescriptionAsync(SsdpResultReceive(n).Item1)
+            Next
+        End SyncLock
 10:
         For i = 1 To 12
             System.Windows.Forms.Application.DoEvents()
@@ -182,7 +185,8 @@ Public Class UPnPSearchDevice
         Dim tmpLocationURI As New Uri("http://0.0.0.0:0/")
         For i = 0 To aryLocal.Count - 1
             If aryLocal(i).ToLower.StartsWith("location:".ToLower) Then
-                tmpLocationURI = New Uri(aryLocal(i).Substring("location:".Length).Trim)
+                ' A reply whose location is no absolute URI cannot be used.
+                If Not Uri.TryCreate(aryLocal(i).Substring("location:".Length).Trim, UriKind.Absolute, tmpLocationURI) Then Return Nothing
                 Debug.Print(aryLocal(i))
             End If
             If aryLocal(i).Contains(SsdpSearchTrarget_Enum.MediaRenderer.ToString) Then
@@ -221,7 +225,12 @@ Public Class UPnPSearchDevice
         Debug.Print(String.Format("Received UDP Socket data from {0}: {1}", remoteEp.ToString, aryLocal(0)))
         Debug.Print(response)
         Dim RX As Tuple(Of Uri, SsdpSearchTrarget_Enum) = ParseSsdpResponse(response)
-        If RX IsNot Nothing Then SsdpResultReceive.Add(RX)
+        ' Locked because SearchDevice reads the set on its own thread.
+        If RX IsNot Nothing Then
+            SyncLock SsdpResultReceive
+                SsdpResultReceive.Add(RX)
+            End SyncLock
+        End If
         mySocket.BeginReceiveFrom(MuticastReceiveBuffer, 0, MuticastReceiveBuffer.Count, 0,
                       New IPEndPoint(IPAddress.Any, 0),
                       AddressOf SocketReceive,
