@@ -40,7 +40,7 @@ Public Class UPnPSSDP
         SsdpResultReceive = New HashSet(Of Tuple(Of Uri, SsdpSearchTrarget_Enum))
 
         Dim requestBuffer As Byte()
-        requestBuffer = MakeSsdpRequest(SSDPEp.ToString, SsdpSearchTrarget_Enum.MediaRenderer)
+        requestBuffer = MakeSsdpRequest(SSDPEp.ToString, Target)
 
         UpnpRootDeviceList = New List(Of UPnPRootDevice)
         For i As Integer = 0 To SsdpResultReceive.Count - 1
@@ -78,6 +78,10 @@ Public Class UPnPSSDP
             SyncLock SsdpResponseSocket
                 remoteSize = SsdpResponseSocket.EndReceiveFrom(ar, remoteEP)
             End SyncLock
+        Catch ex As SocketException When ex.SocketErrorCode = SocketError.ConnectionReset
+            ' A reset left by an earlier reply to a closed port fails this receive only; receiving
+            ' is re-armed below.
+            Debug.Print("SSDPResponse 수신 오류: " & ex.Message)
         Catch ex As Exception
             Debug.Print("SSDPResponse 수신 오류: " & ex.Message)
             Exit Sub
@@ -151,7 +155,11 @@ Public Class UPnPSSDP
             ' Delay is a random share of MX seconds, scaled by 0.2 on the next line; e.g.
             ' NextDouble 0.5 and MX 3 gives 1500, then 300 ms, so the longest wait is about 1 s at
             ' MX 5.
-            Dim MX As Integer = (RandomNumber.NextDouble * 1000) * .MXValue
+            Dim MX As Integer
+            ' Random is not thread-safe, and replies run on threads of their own.
+            SyncLock RandomNumber
+                MX = (RandomNumber.NextDouble * 1000) * .MXValue
+            End SyncLock
             MX = CInt(MX * 0.2)
             If MX < 0 Then MX = 0
             Thread.Sleep(MX)
@@ -167,7 +175,8 @@ Public Class UPnPSSDP
                     SsdpResponseSocket.SendTo(mesg, .remoteEP)
 
                 End SyncLock
-            Catch ex As Net.Sockets.SocketException
+            Catch ex As Exception
+                ' CloseSocket may close the socket or set it to Nothing between the check and the send.
                 Debug.Print("SsdpResponse 오류:" & ex.Message)
             End Try
 
@@ -215,19 +224,19 @@ Public Class UPnPSSDP
             End If
             If lines(i).Contains(SsdpSearchTrarget_Enum.MediaRenderer.ToString) Then
                 ret_st = SsdpSearchTrarget_Enum.MediaRenderer
-                Exit For
+                Continue For
             End If
             If lines(i).Contains(SsdpSearchTrarget_Enum.MediaServer.ToString) Then
                 ret_st = SsdpSearchTrarget_Enum.MediaServer
-                Exit For
+                Continue For
             End If
             If lines(i).Contains(SsdpSearchTrarget_Enum.MediaController.ToString) Then
                 ret_st = SsdpSearchTrarget_Enum.MediaController
-                Exit For
+                Continue For
             End If
             If lines(i).Contains(SsdpSearchTrarget_Enum.rootdevice.ToString) Then
                 ret_st = SsdpSearchTrarget_Enum.rootdevice
-                Exit For
+                Continue For
             End If
         Next
         ' A response that names no known type yields Nothing instead of a tuple.
@@ -452,10 +461,11 @@ Public Class UPnPSSDP
     End Sub
 
     Public Sub New(ByRef rootdevice As UPnPRootDevice)
-        ' The sockets must exist before the byebye and alive sends below.
-        InitSocket()
-
+        ' The root device is set first, as an M-SEARCH can arrive as soon as InitSocket starts
+        ' receiving; the sockets must exist before the byebye and alive sends below.
         MyRootDevice = rootdevice
+
+        InitSocket()
 
         ' Two byebye rounds before the first alive tell other devices to drop any entries cached
         ' from an earlier run.
