@@ -59,7 +59,7 @@ Public Class frmUPnpSearchDevice
         With PlayerList
             ' Four subitems: a blank for the icon column, a row number, the name and the address.
             ' They match the four columns built in InitListViewControl.
-            Dim itm As New ListViewItem({"", String.Format("{0:0#}", (PlayerList.Items.Count + 1).ToString), PlayerName, IPaddress})
+            Dim itm As New ListViewItem({"", String.Format("{0:0#}", PlayerList.Items.Count + 1), PlayerName, IPaddress})
             .Items.Add(itm)
             .Items(PlayerList.Items.Count - 1).ImageIndex = 0
             .Focus()
@@ -82,6 +82,7 @@ Public Class frmUPnpSearchDevice
             Dim bmp As Bitmap = New System.Drawing.Bitmap(Me.ImageListICON.ImageSize.Width, Me.ImageListICON.ImageSize.Height)
             Dim g As Graphics = Graphics.FromImage(bmp)
             g.FillRectangle(Brushes.White, 0, 0, Me.ImageListICON.ImageSize.Width, Me.ImageListICON.ImageSize.Height)
+            g.Dispose()
             Me.ImageListICON.Images.Add(bmp)
             Me.PlayerList.Items(i).ImageIndex = i
             Dim IconURI As Uri = Me.UPnPMediaRendererList(i).GetBestFitSizeIconURI(Me.ImageListICON.ImageSize)
@@ -105,6 +106,8 @@ Public Class frmUPnpSearchDevice
         SyncLock Me.ImageListICON
             ' A failed decode keeps the white placeholder.
             If image Is Nothing Then Return
+            ' An icon of an earlier scan, come after Rescan cleared or refilled the rows, is dropped.
+            If ListIndex >= Me.PlayerList.Items.Count OrElse Not imageURI.Equals(Me.UPnPMediaRendererList(ListIndex).GetBestFitSizeIconURI(Me.ImageListICON.ImageSize)) Then Return
             Me.ImageListICON.Images(ListIndex) = mCommon.ResizeImage(image, Me.ImageListICON.ImageSize, True)
             System.Diagnostics.Debug.Print("색인 번호:" & ListIndex.ToString)
             SyncLock Me.PlayerList
