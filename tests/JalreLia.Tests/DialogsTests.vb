@@ -161,4 +161,14 @@ Public Class DialogsTests
             radio.Dispose()
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AnIconOfAnEarlierScanThatComesAfterRescanClearedTheRowsIsDropped()
+        Using search As New frmUPnpSearchDevice
+            ' The reader's late ReadComplete for row 0 of the scan before.
+            GetType(frmUPnpSearchDevice).GetMethod("AsyncImageReader_ReadComplete", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                Invoke(search, {New Drawing.Bitmap(32, 32), New Uri("http://127.0.0.1:9/icon.png"), 0})
+            Assert.Equal(0, search.PlayerList.Items.Count)
+        End Using
+    End Sub
 End Class

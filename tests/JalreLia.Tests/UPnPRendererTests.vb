@@ -106,6 +106,19 @@ Public Class UPnPRendererTests
     End Sub
 
     <Fact>
+    Public Sub ASearchReplyIsReadWhateverTheOrderOfItsLines()
+        Dim reply = "HTTP/1.1 200 OK" & vbCrLf & "ST: urn:schemas-upnp-org:device:MediaRenderer:1" & vbCrLf & "LOCATION: http://127.0.0.1:5000/desc.xml" & vbCrLf & vbCrLf
+        Dim parsed = R.SSDP.ParseSsdpResponse(reply)
+        Assert.Equal(New Uri("http://127.0.0.1:5000/desc.xml"), parsed.Item1)
+        Assert.Equal(UPnPSSDP.SsdpSearchTrarget_Enum.MediaRenderer, parsed.Item2)
+    End Sub
+
+    <Fact>
+    Public Sub AServiceTheDeviceLacksHasNoURL()
+        Assert.Null(R.Player.MyRenderer.GetServiceURL(UPnPDevice.service.ServiceType_Enum.ContentDirectory, UPnPDevice.service.URLType_Enum.control))
+    End Sub
+
+    <Fact>
     Public Sub DescriptionSCPDsAndIconsAreServed()
         Using web As New WebClient
             Dim desc As New XmlDocument

@@ -145,4 +145,28 @@ Public Class UPnPServerTests
             server.StopServer()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TheSearchAsksForTheDeviceTypeItIsGiven()
+        ' This socket stands where devices listen; ReuseAddress lets it share the port with others.
+        Using device As New Sockets.UdpClient
+            device.Client.SetSocketOption(Sockets.SocketOptionLevel.Socket, Sockets.SocketOptionName.ReuseAddress, True)
+            device.Client.Bind(New IPEndPoint(IPAddress.Loopback, 1900))
+            device.Client.ReceiveTimeout = 3000
+            Dim search As New UPnPSearchDevice
+            Try
+                search.SearchDevice(UPnPSearchDevice.SsdpSearchTrarget_Enum.MediaServer, 0, Nothing)
+            Finally
+                search.CloseSocket()
+            End Try
+            Dim from As New IPEndPoint(IPAddress.Any, 0)
+            Assert.Contains("ST: urn:schemas-upnp-org:device:MediaServer:1" & vbCrLf, Text.Encoding.UTF8.GetString(device.Receive(from)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASearchReplyWithoutAnAbsoluteLocationIsDropped()
+        Dim reply = "HTTP/1.1 200 OK" & vbCrLf & "LOCATION: 127.0.0.1:5000/desc.xml" & vbCrLf & "ST: urn:schemas-upnp-org:device:MediaRenderer:1" & vbCrLf & vbCrLf
+        Assert.Null(New UPnPSearchDevice().ParseSsdpResponse(reply))
+    End Sub
 End Class
