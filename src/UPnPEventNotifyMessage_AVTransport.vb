@@ -122,12 +122,9 @@ Public Class UPnPEventNotifyMessage_AVTransport
         sb &= String.Format("<InstanceID val=""{0}"">", instancdID.ToString)
         For Each item In property_list
             Dim v As String = item.Value
-            ' Metadata values are themselves XML, so they are encoded once more. A "<" in metadata
-            ' ends as "&amp;lt;", while in other values it ends as "&lt;".
-            If item.Key.ToUpper.Contains("METADATA") Then
-                v = HttpUtility.HtmlEncode(v)
-            End If
-            v = HttpUtility.HtmlEncode(v)
+            ' Every value is encoded twice, once for the Event XML and once for the LastChange
+            ' text it travels in, so a "<" ends as "&amp;lt;" and a "&" as "&amp;amp;".
+            v = HttpUtility.HtmlEncode(HttpUtility.HtmlEncode(v))
             sb &= String.Format("<{0} val=""{1}""/>", item.Key, v)
         Next
         sb &= "</InstanceID>"

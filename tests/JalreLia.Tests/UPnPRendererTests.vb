@@ -205,6 +205,15 @@ Public Class UPnPRendererTests
             Assert.Contains(sid, change)
             Assert.Contains("SEQ: 1", change)
             Assert.Contains("&lt;AVTransportURI val=""http://127.0.0.1:9/c.wav""/&gt;", change)
+
+            ' A URI with a plain query: the Event in LastChange parses and gives it back whole.
+            Dim query = "http://127.0.0.1:9/d.wav?Trans=NONE&StartTime=0"
+            R.Soap("AVTransport", "SetAVTransportURI", "<CurrentURI>" & Global.System.Security.SecurityElement.Escape(query) & "</CurrentURI><CurrentURIMetaData></CurrentURIMetaData>")
+            change = ReadNotify(sink)
+            Dim propertyset As New XmlDocument, lastChange As New XmlDocument
+            propertyset.LoadXml(change.Substring(change.IndexOf("<?xml")))
+            lastChange.LoadXml(Value(propertyset, "LastChange"))
+            Assert.Equal(query, lastChange.GetElementsByTagName("AVTransportURI")(0).Attributes("val").Value)
         Finally
             sink.Stop()
         End Try
