@@ -49,7 +49,7 @@ Public Class UPnPSOAPRequest
     Public Sub SendSetTransportURI(ByVal dataLocation As Uri)
 
         ' InstanceID "0" addresses the default AVTransport instance. Metadata is sent empty.
-        SendAsyncRequest(avTransportUri, <ut:SetAVTransportURI xmlns:ut="urn:schemas-upnp-org:service:AVTransport:1"> </ut:SetAVTransportURI>, {"InstanceID", "0", "CurrentURI", dataLocation.ToString, "CurrentURIMetaData", ""}, SOAPActionRequestMethodType_Enum.IgnoreReturnValue)
+        SendAsyncRequest(avTransportUri, <ut:SetAVTransportURI xmlns:ut="urn:schemas-upnp-org:service:AVTransport:1"> </ut:SetAVTransportURI>, {"InstanceID", "0", "CurrentURI", dataLocation.AbsoluteUri, "CurrentURIMetaData", ""}, SOAPActionRequestMethodType_Enum.IgnoreReturnValue)
 
     End Sub
 
@@ -64,7 +64,7 @@ Public Class UPnPSOAPRequest
 
     Public Sub SendSetNextTransportURI(ByVal dataLocation As Uri)
 
-        SendAsyncRequest(avTransportUri, <ut:SetNextAVTransportURI xmlns:ut="urn:schemas-upnp-org:service:AVTransport:1"> </ut:SetNextAVTransportURI>, {"InstanceID", "0", "NextURI", dataLocation.ToString, "NextURIMetaData", ""}, SOAPActionRequestMethodType_Enum.IgnoreReturnValue)
+        SendAsyncRequest(avTransportUri, <ut:SetNextAVTransportURI xmlns:ut="urn:schemas-upnp-org:service:AVTransport:1"> </ut:SetNextAVTransportURI>, {"InstanceID", "0", "NextURI", dataLocation.AbsoluteUri, "NextURIMetaData", ""}, SOAPActionRequestMethodType_Enum.IgnoreReturnValue)
 
     End Sub
 

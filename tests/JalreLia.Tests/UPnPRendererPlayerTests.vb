@@ -99,6 +99,22 @@ Public Class UPnPRendererPlayerTests
     End Sub
 
     <Fact>
+    Public Sub TheControllersSOAPKeepsTheEscapesOfAUri()
+        Dim r As New Renderer
+        Try
+            Dim control As New Uri(r.Server.GetLocationURI, r.Network.MyRenderer.GetServiceURL(UPnPDevice.service.ServiceType_Enum.AVTransport, UPnPDevice.service.URLType_Enum.control))
+            Dim request As New UPnPSOAPRequest(control, control)
+            request.SendSetTransportURI(New Uri("http://127.0.0.1:9/a%20b.wav"))
+            request.SendSetNextTransportURI(New Uri("http://127.0.0.1:9/c%20d.wav"))
+            WaitUntil(Function() r.Network.AVTransport.Currentvalues.NextAVTransportURI.EndsWith(".wav"), 5)
+            Assert.Equal("http://127.0.0.1:9/a%20b.wav", r.Network.AVTransport.Currentvalues.AVTransportURI)
+            Assert.Equal("http://127.0.0.1:9/c%20d.wav", r.Network.AVTransport.Currentvalues.NextAVTransportURI)
+        Finally
+            r.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheControllerDrivesTheRendererThroughPauseAndTheNextTrack()
         Dim root As UPnPRootDevice = Nothing
         Dim server = UPnPServerTests.StartMediaServer(New List(Of PlaylistFormatter.TrackInfo_Type) From {
