@@ -12,6 +12,9 @@ Public Class AsyncImageReader
         Public Request As WebRequest
         Public imageURI As Uri
         Public ListIndex As Integer
+        ' 1 once ReadFail is raised: a request that times out also ends in ReadCallBack with an
+        ' error, and whichever comes first reports it.
+        Public FailReported As Integer
         Sub New(ByVal newRequest As WebRequest, ByVal ImageURI As Uri, ByVal ListIndex As Integer)
             Request = newRequest
             Me.imageURI = ImageURI
@@ -54,7 +57,7 @@ Public Class AsyncImageReader
             '    WebRequest클래스는 응답이 타임아웃됐을 때 연결을 끊는 Abort Method를 제공한다. 타임아웃이 발생했을 때, 연결은 끊어진다.
             '    TimeOutCallBack메소드의 state인자를 통해 요청의 상태가 Async Call와 time-out Call간에 공유된다. 
             request.Request.Abort()
-            RaiseEvent ReadFail(request.imageURI, request.ListIndex)
+            If Interlocked.Exchange(request.FailReported, 1) = 0 Then RaiseEvent ReadFail(request.imageURI, request.ListIndex)
             '        Proper resources are released when a response does not occur and the WebRequest call is aborted.
             '    응답이 발생하지 않아 WebRequest가 연결된 상태에서 연결을 끊었을 때, 적당한 리소스를 방출한다.
         End If
@@ -74,7 +77,7 @@ Public Class AsyncImageReader
             response = request.EndGetResponse(result)
         Catch e As Exception
             Debug.Print("요청한 {0} 이미지를 가져올 수 없습니다: {1}", request.RequestUri, e.Message)
-            RaiseEvent ReadFail(thisstate.imageURI, thisstate.ListIndex)
+            If Interlocked.Exchange(thisstate.FailReported, 1) = 0 Then RaiseEvent ReadFail(thisstate.imageURI, thisstate.ListIndex)
             Exit Sub
         End Try
         ' Data that is not a valid image raises ReadFail just like a network failure. The two

@@ -20,6 +20,9 @@ Public Class AsyncTextReader
         Public Request As WebRequest
         Public URI As Uri
         Public ListIndex As Integer
+        ' 1 once ReadFail is raised: a request that times out also ends in ReadCallBack with an
+        ' error, and whichever comes first reports it.
+        Public FailReported As Integer
         Sub New(ByVal newRequest As WebRequest, ByVal ImageURI As Uri, ByVal ListIndex As Integer)
             Request = newRequest
             URI = ImageURI
@@ -63,7 +66,7 @@ Public Class AsyncTextReader
             '    WebRequest클래스는 응답이 타임아웃됐을 때 연결을 끊는 Abort Method를 제공한다. 타임아웃이 발생했을 때, 연결은 끊어진다.
             '    TimeOutCallBack메소드의 state인자를 통해 요청의 상태가 Async Call와 time-out Call간에 공유된다. 
             request.Request.Abort()
-            RaiseEvent ReadFail(request.URI, request.ListIndex)
+            If Interlocked.Exchange(request.FailReported, 1) = 0 Then RaiseEvent ReadFail(request.URI, request.ListIndex)
             '        Proper resources are released when a response does not occur and the WebRequest call is aborted.
             '    응답이 발생하지 않아 WebRequest가 연결된 상태에서 연결을 끊었을 때, 적당한 리소스를 방출한다.
         End If
@@ -77,7 +80,7 @@ Public Class AsyncTextReader
         Try
             response = request.EndGetResponse(result)
         Catch e As Exception
-            RaiseEvent ReadFail(thisstate.URI, thisstate.ListIndex)
+            If Interlocked.Exchange(thisstate.FailReported, 1) = 0 Then RaiseEvent ReadFail(thisstate.URI, thisstate.ListIndex)
             Exit Sub
         End Try
         '스레드에 리턴된 문자열이 없도록 문자열을 전부 읽고 RaiseEvent한다.

@@ -126,6 +126,33 @@ Public Class UPnPServerTests
     End Sub
 
     <Fact>
+    Public Sub DescriptionsAndIconsThatGetNoAnswerFailOnceEach()
+        Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Try
+            Dim url As New Uri("http://127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port & "/description.xml")
+            Dim textFails = 0, imageFails = 0
+            Dim text As New AsyncTextReader With {.ReadTimeout = 300}, image As New AsyncImageReader With {.ReadTimeout = 300}
+            AddHandler text.ReadFail, Sub(u, i) Threading.Interlocked.Increment(textFails)
+            AddHandler image.ReadFail, Sub(u, i) Threading.Interlocked.Increment(imageFails)
+            For i = 0 To 9
+                text.LoadAsync(url, i)
+                image.LoadImageAsync(url, i)
+            Next
+            Dim sw = Stopwatch.StartNew
+            Do Until textFails >= 10 AndAlso imageFails >= 10 OrElse sw.Elapsed.TotalSeconds > 10
+                Threading.Thread.Sleep(20)
+            Loop
+            ' Time for a second ReadFail of a request to come.
+            Threading.Thread.Sleep(1000)
+            Assert.Equal(10, textFails)
+            Assert.Equal(10, imageFails)
+        Finally
+            silent.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ACueTrackIsServedAsItsWavTranscoding()
         Dim a = MakeWav("cue.wav", 3)
         Dim root As UPnPRootDevice = Nothing
