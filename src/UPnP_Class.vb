@@ -498,7 +498,10 @@ Public Class SimpleParser
     End Function
     Private Function GetID(ByRef AfterParseString As String, ByRef bError As Boolean) As String
         AfterParseString = AfterParseString.Trim
-        If Char.IsLetter(AfterParseString(0)) = False Then Return ""
+        If AfterParseString.Count = 0 OrElse Char.IsLetter(AfterParseString(0)) = False Then
+            bError = True
+            Return ""
+        End If
         For i = 0 To AfterParseString.Count - 1
             If Char.IsLetter(AfterParseString(i)) = False Then
                 bError = False
@@ -507,8 +510,10 @@ Public Class SimpleParser
                 Return RT
             End If
         Next
-        bError = True
-        Return AfterParseString
+        ' Text made only of letters is consumed whole.
+        Dim sresult As String = AfterParseString
+        AfterParseString = ""
+        Return sresult
     End Function
     ''' <summary>
     ''' A string must start with a double quote and ends at the next one, with no escape handling.

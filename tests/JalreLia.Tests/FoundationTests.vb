@@ -50,6 +50,17 @@ Public Class FoundationTests
     End Sub
 
     <Fact>
+    Public Sub SimpleParserReadsAnIdAtTheEndOfTheTextAndFailsWhenThereIsNone()
+        Dim p As New SimpleParser, rest As String = Nothing
+        p.AddPattern(SimpleParser.ParserPattern_Enum.Keyword, "sort")
+        p.AddPattern(SimpleParser.ParserPattern_Enum.ID)
+        Assert.True(p.Parsing("sort title", rest))
+        Assert.Equal("title", p.GetValue(1))
+        Assert.Equal("", rest)
+        Assert.False(p.Parsing("sort", rest))
+    End Sub
+
+    <Fact>
     Public Sub ResourcesOfTheProgramLoad()
         Assert.NotNull(Global.JalreLia.My.Resources.Resources.control_up)
         Assert.NotNull(Global.JalreLia.My.Resources.Resources.light_jade_metallic)
