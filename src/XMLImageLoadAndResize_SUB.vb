@@ -33,7 +33,7 @@ Public Class XMLImageLoadAndResize_SUB
 
             Return Nothing
         End Try
-        ms.Close()
+        ' ms stays open: the image reads from its stream for its whole lifetime.
 
         Return tmpImage
     End Function
@@ -48,6 +48,7 @@ Public Class XMLImageLoadAndResize_SUB
         Dim ReturnImage As Image
 
         ReturnImage = ResizeImageWithAspectRatio(sourceImage, DestImageSize)
+        sourceImage.Dispose()
 
         Return ReturnImage
     End Function
