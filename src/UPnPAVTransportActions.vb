@@ -115,7 +115,7 @@ Public Class UPnPAVTransportActions
             Track = 0
             TrackDuration = "0:00:00"
             TrackMetaData = ""
-            RelTime = RelTime
+            RelTime = "0:00:00"
             TrackURI = "http://127.0.0.1/fail"
             AbsTime = "NOT_IMPLEMENTED"
             ' Neither constructor assigns RelCount or AbsCount, so both always leave InitData as
