@@ -196,9 +196,12 @@ Public Class UPnPBaseServer
 
     Public Sub CloseClient(sender As UPnPUserConnection)
         If sender Is Nothing Then Exit Sub
-        ' This only removes the connection from the list. The assignment below clears just the
-        ' local ByVal parameter.
+        ' The connection is removed from the list and closed; its handlers go first, so its Close
+        ' does not come back here. The assignment below clears just the local ByVal parameter.
+        RemoveHandler sender.DataReceived, AddressOf OnDataReceived
+        RemoveHandler sender.ClientClose, AddressOf OnClientDisconnect
         ClientList.Remove(sender)
+        sender.Close()
         sender = Nothing
     End Sub
     Public Sub OnClientDisconnect(ByRef sender As UPnPUserConnection)

@@ -196,4 +196,20 @@ Public Class UPnPServerTests
         Dim reply = "HTTP/1.1 200 OK" & vbCrLf & "LOCATION: 127.0.0.1:5000/desc.xml" & vbCrLf & "ST: urn:schemas-upnp-org:device:MediaRenderer:1" & vbCrLf & vbCrLf
         Assert.Null(New UPnPSearchDevice().ParseSsdpResponse(reply))
     End Sub
+
+    <Fact>
+    Public Sub StoppingTheServerClosesItsConnections()
+        Dim server As New UPnPHttpServer, connection As UPnPUserConnection = Nothing
+        ' The connection is held here, as a thread answering it would hold it.
+        AddHandler server.ClientConnected, Sub(ByRef c As UPnPUserConnection) connection = c
+        server.StartServer(0)
+        Using tcp As New Sockets.TcpClient("127.0.0.1", server.Port)
+            tcp.ReceiveTimeout = 3000
+            Dim accepted = Stopwatch.StartNew()
+            Do Until connection IsNot Nothing OrElse accepted.ElapsedMilliseconds > 3000 : Threading.Thread.Sleep(10) : Loop
+            server.StopServer()
+            ' The server's side is closed, so the client reads the end of the stream.
+            Assert.Equal(0, tcp.GetStream().Read(New Byte(0) {}, 0, 1))
+        End Using
+    End Sub
 End Class
