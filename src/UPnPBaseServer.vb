@@ -158,10 +158,10 @@ Public Class UPnPBaseServer
 
     End Sub
     Sub StopServer()
-        ' The polling thread stops at its next check of bStopSignal.
+        ' The polling thread stops at its next check of bStopSignal, and is waited for before
+        ' its list and listener are touched.
         bStopSignal = True
-        Thread.Sleep(1)
-        Thread.Sleep(1)
+        If ServerThread IsNot Nothing Then ServerThread.Join()
         If ClientList IsNot Nothing Then
             Try
                 For client_index = ClientList.Count - 1 To 0 Step -1
