@@ -130,6 +130,7 @@ Public Class TCPFiletransferThread
             Catch ex As Exception
                 Debug.WriteLine("다음 오류로 인해 소켓을 닫습니다:" & ex.Message)
                 sender.Close()
+                AudioFileStream.Close()
                 TCPThreadState = TCPThreadState_Enum.ErrorStopped
                 TCPThreadErrorReson = ex.Message
                 Exit Sub
@@ -179,6 +180,7 @@ Public Class TCPFiletransferThread
                 TCPThreadState = TCPThreadState_Enum.ErrorStopped
                 TCPThreadErrorReson = ex.Message
                 sender.Close()
+                AudioFileStream.Close()
                 Exit Sub
             End Try
 
