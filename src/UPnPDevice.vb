@@ -27,8 +27,9 @@ Public Class UPnPDevice
 
         ''' <summary>
         ''' Reads the whole file into memory and decodes from that copy, so the file handle is
-        ''' closed before decoding starts. If the file can't be opened or decoded, WhereToImage is
-        ''' set to Nothing rather than throwing.
+        ''' closed before decoding starts. The decoded image is copied, as it needs its stream for as
+        ''' long as it lives. If the file can't be opened or decoded, WhereToImage is set to Nothing
+        ''' rather than throwing.
         ''' </summary>
         Private Sub LoadPicImageByStreamMethod(ImageFilePath As String, ByRef WhereToImage As Image)
             Dim FS As FileStream = Nothing
@@ -43,7 +44,7 @@ Public Class UPnPDevice
             FS.Close()
             Dim MS As New MemoryStream(byteArray)
             Try
-                WhereToImage = Image.FromStream(MS, True, True)
+                WhereToImage = New Bitmap(Image.FromStream(MS, True, True))
             Catch ex As Exception
                 WhereToImage = Nothing
             End Try
