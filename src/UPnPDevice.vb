@@ -106,10 +106,10 @@ Public Class UPnPDevice
                 height = .Height
             End With
             depth = 24 '이미지의 비트 수입니다
-            ' The url is the path with the start-up folder prefix stripped. For example,
-            ' "C:\App\icons\a.png" under "C:\App" gives "\icons\a.png". A path without that prefix
-            ' gives "".
-            url = GetAfterString(ImageFilepath, Application.StartupPath)
+            ' The url is the path with the start-up folder prefix stripped, with forward slashes. For
+            ' example, "C:\App\icons\a.png" under "C:\App" gives "/icons/a.png". A path without that
+            ' prefix gives "".
+            url = GetAfterString(ImageFilepath, Application.StartupPath).Replace("\"c, "/"c)
         End Sub
         Public Sub New(img As Image, sURL As String)
             IconImage = img
