@@ -36,6 +36,8 @@ Public Class UPnPBaseServer
         Return ReponseString.ToString
     End Function
     Public Function StartServer(RecommendedPortNo As UInt32) As UInt32
+        ' A server started before is stopped first, its thread and its connections with it.
+        If ServerThread IsNot Nothing Then StopServer()
         cTimer.Reset() : cTimer.Start()
         ClientList.Clear()
 
