@@ -9,7 +9,7 @@ Public Class UPnPBaseServer
 
     ''' <summary>
     ''' StartTick values are compared against this Shared stopwatch. It is shared by every server
-    ''' instance and reset by StartServer.
+    ''' instance; StartServer starts it and never resets it.
     ''' </summary>
     Public Shared cTimer As New Stopwatch
     Public IPAddress As IPAddress
@@ -38,7 +38,7 @@ Public Class UPnPBaseServer
     Public Function StartServer(RecommendedPortNo As UInt32) As UInt32
         ' A server started before is stopped first, its thread and its connections with it.
         If ServerThread IsNot Nothing Then StopServer()
-        cTimer.Reset() : cTimer.Start()
+        cTimer.Start()
         ClientList.Clear()
 
         If listener IsNot Nothing Then
