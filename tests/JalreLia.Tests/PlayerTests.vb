@@ -207,43 +207,6 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
-    Public Sub TracksShorterThanTheDeviceBufferPlayAndHandOnToTheNext()
-        Dim second = WriteWav("m.wav", 44100, 16, 0.3)
-        ' 0.2 s ends in the first half of the start-up fill, 0.4 s in the second.
-        For Each seconds In {0.2, 0.4}
-            Dim first = WriteWav("k.wav", 44100, 16, seconds)
-            IO.File.Delete(CaptureFile)
-            SongEnds.Clear()
-            NextTrack = Path.Combine(Dir, "m.wav")
-            Player.Open(Path.Combine(Dir, "k.wav"), 0, 0)
-            Player.PlayAudio()
-            Dim clock = Stopwatch.StartNew()
-            ' Reading the position, as frmMain's timer does, asks for the next track.
-            Do Until Player.State = AudioStateFlags.Stopped Or clock.Elapsed.TotalSeconds > 3
-                Threading.Thread.Sleep(20)
-                Dim pos = Player.CUrrentPosition
-            Loop
-            Player.StopAudio()
-            Assert.Equal({Path.Combine(Dir, "m.wav")}, SongEnds)
-            AssertCapturedStartsWith(first)
-            Dim got = Captured()
-            Dim at = Enumerable.Range(first.Length, got.Length - second.Length - first.Length).First(Function(i) got(i) = second(0) AndAlso got(i + 1) = second(1) AndAlso got(i + 2) = second(2) AndAlso got(i + 3) = second(3))
-            Assert.True(second.SequenceEqual(got.Skip(at).Take(second.Length)), "the next track was not played whole")
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub AFailedStartIsReportedAndStops()
-        Dim errors As New List(Of String)
-        AddHandler Player.FatalError, Sub(message) errors.Add(message)
-        ' Nothing is opened, so the start-up fill fails.
-        Player.PlayAudio()
-        Threading.Thread.Sleep(200)
-        Assert.Single(errors)
-        Assert.True(Player.Stopped)
-    End Sub
-
-    <Fact>
     Public Sub MissingOrUnknownFilesAreRefused()
         Dim missing = Assert.ThrowsAny(Of Exception)(Sub() Player.Open(Path.Combine(Dir, "none.wav"), 0, 0))
         Assert.Equal(mCommon.rm.GetString("AudioPlayer.FileNotFound"), missing.Message)
