@@ -44,7 +44,9 @@ Public Class UPnPDevice
             FS.Close()
             Dim MS As New MemoryStream(byteArray)
             Try
-                WhereToImage = New Bitmap(Image.FromStream(MS, True, True))
+                Using Decoded As Image = Image.FromStream(MS, True, True)
+                    WhereToImage = New Bitmap(Decoded)
+                End Using
             Catch ex As Exception
                 WhereToImage = Nothing
             End Try
