@@ -33,7 +33,7 @@ Public Module PlaylistFormatter
     End Class
 
     ''' <summary>
-    ''' Named by "Imports JalreLia.PlaylistFormatter.UPnP" in frmMain.4.vb. TrackInfo_Type and
+    ''' Named by "Imports JalreLia.PlaylistFormatter.UPnP" in frmMain.MenusServersAndStartup.vb. TrackInfo_Type and
     ''' Decode are reached there through the module itself.
     ''' </summary>
     Public Class UPnP
