@@ -39,7 +39,7 @@ Public Class Sinc_Interpolator
     End Sub
 
     Public Sub Calc(ByRef InputData() As Double, ByRef OutputData() As Double)
-        Dim InulseReadPos As Long = 0
+        Dim InputReadPos As Long = 0
         AddToStoredInputData(InputData)
 
         ' Each output advances CurrentSamplePos by the rate ratio. For each whole step it reaches,
@@ -48,8 +48,8 @@ Public Class Sinc_Interpolator
         For s As Integer = 0 To OutputData.Count - 1  'go over each output waveform
             Do While CurrentSamplePos >= 1
                 CurrentSamplePos -= 1
-                InsertNewOneData(StoredInputBuffer(CInt(InulseReadPos)))
-                InulseReadPos += 1
+                InsertNewOneData(StoredInputBuffer(CInt(InputReadPos)))
+                InputReadPos += 1
             Loop
 
             Dim inc As Integer = 0
@@ -77,7 +77,7 @@ Public Class Sinc_Interpolator
 
         ' Only the consumed input is dropped. The rest stays for the next call so the output is
         ' continuous across blocks.
-        RemoveStoredInputData(CInt(InulseReadPos))
+        RemoveStoredInputData(CInt(InputReadPos))
     End Sub
     Public Sub OneOperationforCodeCaching()
         ' This ramp runs through Calc once, and the window history and the stored input left over
@@ -153,7 +153,7 @@ Public Class Spline_Interpolator_AnyRate 'Equspace Sample + CatMull Rom Spline
     End Sub
 
     Public Sub Calc(ByRef InputData() As Double, ByRef OutputData() As Double)
-        Dim InulseReadPos As Long = 0
+        Dim InputReadPos As Long = 0
         AddToStoredInputData(InputData)
 
         For s As Integer = 0 To OutputData.Count - 1  'go over each output waveform
@@ -161,8 +161,8 @@ Public Class Spline_Interpolator_AnyRate 'Equspace Sample + CatMull Rom Spline
                 CurrentSamplePos -= 1
                 ' Gain is applied when a sample enters the history, so the spline works on scaled
                 ' values.
-                InsertNewOneData(StoredInputBuffer(CInt(InulseReadPos)) * gainCorrectionFactor)
-                InulseReadPos += 1
+                InsertNewOneData(StoredInputBuffer(CInt(InputReadPos)) * gainCorrectionFactor)
+                InputReadPos += 1
             Loop
 
             OutputData(s) = CatMullRomSpline(CurrentSamplePos)
@@ -170,7 +170,7 @@ Public Class Spline_Interpolator_AnyRate 'Equspace Sample + CatMull Rom Spline
             If OutputData(s) > 1 Or OutputData(s) < -1 Then Debug.Print("1~-1 초과")
         Next
 
-        RemoveStoredInputData(CInt(InulseReadPos))
+        RemoveStoredInputData(CInt(InputReadPos))
     End Sub
     Public Sub Clear()
         Array.Clear(SampleData, 0, SampleData.Count)
