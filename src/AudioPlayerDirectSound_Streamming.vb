@@ -328,7 +328,7 @@ Public Class AudioPlayerDirectSound_Streamming
         Me.PlaybackState = AudioStateFlags.Running
         Me.FastThreadStop = False
         Me.playThreadLoopBegin = True
-        Dim bufferfillp As Boolean
+        Dim bNotified As Boolean
         Dim readFinishedCount As Integer = 0
         Debug.Print("DirectSound: PlayThread Start")
         Try
@@ -382,11 +382,11 @@ Public Class AudioPlayerDirectSound_Streamming
 
             ' Notifications come 0.25 s apart at normal speed. The 500 ms timeout lets the thread
             ' recheck the stop flag when the device stalls.
-            bufferfillp = Me.BufferFillNotifications(Me.NotifyEventNo Mod 2).WaitHandle.WaitOne(500)
+            bNotified = Me.BufferFillNotifications(Me.NotifyEventNo Mod 2).WaitHandle.WaitOne(500)
             If Me.FastThreadStop = True Then
                 Exit Do
             End If
-            If bufferfillp = False Then
+            If bNotified = False Then
                 Debug.Print("버퍼 채우기 시간 초과")
                 If Me.PlaybackState = AudioStateFlags.Paused Then
                     Continue Do
@@ -422,7 +422,7 @@ Public Class AudioPlayerDirectSound_Streamming
                     ' buffer.
                     If Me.b다음곡이있으나_장치초기화를_위해_중지됨 Then
                         Debug.Print("다음 곡이 있으나 장치 초기화 이후 재생될 필요가 있음")
-                        bufferfillp = False
+                        bNotified = False
                         RaiseEvent SongEnd("")
                         Me.b다음곡이있으나_장치초기화를_위해_중지됨 = False
                     End If
