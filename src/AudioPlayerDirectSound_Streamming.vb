@@ -679,7 +679,7 @@ Public Class AudioPlayerDirectSound_Streamming
         End Try
         ' DirectSound needs a cooperative level on a window handle before secondary buffers are
         ' created.
-        DirectCast(Me.ds, DirectSoundBase).SetCooperativeLevel(frmUPnPNetworkPlayer.Handle, CooperativeLevel.Priority)
+        Me.ds.SetCooperativeLevel(frmUPnPNetworkPlayer.Handle, CooperativeLevel.Priority)
 
         Me.PlaybackState = AudioStateFlags.Stopped
 
