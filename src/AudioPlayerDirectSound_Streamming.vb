@@ -155,11 +155,11 @@ Public Class AudioPlayerDirectSound_Streamming
                     ' Nothing. DSD-to-PCM passes a PCM format like the other branches. A DSD_TEST pattern
                     ' always plays as DoP.
                     If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
-                        Dim DOPStream As Object = New DOPStream(Filename)
+                        Dim DOPStream As New DOPStream(Filename)
                         AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DoP, Nothing, DOPStream.Format)
                         iAudioInterface = New InternalStreamStatus(Filename, DOPStream, AudioType)
                     Else
-                        Dim PCMConvStream As Object = New DOP2PCMStream(Filename)
+                        Dim PCMConvStream As New DOP2PCMStream(Filename)
                         AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DSD2PCM, PCMConvStream.Format, Nothing)
                         iAudioInterface = New InternalStreamStatus(Filename, PCMConvStream, AudioType)
                     End If
