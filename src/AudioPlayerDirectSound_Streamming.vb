@@ -240,7 +240,7 @@ Public Class AudioPlayerDirectSound_Streamming
         ' 12 chunks) come from the first track opened; later opens only Clear it.
         If Me.AudioBufferAsync Is Nothing Then
             Dim SecondBufferBytes As Integer = iAudioInterface.PCMFormat.AverageBytesPerSecond * Me.TotalBufferTimeInSec
-            Dim HalfBufferBytes As Integer = (iAudioInterface.PCMFormat.AverageBytesPerSecond * 0.5F / 2) '0.25초 데이타
+            Dim HalfBufferBytes As Integer = (iAudioInterface.PCMFormat.AverageBytesPerSecond * bufferTimeInSec / 2) '0.25초 데이타
             Dim MaxBufferFillCount As Integer = Me.TotalBufferTimeInSec / 0.25F
             Me.AudioBufferAsync = New AudioBufferAsyncReader(HalfBufferBytes, MaxBufferFillCount)
         Else
@@ -719,7 +719,7 @@ Public Class AudioPlayerDirectSound_Streamming
         Me.HalfBufferBytesArr = New Byte(Me.BufferDescription.BufferBytes / 2 - 1) {}
 
         If Me.AudioBufferAsync Is Nothing Then
-            Me.AudioBufferAsync = New AudioBufferAsyncReader(iAudioInterface.PCMFormat.AverageBytesPerSecond * 0.5F / 2, Me.TotalBufferTimeInSec / 0.25F)
+            Me.AudioBufferAsync = New AudioBufferAsyncReader(iAudioInterface.PCMFormat.AverageBytesPerSecond * bufferTimeInSec / 2, Me.TotalBufferTimeInSec / 0.25F)
         Else
             Me.AudioBufferAsync.Clear()
         End If
