@@ -118,9 +118,9 @@ Public Class AudioPlayerDirectSound_Streamming
             ' The stream length is cut down to whole sample frames before converting to seconds.
             ' Example: 1,000,003 bytes with BlockAlign 4 gives 1,000,000 bytes, which at 176,400
             ' B/s is about 5.67 s.
-            Dim ReadByte As Double = Me.AudioBufferAsync.fsCurrent.AudioStream.Length \ Me.AudioBufferAsync.fsCurrent.PCMFormat.BlockAlign
-            ReadByte = ReadByte * Me.AudioBufferAsync.fsCurrent.PCMFormat.BlockAlign
-            Return (ReadByte / Me.AudioBufferAsync.fsCurrent.PCMFormat.AverageBytesPerSecond)
+            Dim AlignedBytes As Double = Me.AudioBufferAsync.fsCurrent.AudioStream.Length \ Me.AudioBufferAsync.fsCurrent.PCMFormat.BlockAlign
+            AlignedBytes = AlignedBytes * Me.AudioBufferAsync.fsCurrent.PCMFormat.BlockAlign
+            Return (AlignedBytes / Me.AudioBufferAsync.fsCurrent.PCMFormat.AverageBytesPerSecond)
         End Get
 
     End Property
