@@ -97,7 +97,6 @@ Public Class AudioPlayerDirectSound_Streamming
                 ' The request fires when less than 1.5 times the read-ahead remains. With the 3 s
                 ' default that is 4.5 s before the end.
                 If Me.Duration - CurrentPos < Me.TotalBufferTimeInSec * 1.5 Then
-                    Dim bNextStreamFileExist As Boolean = False
                     Me.AudioBufferAsync.fsCurrent.bPreLoadRequested = True
                     RaiseEvent PreLoadRequest()
                 End If
@@ -126,8 +125,6 @@ Public Class AudioPlayerDirectSound_Streamming
     End Property
 
     Public Sub Open(Filename As String, StartTime As Double, DurationTime As Double) Implements iAudioPlayer.Open
-        Dim bLocked As Boolean = False
-
         ' A play thread not yet closed, even one that stopped by itself and is still letting its
         ' last buffer play, makes Open stop it and release the old stream and buffer first.
         If Me.playThread IsNot Nothing Then Me.StopAudio()
@@ -239,7 +236,6 @@ Public Class AudioPlayerDirectSound_Streamming
         ' The reader is created only once. Its chunk size (0.25 s of audio) and count (3 / 0.25 =
         ' 12 chunks) come from the first track opened; later opens only Clear it.
         If Me.AudioBufferAsync Is Nothing Then
-            Dim SecondBufferBytes As Integer = iAudioInterface.PCMFormat.AverageBytesPerSecond * Me.TotalBufferTimeInSec
             Dim HalfBufferBytes As Integer = (iAudioInterface.PCMFormat.AverageBytesPerSecond * bufferTimeInSec / 2) '0.25초 데이타
             Dim MaxBufferFillCount As Integer = Me.TotalBufferTimeInSec / 0.25F
             Me.AudioBufferAsync = New AudioBufferAsyncReader(HalfBufferBytes, MaxBufferFillCount)
@@ -310,7 +306,6 @@ Public Class AudioPlayerDirectSound_Streamming
             Me.AudioBufferAsync.GetBufferContent(Me.HalfBufferBytesArr, bLastBufferPlaying)
         End SyncLock
 
-        Dim LeftOverByte As Integer = Me.HalfBufferBytesArr.Length
         If BufferIndex Mod 2 = 0 Then
             Me.SecondaryBuffer.Write(Of Byte)(Me.HalfBufferBytesArr, 0, LockFlags.None)
         Else
@@ -323,13 +318,10 @@ Public Class AudioPlayerDirectSound_Streamming
         Me.PlayThreadSubErrorString = ""
         Dim LastByteRemain As Boolean
         Dim bStartUpLastByte As Boolean = False
-        Dim ReadPosBytes As Long = 0
-        Dim ReadCount As Integer = 0
         Me.PlaybackState = AudioStateFlags.Running
         Me.FastThreadStop = False
         Me.playThreadLoopBegin = True
         Dim bNotified As Boolean
-        Dim readFinishedCount As Integer = 0
         Debug.Print("DirectSound: PlayThread Start")
         Try
             ' Both halves are filled before Play, so the first notification always finds queued
@@ -491,7 +483,6 @@ Public Class AudioPlayerDirectSound_Streamming
     End Property
 
     Public Sub PreLoad(filename As String, StartTime As Double, DurationTime As Double) Implements iAudioPlayer.PreLoad
-        Dim bLocked As Boolean = False
         Dim iAudioInterface As New InternalStreamStatus
 
         Try
