@@ -132,7 +132,7 @@ Public Class AudioPlayerDirectSound_Streamming
         '사전 점검
         If System.IO.File.Exists(Filename) = False Then Throw New Exception(mCommon.rm.GetString("AudioPlayer.FileNotFound"))
 
-        Dim iAudioInterface As InternalStreamStatus = Nothing
+        Dim StreamStatus As InternalStreamStatus = Nothing
         Dim AudioType As InternalStreamStatus.AudioFormat_define
 
         Try
@@ -142,11 +142,11 @@ Public Class AudioPlayerDirectSound_Streamming
                 Case "WAV"
                     Dim wStream As New WavReaderStream(Filename, StartTime, DurationTime)
                     AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
-                    iAudioInterface = New InternalStreamStatus(Filename, wStream, AudioType)
+                    StreamStatus = New InternalStreamStatus(Filename, wStream, AudioType)
                 Case "FLAC", "MP3", "M4A", "AAC", "APE"
                     Dim wStream As New BassStream(Filename, StartTime, DurationTime)
                     AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
-                    iAudioInterface = New InternalStreamStatus(Filename, wStream, AudioType)
+                    StreamStatus = New InternalStreamStatus(Filename, wStream, AudioType)
                 Case "DSF", "DFF", "DSD_TEST"
                     ' DoP passes its format in the third argument and leaves the PCM format
                     ' Nothing. DSD-to-PCM passes a PCM format like the other branches. A DSD_TEST pattern
@@ -154,11 +154,11 @@ Public Class AudioPlayerDirectSound_Streamming
                     If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
                         Dim DOPStream As New DOPStream(Filename)
                         AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DoP, Nothing, DOPStream.Format)
-                        iAudioInterface = New InternalStreamStatus(Filename, DOPStream, AudioType)
+                        StreamStatus = New InternalStreamStatus(Filename, DOPStream, AudioType)
                     Else
                         Dim PCMConvStream As New DOP2PCMStream(Filename)
                         AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DSD2PCM, PCMConvStream.Format, Nothing)
-                        iAudioInterface = New InternalStreamStatus(Filename, PCMConvStream, AudioType)
+                        StreamStatus = New InternalStreamStatus(Filename, PCMConvStream, AudioType)
                     End If
                 Case "QUE"
                     Dim FullFileName As String = Filename
@@ -195,7 +195,7 @@ Public Class AudioPlayerDirectSound_Streamming
         '도입
 
         BufferDescription = New SoundBufferDescription
-        Dim WavePCMformat As NAudio.Wave.WaveFormat = iAudioInterface.PCMFormat
+        Dim WavePCMformat As NAudio.Wave.WaveFormat = StreamStatus.PCMFormat
         BufferDescription.Format = New SharpDX.Multimedia.WaveFormat(WavePCMformat.SampleRate, WavePCMformat.BitsPerSample, WavePCMformat.Channels)
         ' ControlPositionNotify is required for SetNotificationPositions. GetCurrentPosition2
         ' gives an accurate play cursor. Global keeps playing when the window loses focus.
@@ -236,13 +236,13 @@ Public Class AudioPlayerDirectSound_Streamming
         ' The reader is created only once. Its chunk size (0.25 s of audio) and count (3 / 0.25 =
         ' 12 chunks) come from the first track opened; later opens only Clear it.
         If Me.AudioBufferAsync Is Nothing Then
-            Dim HalfBufferBytes As Integer = (iAudioInterface.PCMFormat.AverageBytesPerSecond * bufferTimeInSec / 2) '0.25초 데이타
+            Dim HalfBufferBytes As Integer = (StreamStatus.PCMFormat.AverageBytesPerSecond * bufferTimeInSec / 2) '0.25초 데이타
             Dim MaxBufferFillCount As Integer = Me.TotalBufferTimeInSec / 0.25F
             Me.AudioBufferAsync = New AudioBufferAsyncReader(HalfBufferBytes, MaxBufferFillCount)
         Else
             Me.AudioBufferAsync.Clear()
         End If
-        Me.AudioBufferAsync.fsCurrent = iAudioInterface
+        Me.AudioBufferAsync.fsCurrent = StreamStatus
 
     End Sub
 
@@ -483,7 +483,7 @@ Public Class AudioPlayerDirectSound_Streamming
     End Property
 
     Public Sub PreLoad(filename As String, StartTime As Double, DurationTime As Double) Implements iAudioPlayer.PreLoad
-        Dim iAudioInterface As New InternalStreamStatus
+        Dim StreamStatus As New InternalStreamStatus
 
         Try
             Dim ext As String = mFileString.GetFileExtension(filename).ToUpperInvariant
@@ -492,25 +492,25 @@ Public Class AudioPlayerDirectSound_Streamming
                 Case "WAV"
                     Dim wStream As New WavReaderStream(filename, StartTime, DurationTime)
                     '파일명/스트림/포맷설정
-                    iAudioInterface.AudioFilename = filename
-                    iAudioInterface.AudioStream = wStream
-                    iAudioInterface.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
+                    StreamStatus.AudioFilename = filename
+                    StreamStatus.AudioStream = wStream
+                    StreamStatus.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
                 Case "FLAC", "MP3", "M4A", "AAC", "APE"
                     Dim wStream As New BassStream(filename, StartTime, DurationTime)
-                    iAudioInterface.AudioFilename = filename
-                    iAudioInterface.AudioStream = wStream
-                    iAudioInterface.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
+                    StreamStatus.AudioFilename = filename
+                    StreamStatus.AudioStream = wStream
+                    StreamStatus.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
                 Case "DSF", "DFF", "DSD_TEST"
                     If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
                         Dim DOPStream As New DOPStream(filename)
-                        iAudioInterface.AudioFilename = filename
-                        iAudioInterface.AudioStream = DOPStream
-                        iAudioInterface.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DoP, Nothing, DOPStream.Format)
+                        StreamStatus.AudioFilename = filename
+                        StreamStatus.AudioStream = DOPStream
+                        StreamStatus.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DoP, Nothing, DOPStream.Format)
                     Else
                         Dim PCMConvStream As New DOP2PCMStream(filename)
-                        iAudioInterface.AudioFilename = filename
-                        iAudioInterface.AudioStream = PCMConvStream
-                        iAudioInterface.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DSD2PCM, PCMConvStream.Format, Nothing)
+                        StreamStatus.AudioFilename = filename
+                        StreamStatus.AudioStream = PCMConvStream
+                        StreamStatus.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DSD2PCM, PCMConvStream.Format, Nothing)
                     End If
                 Case Else
                     Throw New NotSupportedException(mCommon.rm.GetString("AudioPlayer.NotSupportedFileFormat"))
@@ -518,25 +518,25 @@ Public Class AudioPlayerDirectSound_Streamming
 
         Catch ex As Exception
             Dim b As Boolean = False
-            iAudioInterface.Close()
-            iAudioInterface = Nothing
+            StreamStatus.Close()
+            StreamStatus = Nothing
             Exit Sub
         End Try
 
         '파일 포맷 체크
-        If iAudioInterface.PCMFormatToString <> Me.AudioBufferAsync.fsCurrent.PCMFormatToString Then
+        If StreamStatus.PCMFormatToString <> Me.AudioBufferAsync.fsCurrent.PCMFormatToString Then
             Me.b다음곡이있으나_장치초기화를_위해_중지됨 = True
             Dim bb As Boolean = False
         End If
 
         If Me.b다음곡이있으나_장치초기화를_위해_중지됨 Then
-            iAudioInterface.Close()
-            iAudioInterface = Nothing
+            StreamStatus.Close()
+            StreamStatus = Nothing
         Else
             ' Same lock FillDeviceBuffer holds while reading, so the next stream is never attached
             ' mid-read.
             SyncLock Me.AudioBufferAsync
-                Me.AudioBufferAsync.SetNextStreamStatus(iAudioInterface)
+                Me.AudioBufferAsync.SetNextStreamStatus(StreamStatus)
             End SyncLock
             Debug.Print("다음 곡에 대한 스트림 처리가 완료됨:" & filename)
             Dim b As Boolean = False
@@ -682,17 +682,17 @@ Public Class AudioPlayerDirectSound_Streamming
     ''' </summary>
     Public Overridable Sub Open(URI As Uri, AudioFileType As UPnPCommon.AudioFilenameExtension_Enum) Implements iAudioPlayer.Open
         If Me.playThread IsNot Nothing Then Me.StopAudio()
-        Dim iAudioInterface As InternalStreamStatus
+        Dim StreamStatus As InternalStreamStatus
         Try
             Dim wStream As New BassStream(URI.OriginalString, 0, 0)
             Dim AudioType As New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
-            iAudioInterface = New InternalStreamStatus(URI.OriginalString, wStream, AudioType)
+            StreamStatus = New InternalStreamStatus(URI.OriginalString, wStream, AudioType)
         Catch ex As Exception
             Throw New NotSupportedException(mCommon.rm.GetString("AudioPlayer.NotSupportedFileFormat") & vbNewLine & ex.Message)
         End Try
 
         BufferDescription = New SoundBufferDescription
-        Dim WavePCMformat As NAudio.Wave.WaveFormat = iAudioInterface.PCMFormat
+        Dim WavePCMformat As NAudio.Wave.WaveFormat = StreamStatus.PCMFormat
         BufferDescription.Format = New SharpDX.Multimedia.WaveFormat(WavePCMformat.SampleRate, WavePCMformat.BitsPerSample, WavePCMformat.Channels)
         BufferDescription.Flags = BufferFlags.ControlPositionNotify Or BufferFlags.GetCurrentPosition2 Or BufferFlags.Global
         BufferDescription.BufferBytes = bufferTimeInSec * WavePCMformat.AverageBytesPerSecond
@@ -710,31 +710,31 @@ Public Class AudioPlayerDirectSound_Streamming
         Me.HalfBufferBytesArr = New Byte(Me.BufferDescription.BufferBytes / 2 - 1) {}
 
         If Me.AudioBufferAsync Is Nothing Then
-            Me.AudioBufferAsync = New AudioBufferAsyncReader(iAudioInterface.PCMFormat.AverageBytesPerSecond * bufferTimeInSec / 2, Me.TotalBufferTimeInSec / 0.25F)
+            Me.AudioBufferAsync = New AudioBufferAsyncReader(StreamStatus.PCMFormat.AverageBytesPerSecond * bufferTimeInSec / 2, Me.TotalBufferTimeInSec / 0.25F)
         Else
             Me.AudioBufferAsync.Clear()
         End If
-        Me.AudioBufferAsync.fsCurrent = iAudioInterface
+        Me.AudioBufferAsync.fsCurrent = StreamStatus
     End Sub
 
     ''' <summary>
     ''' Like PreLoad(filename, ...), with BassStream reading the URL. A failed open preloads nothing.
     ''' </summary>
     Public Overridable Sub PreLoad(URI As Uri, AudioFileType As UPnPCommon.AudioFilenameExtension_Enum) Implements iAudioPlayer.PreLoad
-        Dim iAudioInterface As InternalStreamStatus
+        Dim StreamStatus As InternalStreamStatus
         Try
             Dim wStream As New BassStream(URI.OriginalString, 0, 0)
             Dim AudioType As New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
-            iAudioInterface = New InternalStreamStatus(URI.OriginalString, wStream, AudioType)
+            StreamStatus = New InternalStreamStatus(URI.OriginalString, wStream, AudioType)
         Catch ex As Exception
             Exit Sub
         End Try
-        If iAudioInterface.PCMFormatToString <> Me.AudioBufferAsync.fsCurrent.PCMFormatToString Then
+        If StreamStatus.PCMFormatToString <> Me.AudioBufferAsync.fsCurrent.PCMFormatToString Then
             Me.b다음곡이있으나_장치초기화를_위해_중지됨 = True
-            iAudioInterface.Close()
+            StreamStatus.Close()
         Else
             SyncLock Me.AudioBufferAsync
-                Me.AudioBufferAsync.SetNextStreamStatus(iAudioInterface)
+                Me.AudioBufferAsync.SetNextStreamStatus(StreamStatus)
             End SyncLock
         End If
     End Sub
