@@ -103,20 +103,20 @@ Public Class UPnPSSDP
                     SendMSearchResponse(remoteEP, srchstruct.STValue, MX)
 
                 Case UPnPRootDevice.SearchTarget_enum.urn
-                    Dim msg As Boolean = False
+                    Dim matched As Boolean = False
                     ' A urn search matches on the device type or on any one service type, and one
                     ' reply is sent either way.
                     If srchstruct.STValue.Contains(MyRootDevice.GetDeviceType.ToString) Then
-                        msg = True
+                        matched = True
                     Else
                         For ii As Integer = 0 To MyRootDevice.device.serviceList.Count - 1
                             If srchstruct.STValue.Contains(MyRootDevice.device.serviceList(ii).serviceType.ToString) Then
-                                msg = True
+                                matched = True
                                 Exit For
                             End If
                         Next
                     End If
-                    If msg Then SendMSearchResponse(remoteEP, srchstruct.STValue, MX)
+                    If matched Then SendMSearchResponse(remoteEP, srchstruct.STValue, MX)
                 Case UPnPRootDevice.SearchTarget_enum.uuid
                     If srchstruct.STValue.Contains(MyRootDevice.UUID.ToString) Then SendMSearchResponse(remoteEP, srchstruct.STValue, MX)
                 Case Else
@@ -155,16 +155,16 @@ Public Class UPnPSSDP
             ' Delay is a random share of MX seconds, scaled by 0.2 on the next line; e.g.
             ' NextDouble 0.5 and MX 3 gives 1500, then 300 ms, so the longest wait is about 1 s at
             ' MX 5.
-            Dim MX As Integer
+            Dim delay As Integer
             ' Random is not thread-safe, and replies run on threads of their own.
             SyncLock RandomNumber
-                MX = (RandomNumber.NextDouble * 1000) * .MXValue
+                delay = (RandomNumber.NextDouble * 1000) * .MXValue
             End SyncLock
-            MX = CInt(MX * 0.2)
-            If MX < 0 Then MX = 0
-            Thread.Sleep(MX)
+            delay = CInt(delay * 0.2)
+            If delay < 0 Then delay = 0
+            Thread.Sleep(delay)
 
-            Debug.Print("MX: {0}. delay:{1}", .MXValue, MX)
+            Debug.Print("MX: {0}. delay:{1}", .MXValue, delay)
 
 
             ' The reply is built after the delay, from the device state at send time.
