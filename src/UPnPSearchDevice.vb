@@ -145,8 +145,8 @@ Public Class UPnPSearchDevice
         Dim aryLocal() As String = Split(Message, vbCrLf)
         For i = 0 To aryLocal.Count - 1
             If aryLocal(i).ToUpper.StartsWith("MX:".ToUpper) Then
-                Dim LocationLine As String = aryLocal(i).Substring("MX:".Length).Trim
-                Return Val(LocationLine)
+                Dim mxText As String = aryLocal(i).Substring("MX:".Length).Trim
+                Return Val(mxText)
             End If
         Next
         Return 0
