@@ -144,19 +144,19 @@ Public Class UPnPRootDevice
         If device.iconList Is Nothing Then Return Nothing
         If device.iconList.Count = 0 Then Return Nothing
 
-        Dim f As New List(Of KeyValuePair(Of Uri, Integer))
+        Dim candidates As New List(Of KeyValuePair(Of Uri, Integer))
 
         For x = 0 To device.iconList.Count - 1
             Dim item = New KeyValuePair(Of Uri, Integer)(
                     New Uri(LocationURI, device.iconList(x).url),
                         Math.Abs(device.iconList(x).width - iconSize.Width))
-            f.Add(item)
+            candidates.Add(item)
         Next
-        f.Sort(AddressOf CompareByTitle)
-        Return f(0).Key
+        candidates.Sort(AddressOf CompareByWidthDistance)
+        Return candidates(0).Key
     End Function
 
-    Private Function CompareByTitle(X As KeyValuePair(Of Uri, Integer),
+    Private Function CompareByWidthDistance(X As KeyValuePair(Of Uri, Integer),
                              Y As KeyValuePair(Of Uri, Integer)) As Integer
         Return X.Value.CompareTo(Y.Value)
     End Function
@@ -388,10 +388,10 @@ Public Class UPnPRootDevice
         TagList = XmlDoc.GetElementsByTagName("icon")
         device.iconList = New List(Of UPnPDevice.icon)
         For Each item As XmlNode In TagList
-            Dim ii As New UPnPDevice.icon
-            DynamicTypeConversion.SetFieldValueFromXMLNodeList(ii, item.ChildNodes)
-            If ii IsNot Nothing Then
-                device.iconList.Add(ii)
+            Dim icon As New UPnPDevice.icon
+            DynamicTypeConversion.SetFieldValueFromXMLNodeList(icon, item.ChildNodes)
+            If icon IsNot Nothing Then
+                device.iconList.Add(icon)
             End If
         Next
 
@@ -430,16 +430,16 @@ Public Class UPnPRootDevice
     ''' lines.
     ''' </summary>
     Public Function Serialize() As String
-        Dim xsSubmit As New System.Xml.Serialization.XmlSerializer(Me.GetType)
-        Using sww = New StringWriter()
-            xsSubmit.Serialize(sww, Me)
-            Dim anString As String = sww.ToString()
-            Dim sResult = anString.Split(vbCrLf.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+        Dim serializer As New System.Xml.Serialization.XmlSerializer(Me.GetType)
+        Using writer = New StringWriter()
+            serializer.Serialize(writer, Me)
+            Dim anString As String = writer.ToString()
+            Dim lines = anString.Split(vbCrLf.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
 
-            sResult(0) = "<?xml version=""1.0"" encoding=""UTF-8""?>"
-            sResult(1) = "<root xmlns=""urn:schemas-upnp-org:device-1-0"" xmlns:dlna=""urn:schemas-dlna-org:device-1-0"">"
+            lines(0) = "<?xml version=""1.0"" encoding=""UTF-8""?>"
+            lines(1) = "<root xmlns=""urn:schemas-upnp-org:device-1-0"" xmlns:dlna=""urn:schemas-dlna-org:device-1-0"">"
 
-            Return String.Join(vbCrLf, sResult)
+            Return String.Join(vbCrLf, lines)
         End Using
     End Function
 #End Region
