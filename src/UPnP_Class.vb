@@ -23,18 +23,18 @@ Public Class UPnPEventParser
 
     Public Function Parse(ByVal sDATA As String, ByRef ErrorMessage As String) As Subscription_type
         ErrorMessage = ""
-        Dim lastring() As String = Split(sDATA, vbCrLf)
-        Dim firstline As String = lastring(0)
-        Dim firstlinestring() As String = Split(firstline, " ")
+        Dim lines() As String = Split(sDATA, vbCrLf)
+        Dim firstline As String = lines(0)
+        Dim requestParts() As String = Split(firstline, " ")
         ' The request line must be exactly method, path and version separated by single spaces.
         ' Anything else returns Nothing with no error message.
-        If firstlinestring.Count <> 3 Then Return Nothing
-        If firstlinestring(0) <> "SUBSCRIBE" And firstlinestring(0) <> "UNSUBSCRIBE" Then Return Nothing
+        If requestParts.Count <> 3 Then Return Nothing
+        If requestParts(0) <> "SUBSCRIBE" And requestParts(0) <> "UNSUBSCRIBE" Then Return Nothing
         Dim usub As Subscription_type = New Subscription_type
-        If firstlinestring(0) = "UNSUBSCRIBE" Then usub.SubscribeType = SubscribeType_enum.UNSUBSCRIBE
-        usub.PublisherPath = firstlinestring(1)
-        For i As Integer = 1 To lastring.Count - 1
-            Dim sline As String = lastring(i)
+        If requestParts(0) = "UNSUBSCRIBE" Then usub.SubscribeType = SubscribeType_enum.UNSUBSCRIBE
+        usub.PublisherPath = requestParts(1)
+        For i As Integer = 1 To lines.Count - 1
+            Dim sline As String = lines(i)
             If InStr(sline, ":") = 0 Then Continue For
             Dim sname As String = GetBeforeStringModify(sline, ":").ToUpper
             If sname = "CALLBACK" Then
@@ -58,10 +58,10 @@ Public Class UPnPEventParser
                 End If
                 usub.UUID = GetAfterStringRev(sline.Trim, ":")
             ElseIf sname.StartsWith("TIMEOUT") Then
-                Dim strimtimeout As String = GetAfterString(sline.Trim, "-").ToUpper.Trim
+                Dim timeoutText As String = GetAfterString(sline.Trim, "-").ToUpper.Trim
                 ' Val of text that has no leading number, such as "Second-infinite", gives 0, and
                 ' the next line then returns Nothing with ErrorMessage still empty.
-                usub.TimeOut = Val(strimtimeout)
+                usub.TimeOut = Val(timeoutText)
                 If usub.TimeOut = 0 Then Return Nothing
             End If
         Next
@@ -89,20 +89,20 @@ Public Class UPnPEventParser
         Return Nothing
     End Function
 
-    Private Function GetInsideString(ByRef Instr As String, LeftSide As String, RightSide As String) As String
-        Dim iLeft As Integer = Instr.IndexOf(LeftSide)
+    Private Function GetInsideString(ByRef text As String, LeftSide As String, RightSide As String) As String
+        Dim iLeft As Integer = text.IndexOf(LeftSide)
         If iLeft = -1 Then Return Nothing
-        If Instr.IndexOf(RightSide, iLeft + LeftSide.Length) = -1 Then Return Nothing
-        Dim RT As String = Instr.Substring(iLeft + LeftSide.Length, Instr.IndexOf(RightSide, iLeft + LeftSide.Length) - iLeft - 1)
-        Instr = Instr.Remove(iLeft, RT.Length + LeftSide.Length + RightSide.Length)
+        If text.IndexOf(RightSide, iLeft + LeftSide.Length) = -1 Then Return Nothing
+        Dim RT As String = text.Substring(iLeft + LeftSide.Length, text.IndexOf(RightSide, iLeft + LeftSide.Length) - iLeft - 1)
+        text = text.Remove(iLeft, RT.Length + LeftSide.Length + RightSide.Length)
         Return RT
     End Function
-    Private Function GetHostList(Instr As String) As List(Of String)
+    Private Function GetHostList(text As String) As List(Of String)
         Dim rtList As List(Of String) = New List(Of String)
         Dim sitem As String
         Do
-            sitem = GetInsideString(Instr, "<", ">")
-            Instr.Trim()
+            sitem = GetInsideString(text, "<", ">")
+            text.Trim()
             If sitem IsNot Nothing Then rtList.Add(sitem)
         Loop Until sitem Is Nothing
         If rtList.Count = 0 Then Return Nothing
