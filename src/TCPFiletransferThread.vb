@@ -155,15 +155,15 @@ Public Class TCPFiletransferThread
                 End If
                 sender.SetStateNoTimeOut()
                 bytesPosition = AudioFileStream.Position
-                Dim Int64_nReadBytes As Int64 = 0
-                Do While Int64_nReadBytes < content_length
-                    Dim nLeftBytes = content_length - Int64_nReadBytes
+                Dim nTotalReadBytes As Int64 = 0
+                Do While nTotalReadBytes < content_length
+                    Dim nLeftBytes = content_length - nTotalReadBytes
                     Dim nRecommendedReadBytes = Math.Min(nLeftBytes, filebuf.Length)
                     ' Read may return fewer bytes than asked, so progress is counted from the
                     ' actual return value.
                     Dim nReadBytes As Integer = AudioFileStream.Read(filebuf, 0, CInt(nRecommendedReadBytes))
                     stream.Write(filebuf, 0, nReadBytes)
-                    Int64_nReadBytes += nReadBytes
+                    nTotalReadBytes += nReadBytes
                     stream.Flush()
                     ' This is repeated after every chunk. The server's ClientControl never applies
                     ' its 30 s timeout to a connection in STATE_RUN_NO_TIMEOUT.
@@ -186,7 +186,7 @@ Public Class TCPFiletransferThread
 
             ' Waits up to 201 × 50 ms (about 10 s) while still holding the connection lock.
             ' AbortRequest ends the wait early.
-            For Int32_RestLoop As Int32 = 0 To 200
+            For waitRound As Int32 = 0 To 200
                 If bForceCancel Then Exit For 'TCP Server 프로그램 종료.
                 Thread.Sleep(50)
             Next
@@ -314,16 +314,16 @@ Public Class TCPFileTransferThreadPoolManager
     ''' </summary>
     Public Sub ForceStop()
         If ThreadPool Is Nothing Then Exit Sub
-        Dim bHas_nomore_working_thread As Boolean = False
+        Dim bHasRunningTransfer As Boolean = False
         For index = 0 To ThreadPool.Count - 1
             If ThreadPool(index) IsNot Nothing Then
                 If ThreadPool(index).Thread.State = TCPFiletransferThread.TCPThreadState_Enum.Running Then
                     ThreadPool(index).Thread.AbortRequest()
-                    bHas_nomore_working_thread = True
+                    bHasRunningTransfer = True
                 End If
             End If
         Next
-        If bHas_nomore_working_thread Then
+        If bHasRunningTransfer Then
             Thread.Sleep(500)
             For index = 0 To ThreadPool.Count - 1
                 If ThreadPool(index) IsNot Nothing Then
