@@ -36,7 +36,7 @@ Public Class TCPFileTransferNetworkIDManager
     End Function
 
 
-    Public Function FileOrgFilenameByNetworkID(NetID As String) As String
+    Public Function FindOrgFilenameByNetworkID(NetID As String) As String
         Dim idx As UInteger = ConvertNetwokIDtoIndex(NetID)
         ' 0 means the prefix did not match or no number was read. The counter starts at 1, so 0
         ' never names a file.
