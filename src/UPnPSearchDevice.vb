@@ -118,7 +118,6 @@ Public Class UPnPSearchDevice
                 GetDeviceDescriptionAsync(SsdpResultReceive(n).Item1)
             Next
         End SyncLock
-10:
         For i = 1 To 12
             System.Windows.Forms.Application.DoEvents()
             System.Threading.Thread.Sleep(100)
@@ -245,7 +244,6 @@ Public Class UPnPSearchDevice
                                       "Host: " & requestUri.Host & ":" & requestUri.Port & vbCrLf & vbCrLf
         Dim resultBuffer() As Byte
         resultBuffer = Encoding.UTF8.GetBytes(requestString)
-10:
         Return Tuple.Create(Of Uri, Byte())(requestUri, resultBuffer)
 
     End Function
