@@ -69,9 +69,8 @@ Public Class TCPFileTransferNetworkIDManager
     End Function
     Private Function ConvertNetwokIDtoIndex(NetID As String) As UInteger
         If NetID.StartsWith(NetworkFilenamIDPrefix) = False Then Return Nothing
-        Dim temp As String = NetID.Remove(0, NetworkFilenamIDPrefix.Count)
         ' Val stops at the ".", so "3.mp3" yields 3 and the extension is ignored.
-        Return Val(temp)
+        Return Val(NetID.Remove(0, NetworkFilenamIDPrefix.Count))
     End Function
 
     Sub New()

@@ -299,8 +299,7 @@ Public Class TCPFileTransferThreadPoolManager
         Else
 
             Dim newThread As New TCPFiletransferThread(sender, contentType, orgFilepath, bKeepAlive, bRange, RangeStart, RangeLast, TrackStartTime, TrackDurationTime)
-            Dim newTpl As New TCPFiletransferThreadPool_type(newThread, orgFilepath, netID)
-            ThreadPool.Add(newTpl)
+            ThreadPool.Add(New TCPFiletransferThreadPool_type(newThread, orgFilepath, netID))
             Return newThread
         End If
 

@@ -433,8 +433,7 @@ Public Class UPnPRootDevice
         Dim serializer As New System.Xml.Serialization.XmlSerializer(Me.GetType)
         Using writer = New StringWriter()
             serializer.Serialize(writer, Me)
-            Dim anString As String = writer.ToString()
-            Dim lines = anString.Split(vbCrLf.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+            Dim lines = writer.ToString().Split(vbCrLf.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
 
             lines(0) = "<?xml version=""1.0"" encoding=""UTF-8""?>"
             lines(1) = "<root xmlns=""urn:schemas-upnp-org:device-1-0"" xmlns:dlna=""urn:schemas-dlna-org:device-1-0"">"

@@ -42,9 +42,7 @@ Public Class UPnPSearchDevice
         requestString &= "MAN: ""ssdp:discover""" & vbCrLf &
                          "MX: " & MXSecond.ToString & vbCrLf &
                          vbCrLf
-        Dim resultBuffer() As Byte
-        resultBuffer = Encoding.UTF8.GetBytes(requestString)
-        MakeSsdpRequest = resultBuffer
+        MakeSsdpRequest = Encoding.UTF8.GetBytes(requestString)
     End Function
     ''' <summary>
     ''' Builds the same text as MakeSsdpRequest, so the two must be changed together.
@@ -242,9 +240,7 @@ Public Class UPnPSearchDevice
     Public Function MakeRawGetRequest(ByVal requestUri As Uri) As Tuple(Of Uri, Byte())
         Dim requestString As String = "GET " & requestUri.PathAndQuery & " HTTP/1.1" & vbCrLf &
                                       "Host: " & requestUri.Host & ":" & requestUri.Port & vbCrLf & vbCrLf
-        Dim resultBuffer() As Byte
-        resultBuffer = Encoding.UTF8.GetBytes(requestString)
-        Return Tuple.Create(Of Uri, Byte())(requestUri, resultBuffer)
+        Return Tuple.Create(Of Uri, Byte())(requestUri, Encoding.UTF8.GetBytes(requestString))
 
     End Function
     Private WithEvents AsyncTxtReader As AsyncTextReader

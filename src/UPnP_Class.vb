@@ -24,8 +24,7 @@ Public Class UPnPEventParser
     Public Function Parse(ByVal sDATA As String, ByRef ErrorMessage As String) As Subscription_type
         ErrorMessage = ""
         Dim lines() As String = Split(sDATA, vbCrLf)
-        Dim firstline As String = lines(0)
-        Dim requestParts() As String = Split(firstline, " ")
+        Dim requestParts() As String = Split(lines(0), " ")
         ' The request line must be exactly method, path and version separated by single spaces.
         ' Anything else returns Nothing with no error message.
         If requestParts.Count <> 3 Then Return Nothing
