@@ -73,7 +73,6 @@ Public Class TCPFiletransferThread
     ''' </summary>
     Private Sub SendHTTPMessage(sender As UPnPUserConnection, Message As String, Optional ByVal bKeepAlive As Boolean = False)
         SyncLock sender
-            Dim msgByteCnt As Integer = Encoding.UTF8.GetByteCount(Message)
             Dim bytes() As Byte = Encoding.UTF8.GetBytes(Message)
             Dim stream As NetworkStream = sender.client.GetStream()
             Try
@@ -140,7 +139,6 @@ Public Class TCPFiletransferThread
                 ' A VB array bound is the upper index, so this buffer holds SendBufferSize + 1
                 ' bytes (65537).
                 Dim filebuf(sender.client.SendBufferSize) As Byte
-                Dim org_content_length As Int64 = AudioFileStream.Length
                 Dim org_content_last_pos As Int64 = AudioFileStream.Length - 1
                 Dim content_length As Int64
                 ' A range request sends from RangeStartBytes through RangeLastBytes inclusive. For

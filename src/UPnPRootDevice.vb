@@ -58,7 +58,6 @@ Public Class UPnPRootDevice
         Public Sub New(message As String)
             'Get SearchTarget/DeviceType
             Dim sMessage() = Split(message, vbCrLf)
-            Dim TargetType = SearchTarget_enum.none
             For idx = 0 To sMessage.Count - 1
                 If sMessage(idx).ToUpper.StartsWith("ST:".ToUpper) Then
                     STValue = sMessage(idx).Substring("ST:".Length).Trim

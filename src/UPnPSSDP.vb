@@ -200,7 +200,6 @@ Public Class UPnPSSDP
     End Function
     Public Function GetMSearchDeviceType(Message As String) As SsdpSearchTrarget_Enum
         Dim words() As String = Split(Message, vbCrLf)
-        Dim ret_st As SsdpSearchTrarget_Enum = SsdpSearchTrarget_Enum.none
         For ii As Integer = 0 To words.Count - 1
             If words(ii).ToUpper.StartsWith("ST:".ToUpper) Then
                 ' The order of these tests matters: the first type name found in the first ST line
@@ -403,7 +402,6 @@ Public Class UPnPSSDP
         SendNotifyAlive(1)
     End Sub
     Private Sub InitSocket()
-        Dim QcLocalEp As New System.Net.IPEndPoint(System.Net.IPAddress.Any, 0)
         System.Array.Resize(SsdpResponseBuffer, 8192)
         System.Array.Resize(MuticastReceiveBuffer, 8192)
 

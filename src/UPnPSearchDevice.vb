@@ -155,7 +155,6 @@ Public Class UPnPSearchDevice
     ''' </summary>
     Public Function GetMSearchDeviceType(ByVal Message As String) As SsdpSearchTrarget_Enum
         Dim aryLocal() As String = Split(Message, vbCrLf)
-        Dim mychk As SsdpSearchTrarget_Enum = SsdpSearchTrarget_Enum.none
         For i = 0 To aryLocal.Count - 1
             If aryLocal(i).ToUpper.StartsWith("ST:".ToUpper) Then
                 If aryLocal(i).Contains(SsdpSearchTrarget_Enum.MediaRenderer.ToString) Then
@@ -176,7 +175,6 @@ Public Class UPnPSearchDevice
     End Function
 
     Public Function ParseSsdpResponse(ByVal response As String) As Tuple(Of Uri, SsdpSearchTrarget_Enum)
-        Dim parsedResult As Tuple(Of Uri, SsdpSearchTrarget_Enum) = Nothing
         Dim aryLocal() As String = Split(response, vbCrLf)
         Dim tmpDeviceType As SsdpSearchTrarget_Enum = SsdpSearchTrarget_Enum.none
         Dim tmpLocationURI As New Uri("http://0.0.0.0:0/")

@@ -37,7 +37,6 @@ Public Class UPnPEventParser
             If InStr(sline, ":") = 0 Then Continue For
             Dim sname As String = GetBeforeStringModify(sline, ":").ToUpper
             If sname = "CALLBACK" Then
-                Dim aa As String = sline.Trim
                 ' GetHostList returns Nothing when it finds no <...> entry, so after a successful
                 ' parse CallbackList is never Nothing.
                 usub.CallbackList = GetHostList(sline.Trim)
