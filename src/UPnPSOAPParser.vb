@@ -244,9 +244,9 @@ Public Class UPnPSOAPParser
         Dim NodeListNext As XmlNodeList = xmlDoc.GetElementsByTagName("u:Next")
         If NodeListNext.Count > 0 Then
             For Each node As XmlNode In NodeListNext
-                Dim Myu_Next As UPnPAVTransportActions.Next = New UPnPAVTransportActions.Next()
-                DynamicTypeConversion.SetFieldValueFromXMLNodeList(Myu_Next, node.ChildNodes)
-                ParsedResult = Myu_Next
+                Dim MyNext As UPnPAVTransportActions.Next = New UPnPAVTransportActions.Next()
+                DynamicTypeConversion.SetFieldValueFromXMLNodeList(MyNext, node.ChildNodes)
+                ParsedResult = MyNext
                 Return UPnPAction_Enum.Next
             Next
         End If
