@@ -467,11 +467,11 @@ Public Class UPnPSOAPRequest
         Dim postData = ""
 
         ' Split well defined and documented urn specifier 
-        Dim actionName = soapAction.Name.NamespaceName
-        ' actionName receives the service URN (e.g. urn:schemas-upnp-org:service:AVTransport:1)
-        ' and serviceName receives the action's local name (e.g. Play). Both build the body
+        Dim serviceType = soapAction.Name.NamespaceName
+        ' serviceType receives the service URN (e.g. urn:schemas-upnp-org:service:AVTransport:1)
+        ' and actionName receives the action's local name (e.g. Play). Both build the body
         ' element and the SOAPAction header.
-        Dim serviceName = soapAction.Name.LocalName
+        Dim actionName = soapAction.Name.LocalName
 
         ' Prepare Argument:Value Tuplelist for given arglist 
         Dim xArgs As New List(Of Tuple(Of String, String))
@@ -486,12 +486,12 @@ Public Class UPnPSOAPRequest
         postData = "<?xml version=""1.0""?>" & vbNewLine & _
                   "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/"" s:encodingStyle=""http://schemas.xmlsoap.org/soap/encoding/"">" & vbNewLine & _
                   "  <s:Body>" & vbNewLine & _
-                  "    <u:" & serviceName & " xmlns:u=""" & actionName & """>" & vbNewLine & _
+                  "    <u:" & actionName & " xmlns:u=""" & serviceType & """>" & vbNewLine & _
                   String.Join(vbNewLine,
                     xArgs.Select(Function(arg) "      <" & WebUtility.HtmlEncode(arg.Item1) & ">" &
                                                WebUtility.HtmlEncode(arg.Item2) & "</" & WebUtility.HtmlEncode(arg.Item1) & ">"
                                 ).Concat({""})) & vbNewLine & _
-                  "    </u:" & serviceName & ">" & vbNewLine & _
+                  "    </u:" & actionName & ">" & vbNewLine & _
                   "  </s:Body>" & vbNewLine & _
                   "</s:Envelope>" & vbNewLine
 
