@@ -27,7 +27,6 @@ Public Class UPnPSOAPResponse
     ''' with nothing appended.
     ''' </summary>
     Public Shared Function MakeSOAPResponse(ByVal soapAction As XElement, ByVal args() As String) As String
-        Dim MyResponse As String = ""
         Dim XMLnameSpace As String = soapAction.Name.NamespaceName
         Dim responseName As String = soapAction.Name.LocalName
 
@@ -63,7 +62,6 @@ Public Class UPnPSOAPResponse
     ''' always s:Client, whatever errorCode is.
     ''' </summary>
     Public Shared Function MakeSOAPErrorResponse(ByVal errorCode As Integer, ByVal errorDesc As String) As String
-        Dim MyResponse As String
 
         '401 Invalid Action
         'Such an action is not implemented. MUST be used 
