@@ -10,14 +10,14 @@ Public Class UPnPSOAPResponse
     Public Shared Function GetSOAPArgs(ByVal SOAPObject) As String()
         Dim MyArgs() As String = Nothing
 
-        Dim AllFi() As FieldInfo = SOAPObject.GetType.GetFields
+        Dim AllFields() As FieldInfo = SOAPObject.GetType.GetFields
         ' Sized before the loop because each field fills two slots, name then value.
-        System.Array.Resize(MyArgs, AllFi.Count * 2)
+        System.Array.Resize(MyArgs, AllFields.Count * 2)
         Dim j As Integer = 0
-        For i = 0 To AllFi.Count - 1
-            MyArgs(j) = AllFi(i).Name
+        For i = 0 To AllFields.Count - 1
+            MyArgs(j) = AllFields(i).Name
             j += 1
-            MyArgs(j) = CTypeDynamic(AllFi(i).GetValue(SOAPObject), GetType(String))
+            MyArgs(j) = CTypeDynamic(AllFields(i).GetValue(SOAPObject), GetType(String))
             j += 1
         Next
         Return MyArgs
