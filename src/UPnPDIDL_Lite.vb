@@ -207,14 +207,14 @@ Public Class UPnPDIDL_Lite
             _serializer.Serialize(writer, Me, xns)
             Dim src As String = writer.ToString
             ''namespace 제거
-            Dim myArr As String() = src.Split(vbCrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+            Dim lines As String() = src.Split(vbCrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
             Dim index As Integer = 0
-            myArr = (myArr.Take(index).Concat(myArr.Skip(index + 1))).ToArray
+            lines = (lines.Take(index).Concat(lines.Skip(index + 1))).ToArray
             ' A document with no entries comes as one self-closing root tag, which needs its end tag.
-            Dim bEmpty As Boolean = myArr(0).EndsWith("/>")
-            myArr(0) = "<DIDL-Lite xmlns=""urn:schemas-upnp-org:metadata-1-0/DIDL-Lite/"" xmlns:dc=""http://purl.org/dc/elements/1.1/"" xmlns:upnp=""urn:schemas-upnp-org:metadata-1-0/upnp/"" xmlns:dlna=""urn:schemas-dlna-org:metadata-1-0/"">"
-            If bEmpty Then myArr(0) &= "</DIDL-Lite>"
-            Dim result As String = String.Join(vbCrLf, myArr)
+            Dim bEmpty As Boolean = lines(0).EndsWith("/>")
+            lines(0) = "<DIDL-Lite xmlns=""urn:schemas-upnp-org:metadata-1-0/DIDL-Lite/"" xmlns:dc=""http://purl.org/dc/elements/1.1/"" xmlns:upnp=""urn:schemas-upnp-org:metadata-1-0/upnp/"" xmlns:dlna=""urn:schemas-dlna-org:metadata-1-0/"">"
+            If bEmpty Then lines(0) &= "</DIDL-Lite>"
+            Dim result As String = String.Join(vbCrLf, lines)
 
             Return result
         End Using
@@ -239,11 +239,11 @@ Public Class UPnPDIDL_Lite
             _serializer.Serialize(writer, src, xns)
             Dim result As String = writer.ToString
             ''namespace 제거
-            Dim myArr As String() = result.Split(vbCrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+            Dim lines As String() = result.Split(vbCrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
             Dim index As Integer = 0
-            myArr = (myArr.Take(index).Concat(myArr.Skip(index + 1))).ToArray
-            myArr(0) = "<DIDL-Lite xmlns=""urn:schemas-upnp-org:metadata-1-0/DIDL-Lite/"" xmlns:dc=""http://purl.org/dc/elements/1.1/"" xmlns:upnp=""urn:schemas-upnp-org:metadata-1-0/upnp/"" xmlns:dlna=""urn:schemas-dlna-org:metadata-1-0/"">"
-            Return String.Join(vbCrLf, myArr)
+            lines = (lines.Take(index).Concat(lines.Skip(index + 1))).ToArray
+            lines(0) = "<DIDL-Lite xmlns=""urn:schemas-upnp-org:metadata-1-0/DIDL-Lite/"" xmlns:dc=""http://purl.org/dc/elements/1.1/"" xmlns:upnp=""urn:schemas-upnp-org:metadata-1-0/upnp/"" xmlns:dlna=""urn:schemas-dlna-org:metadata-1-0/"">"
+            Return String.Join(vbCrLf, lines)
         End Using
     End Function
     ''' <summary>
