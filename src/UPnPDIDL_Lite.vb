@@ -214,9 +214,8 @@ Public Class UPnPDIDL_Lite
             Dim bEmpty As Boolean = lines(0).EndsWith("/>")
             lines(0) = "<DIDL-Lite xmlns=""urn:schemas-upnp-org:metadata-1-0/DIDL-Lite/"" xmlns:dc=""http://purl.org/dc/elements/1.1/"" xmlns:upnp=""urn:schemas-upnp-org:metadata-1-0/upnp/"" xmlns:dlna=""urn:schemas-dlna-org:metadata-1-0/"">"
             If bEmpty Then lines(0) &= "</DIDL-Lite>"
-            Dim result As String = String.Join(vbCrLf, lines)
 
-            Return result
+            Return String.Join(vbCrLf, lines)
         End Using
     End Function
 
