@@ -23,9 +23,9 @@ Public Class AsyncTextReader
         ' 1 once ReadFail is raised: a request that times out also ends in ReadCallBack with an
         ' error, and whichever comes first reports it.
         Public FailReported As Integer
-        Sub New(ByVal newRequest As WebRequest, ByVal ImageURI As Uri, ByVal ListIndex As Integer)
+        Sub New(ByVal newRequest As WebRequest, ByVal RemoteURI As Uri, ByVal ListIndex As Integer)
             Request = newRequest
-            URI = ImageURI
+            URI = RemoteURI
             Me.ListIndex = ListIndex
         End Sub
     End Class
