@@ -59,14 +59,14 @@ Public Class AsyncTextReader
         '    RegisterWaitForSingleObject에 의해 불려진다.
 
         If timeOut Then
-            Dim request As WebRequestState
-            request = CType(state, WebRequestState)
+            Dim requestState As WebRequestState
+            requestState = CType(state, WebRequestState)
             '       The WebRequest class provides an Abort method so that the request can be called when the response times-out. The method call is made if a time-out has occured. 
             '       Through the state parameter of the TimeOutCallBack method, the state of the request is shared between the Async call and the time-out call.
             '    WebRequest클래스는 응답이 타임아웃됐을 때 연결을 끊는 Abort Method를 제공한다. 타임아웃이 발생했을 때, 연결은 끊어진다.
             '    TimeOutCallBack메소드의 state인자를 통해 요청의 상태가 Async Call와 time-out Call간에 공유된다. 
-            request.Request.Abort()
-            If Interlocked.Exchange(request.FailReported, 1) = 0 Then RaiseEvent ReadFail(request.URI, request.ListIndex)
+            requestState.Request.Abort()
+            If Interlocked.Exchange(requestState.FailReported, 1) = 0 Then RaiseEvent ReadFail(requestState.URI, requestState.ListIndex)
             '        Proper resources are released when a response does not occur and the WebRequest call is aborted.
             '    응답이 발생하지 않아 WebRequest가 연결된 상태에서 연결을 끊었을 때, 적당한 리소스를 방출한다.
         End If
