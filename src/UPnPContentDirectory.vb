@@ -475,10 +475,9 @@ Public Class UPnPContentDirectory
 
         Public Function Find(ObjectID As String) As UPnPDIDL_Lite.ContainerItem
             If ObjectID = "" Then ObjectID = "0"
-            Dim IDtoFind As String = ObjectID
 
             For i = 0 To List.Count - 1
-                If List(i).Container.id = IDtoFind Then
+                If List(i).Container.id = ObjectID Then
                     Return List(i).Container
                 End If
             Next
