@@ -287,7 +287,7 @@ Public Class UPnPContentDirectory
         ' number. Such a duration is replaced by 9999, so the CInt in the query string below
         ' cannot throw.
         Try
-            Dim tmp As Integer = CUEDurationTime
+            Dim durationAsInteger As Integer = CUEDurationTime
         Catch ex As Exception
             CUEDurationTime = 9999
         End Try
