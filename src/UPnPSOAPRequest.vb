@@ -373,11 +373,11 @@ Public Class UPnPSOAPRequest
 
 #Region "Request Return Handler"
 
-    Private Sub AsyncSOAPSender_ReadComplete(sResult As String, WEBRequest As HttpWebRequest, ListIndex As Integer) Handles AsyncSOAPSender.ReadComplete
+    Private Sub AsyncSOAPSender_ReadComplete(sResult As String, WEBRequest As HttpWebRequest, SOAPActionRequestMethodType As Integer) Handles AsyncSOAPSender.ReadComplete
 
-        ' ListIndex carries the enum value that SendAsyncRequest passed to ReadAsync. Actions with
+        ' SOAPActionRequestMethodType carries the enum value that SendAsyncRequest passed to ReadAsync. Actions with
         ' no Case here, including Pause and Stop, have their replies dropped.
-        Select Case CType(ListIndex, SOAPActionRequestMethodType_Enum)
+        Select Case CType(SOAPActionRequestMethodType, SOAPActionRequestMethodType_Enum)
             Case SOAPActionRequestMethodType_Enum.IgnoreReturnValue
             Case SOAPActionRequestMethodType_Enum.GetPositionInfo
 
@@ -411,7 +411,7 @@ Public Class UPnPSOAPRequest
     End Sub
 
 
-    Private Sub AsyncSOAPSender_ReadFail(WEBRequest As HttpWebRequest, ListIndex As Integer) Handles AsyncSOAPSender.ReadFail
+    Private Sub AsyncSOAPSender_ReadFail(WEBRequest As HttpWebRequest, SOAPActionRequestMethodType As Integer) Handles AsyncSOAPSender.ReadFail
 
         Debug.Print("READ FAIL")
 
