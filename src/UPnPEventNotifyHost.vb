@@ -44,7 +44,7 @@ Public Class UPnPEventNotifyHost
     ''' </summary>
     Public Function Process(p As UPnPEventParser.Subscription_type) As Integer
         If p Is Nothing Then Return -1
-        Dim rt As Integer
+        Dim hostIndex As Integer
         RemoveExpired()
         Select Case p.SubscribeType
             Case UPnPEventParser.SubscribeType_enum.SUBSCRIBE_INIT
@@ -54,11 +54,11 @@ Public Class UPnPEventNotifyHost
                     ' Only the last callback URI is kept. With an empty CallbackList nothing is
                     ' added and 0 is returned. A malformed callback throws UriFormatException.
                     For i As Integer = 0 To .CallbackList.Count - 1
-                        rt = Add(New Uri(.CallbackList(i)), .UUID, .TimeOut)
-                        If rt < 0 Then Exit For
+                        hostIndex = Add(New Uri(.CallbackList(i)), .UUID, .TimeOut)
+                        If hostIndex < 0 Then Exit For
                     Next
                 End With
-                Return rt
+                Return hostIndex
 
             Case UPnPEventParser.SubscribeType_enum.SUBSCRIBE_RENEW
                 Return Update(p.UUID, p.TimeOut)
