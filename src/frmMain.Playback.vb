@@ -323,7 +323,7 @@ Partial Public Class frmMain
         If NextFileinfo.Exists = False Then
             Exit Sub
         End If
-        Dim bNextdartedEvent_Sent As Boolean = False
+        Dim bNextStartedEvent_Sent As Boolean = False
 
         Select Case AudioPlayer.TypeOfPlayer
             Case TypeOfAudioPlayer.UPnPNetwork '자체 Media Server / Player 경우
@@ -379,7 +379,7 @@ Partial Public Class frmMain
             Exit Sub
         End If
 
-        Dim bNextdartedEvent_Sent As Boolean = False
+        Dim bNextStartedEvent_Sent As Boolean = False
         Dim NextTrackInfo As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(PlayListFilepath(Trackno))
         Dim NextFileinfo As FileInfo = New FileInfo(NextTrackInfo.Filepath)
         Select Case AudioPlayer.TypeOfPlayer
