@@ -293,9 +293,7 @@ Partial Public Class frmMain
             If networkPlayer IsNot Nothing Then
                 SyncLock networkPlayer
                     'need lock whole byte packetTask while SetAudioPlayer
-                    Dim tmp1 = AudioPlayer
-                    networkPlayer.SetAudioPlayer(tmp1)
-                    AudioPlayer = tmp1
+                    networkPlayer.SetAudioPlayer(AudioPlayer)
                 End SyncLock
 
             End If
