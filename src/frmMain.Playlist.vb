@@ -526,19 +526,19 @@ Partial Public Class frmMain
                             Debug.Print(TalvirenCueSheet(pIndex).Duration)
                             '비트레이트
                             'add 7/3/2018 --------------------------------------------------
-                            Dim Bitrate As Long = 176400
-                            Dim tmp As Long = (TalvirenCueSheet(pIndex).StartTime * Bitrate)
-                            Dim tmp2 As Long = (TalvirenCueSheet(pIndex).LastTime * Bitrate)
-                            Dim tmp3 As Long = (TalvirenCueSheet(pIndex).Duration * Bitrate)
-                            Dim tmp4 As Long
-                            ' The last track has no following start, so tmp4 stays 0 for it.
+                            Dim BytesPerSecond As Long = 176400
+                            Dim StartByte As Long = (TalvirenCueSheet(pIndex).StartTime * BytesPerSecond)
+                            Dim LastByte As Long = (TalvirenCueSheet(pIndex).LastTime * BytesPerSecond)
+                            Dim DurationBytes As Long = (TalvirenCueSheet(pIndex).Duration * BytesPerSecond)
+                            Dim NextStartByte As Long
+                            ' The last track has no following start, so NextStartByte stays 0 for it.
                             If pIndex + 1 <= CueSheet.Tracks.Count - 1 Then
-                                tmp4 = TalvirenCueSheet(pIndex + 1).StartTime * 176400
+                                NextStartByte = TalvirenCueSheet(pIndex + 1).StartTime * 176400
                             End If
-                            Dim tmp5 As Long = tmp4 - (tmp + tmp3)
+                            Dim GapBytes As Long = NextStartByte - (StartByte + DurationBytes)
                             ' add 7/3/2018 --------------------------------------------------------
 
-                            Debug.Print(String.Format("Track No:{0},  {1}  {2}  {3}", pIndex + 1, tmp, tmp3, tmp2))
+                            Debug.Print(String.Format("Track No:{0},  {1}  {2}  {3}", pIndex + 1, StartByte, DurationBytes, LastByte))
 
                             'BassEngin mixer라고 하는 로직은 사용하지 않고 있다. 
                             'Bmixer와 관련된 스트림ID는 선언부는 있는데 사용되지 않고 있다.
