@@ -533,7 +533,7 @@ Partial Public Class frmMain
                             Dim NextStartByte As Long
                             ' The last track has no following start, so NextStartByte stays 0 for it.
                             If pIndex + 1 <= CueSheet.Tracks.Count - 1 Then
-                                NextStartByte = TalvirenCueSheet(pIndex + 1).StartTime * 176400
+                                NextStartByte = TalvirenCueSheet(pIndex + 1).StartTime * BytesPerSecond
                             End If
                             Dim GapBytes As Long = NextStartByte - (StartByte + DurationBytes)
                             ' add 7/3/2018 --------------------------------------------------------
