@@ -93,19 +93,19 @@ Partial Public Class frmMain
                 ClearPlaylist()
             End If
 
-            Dim WavFlacAddFiles As New List(Of String)
-            Dim DirectoryStoreList As New List(Of String)
+            Dim DroppedFolders As New List(Of String)
+            Dim DroppedFiles As New List(Of String)
             Dim OtherAudioFiles As New List(Of String)
-            DropFoler_이름_sort(paths, WavFlacAddFiles, DirectoryStoreList)
-            For i = 0 To WavFlacAddFiles.Count - 1
-                ' Each file goes through 트랙번호형식파일소트처리 as its own one-element array. All directory
-                ' entries go through it together below.
-                Dim xtmp(0) As String
-                xtmp(0) = WavFlacAddFiles.Item(i)
-                Dim Files = 트랙번호형식파일소트처리(xtmp)
+            DropFoler_이름_sort(paths, DroppedFolders, DroppedFiles)
+            For i = 0 To DroppedFolders.Count - 1
+                ' Each folder goes through 트랙번호형식파일소트처리 as its own one-element array. All dropped
+                ' files go through it together below.
+                Dim OneFolder(0) As String
+                OneFolder(0) = DroppedFolders.Item(i)
+                Dim Files = 트랙번호형식파일소트처리(OneFolder)
                 OtherAudioFiles.AddRange(Files)
             Next
-            Dim tmp As String() = DirectoryStoreList.ToArray()
+            Dim tmp As String() = DroppedFiles.ToArray()
             Dim Files1 = 트랙번호형식파일소트처리(tmp)
             OtherAudioFiles.AddRange(Files1)
 
