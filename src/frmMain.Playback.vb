@@ -636,9 +636,7 @@ Partial Public Class frmMain
 
         ' Whole seconds, so 59.6 shows as "00:59". Example: 125 gives 2 and 5, shown as "02:05".
         ' From 100 minutes on, the minutes take three digits.
-        Dim xString As String = Format((Int(timeSec) \ 60), "00") + Format(Int(timeSec) Mod 60, ":00")
-
-        Return xString
+        Return Format((Int(timeSec) \ 60), "00") + Format(Int(timeSec) Mod 60, ":00")
     End Function
 
     ''' <summary>
@@ -727,11 +725,9 @@ Partial Public Class frmMain
 
             'ListView에 Drag&Drop 변경된 것을 PlayListFilepath 순서를 변경해 준다.
             For i = 0 To ListView.Items.Count - 1
-                Dim Listview_no As Integer
-                Listview_no = SortByListview(i)
                 ' Rebuilds the path list in the new row order. The row count must equal
                 ' PlayListFilepath's count, and every old number must be a valid index.
-                result.Add(PlayListFilepath(Listview_no))
+                result.Add(PlayListFilepath(SortByListview(i)))
             Next
 
             PlayListFilepath = result

@@ -105,8 +105,7 @@ Partial Public Class frmMain
                 Dim Files = 트랙번호형식파일소트처리(OneFolder)
                 OtherAudioFiles.AddRange(Files)
             Next
-            Dim tmp As String() = DroppedFiles.ToArray()
-            Dim Files1 = 트랙번호형식파일소트처리(tmp)
+            Dim Files1 = 트랙번호형식파일소트처리(DroppedFiles.ToArray())
             OtherAudioFiles.AddRange(Files1)
 
             AddPlayListWithFileList(OtherAudioFiles)
