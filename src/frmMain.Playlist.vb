@@ -167,8 +167,8 @@ Partial Public Class frmMain
         Dim ListViewItem1 As New ListViewItem(ConvListViewItemToStringArray(ListView.Items(x)))
         Dim ListViewItem2 As New ListViewItem(ConvListViewItemToStringArray(ListView.Items(y)))
 
-        ListView.Items(y) = CType(ListViewItem1, System.Windows.Forms.ListViewItem)
-        ListView.Items(x) = CType(ListViewItem2, System.Windows.Forms.ListViewItem)
+        ListView.Items(y) = ListViewItem1
+        ListView.Items(x) = ListViewItem2
     End Sub
 
     Private Sub ItemUp()
