@@ -364,9 +364,9 @@ Partial Public Class frmMain
                 Continue For
             End If
 
-            Dim xx As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(FileList(i))
+            Dim TrackInfo As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(FileList(i))
 
-            Dim FilePath As String = xx.Filepath
+            Dim FilePath As String = TrackInfo.Filepath
 
 
             ' A path that is neither an existing file nor a directory jumps to PartialFormatSkip
@@ -437,7 +437,7 @@ Partial Public Class frmMain
                     Case "APE"
                         ' APE file format is No tag for Duration, sample rate, BitPerSample
                         ' Read Duration, sample rate, BitsPerSmaple from bass.net 
-                        Using pStream As New BassStream(fi.FullName, xx.StartTime, xx.Duration)
+                        Using pStream As New BassStream(fi.FullName, TrackInfo.StartTime, TrackInfo.Duration)
                             If pStream.Format.Channels <> 2 Then
                                 Throw New NotSupportedException("Only stereo channel format support")
                             End If
@@ -477,7 +477,7 @@ Partial Public Class frmMain
 
                     Case "MP3", "AAC", "M4A"
 
-                        Using pStream As New BassStream(fi.FullName, xx.StartTime, xx.Duration)
+                        Using pStream As New BassStream(fi.FullName, TrackInfo.StartTime, TrackInfo.Duration)
 
                             If pStream.Format.Channels <> 2 Then
                                 Throw New NotSupportedException("Only stereo channel format support")
@@ -559,16 +559,16 @@ Partial Public Class frmMain
 
 
                 ' 파일타입에 따라
-                If xx.isPartialFormat Then
+                If TrackInfo.isPartialFormat Then
                     ' playlist ++ extension format
 
-                    titleName = xx.Title
-                    Duration = xx.Duration
+                    titleName = TrackInfo.Title
+                    Duration = TrackInfo.Duration
                     ' The re-encoded string goes to PlayListFilepath, while the ListView row below
                     ' keeps the incoming FileList(i) text.
                     Dim str As String = PlaylistFormatter.Encode(New PlaylistFormatter.TrackInfo_Type(FilePath, titleName,
-                                            xx.StartTime,
-                                            xx.Duration, Filetype, fi.Length,
+                                            TrackInfo.StartTime,
+                                            TrackInfo.Duration, Filetype, fi.Length,
                         SampleRate, BitPerSample))
 
                     'Listdirect는  duration = 0
@@ -793,15 +793,15 @@ PartialFormatSkip:
             .Multiselect = True
         End With
 
-        Dim makeNewItemPoint = ""
+        Dim FirstFileName = ""
         ' A cancelled dialog leaves FileName empty, so nothing is added and no undo step is
         ' recorded.
         If Windows.Forms.DialogResult.OK = ofdAddWavFiles.ShowDialog Then
             ' FileName is the first selected file. It is used only to remember its folder.
-            makeNewItemPoint = ofdAddWavFiles.FileName
+            FirstFileName = ofdAddWavFiles.FileName
         End If
 
-        If makeNewItemPoint = "" Then
+        If FirstFileName = "" Then
             ofdAddWavFiles.Dispose()
             Return
         End If
@@ -812,7 +812,7 @@ PartialFormatSkip:
         ofdAddWavFiles.Dispose()
 
         'Remember last folder
-        My.Settings.InitialAudioFileDirectory = IO.Path.GetDirectoryName(makeNewItemPoint)
+        My.Settings.InitialAudioFileDirectory = IO.Path.GetDirectoryName(FirstFileName)
 
         Dim NewPlaylist = PlayListFilepath.ToList
         UndoRedo.AddItem(New UndoRedoItemDefine(UndoRedoItemDefine.EdittypeDefine.Add,
@@ -825,9 +825,9 @@ PartialFormatSkip:
         End If
 
         ' SubItems(3) holds the entry string. Only the first selected row's folder opens.
-        Dim x As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(ListView.SelectedItems(0).SubItems(3).Text)
+        Dim TrackInfo As PlaylistFormatter.TrackInfo_Type = PlaylistFormatter.Decode(ListView.SelectedItems(0).SubItems(3).Text)
 
-        OpenWithDesktop(IO.Path.GetDirectoryName(x.Filepath))
+        OpenWithDesktop(IO.Path.GetDirectoryName(TrackInfo.Filepath))
 
     End Sub
 
