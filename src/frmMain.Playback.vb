@@ -470,11 +470,11 @@ Partial Public Class frmMain
 
     Private Sub ListView_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles ListView.MouseDoubleClick
 
-        Dim Points As ListViewHitTestInfo = sender.HitTest(e.X, e.Y)
+        Dim HitInfo As ListViewHitTestInfo = sender.HitTest(e.X, e.Y)
         ' A double click on empty space hits no item and is ignored.
-        If Points.Item Is Nothing Then Exit Sub
+        If HitInfo.Item Is Nothing Then Exit Sub
 
-        PlayAudio(Points.Item.Index)
+        PlayAudio(HitInfo.Item.Index)
 
     End Sub
 
@@ -489,7 +489,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub UpdateUI()
-        Static ax As UInt32
+        Static PauseBlinkCount As UInt32
         ' Together these lines exit whenever AudioPlayer is Nothing, except for a renderer PLAY,
         ' which creates the player. Another queued job is then not cleared and stays pending.
         If networkPlayer Is Nothing = True And AudioPlayer Is Nothing = True Then Exit Sub
@@ -618,8 +618,8 @@ Partial Public Class frmMain
         If AudioPlayer.State = AudioStateFlags.Paused Then
             ' Blinks the status label while paused. It is disabled when the counter mod 100 is 51
             ' to 99, so it is off 49 ticks and on 51 ticks of every 100.
-            ax = ax + 1
-            If (ax Mod 100) > 50 Then
+            PauseBlinkCount = PauseBlinkCount + 1
+            If (PauseBlinkCount Mod 100) > 50 Then
                 lblPlayerStatus.Enabled = False
             Else
                 lblPlayerStatus.Enabled = True
@@ -995,13 +995,13 @@ Partial Public Class frmMain
             Return x.CompareTo(y)
         End If
 
-        Dim xNumber As Integer = Val(x).CompareTo(Val(y))
+        Dim NumberOrder As Integer = Val(x).CompareTo(Val(y))
         ' Equal numbers fall back to text order, e.g. "01a" before "01b".
-        If xNumber = 0 Then
+        If NumberOrder = 0 Then
             Return x.CompareTo(y)
         End If
 
-        Return xNumber
+        Return NumberOrder
     End Function
 
 
