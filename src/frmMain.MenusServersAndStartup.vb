@@ -176,7 +176,7 @@ Partial Public Class frmMain
 
         '1. 웹 서버 시작. 이건 무조건 시작한다.
         MediaRendererWebServer = New UPnPHttpServer
-        Dim udpPort As UInt32
+        Dim ServerPort As UInt32
 
         '2. 프로토콜 계통 시작.
         If networkPlayer Is Nothing = True Then
@@ -196,7 +196,7 @@ Partial Public Class frmMain
         Try
             ' StartServer can return a port other than the one requested. If it throws, the error
             ' is shown and the form is closed.
-            udpPort = MediaRendererWebServer.StartServer(cConfig.an.MediaRender_Port)
+            ServerPort = MediaRendererWebServer.StartServer(cConfig.an.MediaRender_Port)
         Catch ex As Exception
             Dim sCantStartProgram = rm.GetString("UPnP.Can'tStartProgram")
             SetError(sCantStartProgram, "Error", ex.Message)
@@ -205,9 +205,9 @@ Partial Public Class frmMain
         End Try
         Debug.Print(MediaRendererWebServer.GetLocationURI.ToString & " 서버 시작됨")
         ' The port actually used is saved, so the next start asks for the same one.
-        If cConfig.an.MediaRender_Port <> udpPort Then
+        If cConfig.an.MediaRender_Port <> ServerPort Then
             Debug.Print("웹 서버의 포트 번호가 새롭게 할당되었습니다.")
-            cConfig.an.MediaRender_Port = udpPort
+            cConfig.an.MediaRender_Port = ServerPort
             cConfig.Save()
         End If
 
@@ -273,9 +273,9 @@ Partial Public Class frmMain
         '1. 웹 서버 시작. 이건 무조건 시작한다. 
         MediaServerWebServer = New UPnPHttpServer
 
-        Dim udpPort As UInt32
+        Dim ServerPort As UInt32
         Try
-            udpPort = MediaServerWebServer.StartServer(cConfig.an.MediaServer_Port)
+            ServerPort = MediaServerWebServer.StartServer(cConfig.an.MediaServer_Port)
         Catch ex As Exception
             Dim sCantStartProgram = rm.GetString("UPnP.Can'tStartProgram")
             SetError(sCantStartProgram, "Error", ex.Message)
@@ -283,9 +283,9 @@ Partial Public Class frmMain
             Exit Sub
         End Try
         Debug.Print(MediaServerWebServer.GetLocationURI.ToString & " 서버 시작됨")
-        If cConfig.an.MediaServer_Port <> udpPort Then
+        If cConfig.an.MediaServer_Port <> ServerPort Then
             Debug.Print("웹 서버의 포트 번호가 새롭게 할당되었습니다.")
-            cConfig.an.MediaServer_Port = udpPort
+            cConfig.an.MediaServer_Port = ServerPort
             cConfig.Save()
         End If
 
