@@ -121,31 +121,31 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub ConvertDSDtoWAVFile(ByVal DSDfilename As Object)
         Dim sWAVfilename As String = Path.ChangeExtension(DSDfilename, ".wav")
-        Dim wW As New WavWriter(sWAVfilename)
-        Dim DSS As New DOP2PCMStream(DSDfilename)
+        Dim WavOut As New WavWriter(sWAVfilename)
+        Dim PcmSource As New DOP2PCMStream(DSDfilename)
         Dim reads As Integer
 
         ' Both files are closed even when the conversion fails.
         Try
             ' A fixed 88,200 Hz, 24-bit, stereo header. That is 6 bytes per frame and 88,200 × 6 =
             ' 529,200 bytes per second, so it has to match what DOP2PCMStream produces.
-            wW.WriteHeader(88200, 24, 2)
+            WavOut.WriteHeader(88200, 24, 2)
 
             ' 60,000 bytes is exactly 10,000 frames of 6 bytes.
             Dim buffer = New Byte(60000 - 1) {}
             Do
-                reads = DSS.Read(buffer, 0, buffer.Count)
+                reads = PcmSource.Read(buffer, 0, buffer.Count)
                 If reads > 0 Then
-                    wW.WriteIntBytesArray(buffer, reads)
+                    WavOut.WriteIntBytesArray(buffer, reads)
                 End If
                 ' Keeps the window responsive during a long conversion, so UI events can run while the
                 ' streams are still open.
                 Application.DoEvents()
-                Debug.Print("변환 위치: {0}/{1}", DSS.Position, DSS.Length)
+                Debug.Print("변환 위치: {0}/{1}", PcmSource.Position, PcmSource.Length)
             Loop While reads > 0
         Finally
-            DSS.Dispose()
-            wW.Dispose()
+            PcmSource.Dispose()
+            WavOut.Dispose()
         End Try
     End Sub
 
