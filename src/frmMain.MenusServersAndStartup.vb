@@ -520,10 +520,9 @@ Partial Public Class frmMain
     ''' before the edit. Other types only refresh the help label.
     ''' </summary>
     Private Sub UndoRedo_UndoHappened(e As UndoRedoItemDefine) Handles UndoRedo.UndoHappened
-        Dim pE As UndoRedoItemDefine = e
         Debug.Print("UNDO acted")
 
-        Select Case pE.EditType
+        Select Case e.EditType
             Case UndoRedoItemDefine.EdittypeDefine.Add
                 GoTo Task_Situation01
             Case UndoRedoItemDefine.EdittypeDefine.Remove
@@ -544,14 +543,13 @@ Partial Public Class frmMain
         GoTo Task_Skip
 Task_Situation01:
         ClearPlaylist()
-        AddPlayListWithFileList(pE.UndoPathList.ToList)
+        AddPlayListWithFileList(e.UndoPathList.ToList)
 Task_Skip:
         ShowLableDragDripHelp()
     End Sub
     Private Sub UndoRedo_RedoHappened(e As UndoRedoItemDefine) Handles UndoRedo.RedoHappened
-        Dim pE As UndoRedoItemDefine = e
         Debug.Print("REDO acted")
-        Select Case pE.EditType
+        Select Case e.EditType
             Case UndoRedoItemDefine.EdittypeDefine.Add
                 GoTo Task_Situation01
             Case UndoRedoItemDefine.EdittypeDefine.Remove
@@ -573,7 +571,7 @@ Task_Skip:
         GoTo Task_Skip
 Task_Situation01:
         ClearPlaylist()
-        AddPlayListWithFileList(pE.RedoPathList.ToList)
+        AddPlayListWithFileList(e.RedoPathList.ToList)
         GoTo Task_Skip
 Task_Situation02:
         ClearPlaylist()
