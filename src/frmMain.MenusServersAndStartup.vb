@@ -1,6 +1,5 @@
 Imports JalreLia.PlaylistFormatter.UPnP
 Imports System.Threading
-Imports JalreLia.mCommon.Multilingual
 Imports System.IO
 Partial Public Class frmMain
     Inherits Form

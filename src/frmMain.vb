@@ -1,4 +1,4 @@
-Imports JalreLia.NAudio.CoreAudioApi
+Imports NAudio.CoreAudioApi
 <Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
