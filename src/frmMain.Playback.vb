@@ -741,12 +741,12 @@ Partial Public Class frmMain
 
     'ListView 내부의 Row Drag&Drop 를 처리한다. 
     Private Sub ListViewItemDrag(sender As Object, e As ItemDragEventArgs) Handles ListView.ItemDrag
-        Dim lvi As System.Windows.Forms.ListView = CType(sender, System.Windows.Forms.ListView)
+        Dim sourceListView As System.Windows.Forms.ListView = CType(sender, System.Windows.Forms.ListView)
 
         ' Get the selected items list
         'ListView에서 선택된 Items의 컬리선을 가져온다.
         Dim selected As New List(Of ListViewItem)
-        For Each selected_item As ListViewItem In lvi.SelectedItems
+        For Each selected_item As ListViewItem In sourceListView.SelectedItems
             '선택된 ITEms의 컬렉션을 ListViewItem 타입을 지닌 List로 변환한다.
             selected.Add(selected_item)
 
@@ -755,7 +755,7 @@ Partial Public Class frmMain
         ' Initiate drag and drop
         '첫번째 인수는 사ㅣ용자 정의 형태이여야 한다는 규칙을 따르고, 실제로는 하부 문자열 형태로 넘어간다.
 
-        Dim effect As DragDropEffects = lvi.DoDragDrop(New DataObject("System.Collections.Generic.List(Of System.Windows.Forms.ListViewItem)", selected), DragDropEffects.Move)
+        Dim effect As DragDropEffects = sourceListView.DoDragDrop(New DataObject("System.Collections.Generic.List(Of System.Windows.Forms.ListViewItem)", selected), DragDropEffects.Move)
 
     End Sub
 
