@@ -154,20 +154,20 @@ Public Class ABCTab
     End Sub
 
     Private Function GetItemYpos(ByVal itemIndex As Integer) As Integer
-        Dim calc As Double = picCanvas.Height / mCommon.ABCGroupingLocal.GroupingLetters.Count
+        Dim slotHeight As Double = picCanvas.Height / mCommon.ABCGroupingLocal.GroupingLetters.Count
         ' Assigning the Double to an Integer rounds it. A height of 300 with 27 letters gives
         ' 11.11 per slot, so slot 5 starts at 56.
-        Return calc * itemIndex
+        Return slotHeight * itemIndex
     End Function
 
     Public Function GetItemFormLocation(ByVal itemIndex As Integer) As Point
         Dim ret As Point
-        Dim p2 As Integer
+        Dim y As Integer
         ' Adds the picture box offset plus a fixed 10 pixels to turn the slot position into host
         ' form coordinates.
-        p2 = GetItemYpos(itemIndex) + picCanvas.Location.Y
-        p2 += 10
-        ret = New Point(picCanvas.Location.X, p2)
+        y = GetItemYpos(itemIndex) + picCanvas.Location.Y
+        y += 10
+        ret = New Point(picCanvas.Location.X, y)
         Return ret
     End Function
 
@@ -220,12 +220,12 @@ Public Class ABCTab
         ' Each hit test restarts the timer.
         cTimer.Stop()
         cTimer.Start()
-        Dim x2 As Integer
+        Dim itemIndex As Integer
         Dim di As DrawingItemInfo_type
-        For x2 = 0 To DrawingItemInfo.Count - 1
-            di = DrawingItemInfo(x2)
+        For itemIndex = 0 To DrawingItemInfo.Count - 1
+            di = DrawingItemInfo(itemIndex)
             If di.Rect.Contains(X, Y) Then
-                Return x2
+                Return itemIndex
             End If
         Next
         Return -1
