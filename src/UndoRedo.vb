@@ -68,9 +68,9 @@ Public Class UndoRedoItemDefine
     Public Sub New(ByVal editType As EdittypeDefine, ByVal fileInfoList As List(Of IO.FileInfo), ByVal redoList As List(Of String))
         Me.EditType = editType
         Me.UndoPathList = New List(Of String)
-        For tempindex As Integer = 0 To fileInfoList.Count - 1
-            Me.UndoPathList.Add(fileInfoList(tempindex).FullName)
-        Next tempindex
+        For i As Integer = 0 To fileInfoList.Count - 1
+            Me.UndoPathList.Add(fileInfoList(i).FullName)
+        Next i
         Me.RedoPathList = redoList
     End Sub
     Public Sub New(ByVal editType As EdittypeDefine, ByVal undoLIst As List(Of String), ByVal redoList As List(Of String))
@@ -92,9 +92,9 @@ Public Class UserStack(Of T)
     End Sub
     Public Function Pop() As T
         If stackList.Count = 0 Then Return Nothing
-        Dim returnStack As T = stackList(stackList.Count - 1)
+        Dim item As T = stackList(stackList.Count - 1)
         stackList.RemoveAt(stackList.Count - 1)
-        Return returnStack
+        Return item
     End Function
     Public Sub Clear()
         stackList.Clear()
