@@ -1,17 +1,17 @@
 Public Class HTMLParser
     Private Shared Function GetDigitOnly(InStr As String, ByRef RemainStr As String, ByRef ResultValue As Long) As Boolean
-        Dim tmpVal As String = ""
+        Dim digits As String = ""
         For i As Integer = 0 To InStr.Count - 1
             Dim ch As Char = InStr.Chars(i)
             If Char.IsDigit(ch) Then
-                tmpVal = tmpVal & CType(ch, String)
+                digits = digits & CType(ch, String)
             Else
                 Exit For
             End If
         Next
-        If tmpVal.Count <> 0 Then
-            RemainStr = InStr.Remove(0, tmpVal.Count)
-            ResultValue = Val(tmpVal)
+        If digits.Count <> 0 Then
+            RemainStr = InStr.Remove(0, digits.Count)
+            ResultValue = Val(digits)
             Return True
         Else
             Return False
@@ -23,18 +23,18 @@ Public Class HTMLParser
     ''' </summary>
     Private Shared Function GetDigit(ByRef InStr As String, ByRef ResultValue As Long) As Boolean
         InStr = InStr.Trim()
-        Dim tmpVal As String = ""
+        Dim digits As String = ""
         For i As Integer = 0 To InStr.Count - 1
             Dim ch As Char = InStr.Chars(i)
             If Char.IsDigit(ch) Then
-                tmpVal = tmpVal & CType(ch, String)
+                digits = digits & CType(ch, String)
             Else
                 Exit For
             End If
         Next
-        If tmpVal.Count <> 0 Then
-            InStr = InStr.Remove(0, tmpVal.Count)
-            ResultValue = Val(tmpVal)
+        If digits.Count <> 0 Then
+            InStr = InStr.Remove(0, digits.Count)
+            ResultValue = Val(digits)
             Return True
         Else
             Return False
