@@ -21,12 +21,12 @@ Public Class XMLImageLoadAndResize_SUB
 
         Dim ms As New MemoryStream(b)
 
-        Dim tmpImage As Image = Nothing
+        Dim decodedImage As Image = Nothing
 
 
         ' Data that cannot be decoded as an image returns Nothing instead of throwing.
         Try
-            tmpImage = Image.FromStream(ms, True, True)
+            decodedImage = Image.FromStream(ms, True, True)
         Catch ex As Exception
             Debug.Print(ex.Message)
             ms.Close()
@@ -35,7 +35,7 @@ Public Class XMLImageLoadAndResize_SUB
         End Try
         ' ms stays open: the image reads from its stream for its whole lifetime.
 
-        Return tmpImage
+        Return decodedImage
     End Function
 
     Public Function LoadImageWithAspectRatio(ByRef sourceImageFilepath As String, ByRef DestImageSize As Size) As Image
@@ -73,17 +73,17 @@ Public Class XMLImageLoadAndResize_SUB
         SourceAspectRatio = sourceImage.Width / sourceImage.Height
         DestAspectRatio = DestImageSize.Width / DestImageSize.Height
 
-        Dim tmp As Integer
+        Dim boundingSide As Integer
         ' True when the picture is height-bound. Example: a 400x200 source in a 300x100 box gives
         ' 300/2=150 >= 100, so it is drawn 200x100 at (50,0).
         If DestImageSize.Width / SourceAspectRatio >= DestImageSize.Height Then
-            tmp = DestImageSize.Height
-            srcwidth = tmp * SourceAspectRatio
-            srcheight = tmp
+            boundingSide = DestImageSize.Height
+            srcwidth = boundingSide * SourceAspectRatio
+            srcheight = boundingSide
         Else
-            tmp = DestImageSize.Width
-            srcwidth = tmp
-            srcheight = tmp / SourceAspectRatio
+            boundingSide = DestImageSize.Width
+            srcwidth = boundingSide
+            srcheight = boundingSide / SourceAspectRatio
         End If
 
         destx = (DestImageSize.Width - srcwidth) / 2
@@ -109,34 +109,34 @@ Public Class XMLImageLoadAndResize_SUB
         If bImageSizeLimit(sourceImage) = False Then Return sourceImage
 
         ' if the size exceeds the limit, resize it.
-        Dim Mydest As Size
-        Dim myratio As Double
+        Dim destSize As Size
+        Dim ratio As Double
 
         'we will limited by square;
         If sourceImage.Width < sourceImage.Height = True Then
-            myratio = (MaxImageSize / sourceImage.Height)
-            Mydest = New Size(CInt(sourceImage.Width * myratio), CInt(sourceImage.Height * myratio))
+            ratio = (MaxImageSize / sourceImage.Height)
+            destSize = New Size(CInt(sourceImage.Width * ratio), CInt(sourceImage.Height * ratio))
         Else
-            myratio = (MaxImageSize / sourceImage.Width)
-            Mydest = New Size(CInt(sourceImage.Width * myratio), CInt(sourceImage.Height * myratio))
+            ratio = (MaxImageSize / sourceImage.Width)
+            destSize = New Size(CInt(sourceImage.Width * ratio), CInt(sourceImage.Height * ratio))
         End If
 
 
-        Dim bitmap As Bitmap = New Bitmap(Mydest.Width, Mydest.Height)
+        Dim bitmap As Bitmap = New Bitmap(destSize.Width, destSize.Height)
 
         Dim g As Graphics = Graphics.FromImage(bitmap)
         Dim destx, desty As Single
 
         ' Both offsets are always 0, so the picture fills the new bitmap.
-        destx = (Mydest.Width - Mydest.Width) / 2
-        desty = (Mydest.Height - Mydest.Height) / 2
+        destx = (destSize.Width - destSize.Width) / 2
+        desty = (destSize.Height - destSize.Height) / 2
 
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
 
         g.Clear(Color.White)
 
-        g.DrawImage(sourceImage, destx, desty, Mydest.Width, Mydest.Height)
+        g.DrawImage(sourceImage, destx, desty, destSize.Width, destSize.Height)
         g.Dispose()
 
         Return bitmap
