@@ -130,11 +130,11 @@ Public Class frmUPnPMediaServer
 
 
         Dim c As Integer
-        Dim f As Boolean
+        Dim bEmptyFolder As Boolean
         Dim bIsDriveReady As Boolean
         Dim LoadingMusicFolderFile As Integer
 
-        f = False
+        bEmptyFolder = False
         bIsDriveReady = False
 
         ' 메인 폴더 유효 여부를 확인한다.
@@ -142,7 +142,7 @@ Public Class frmUPnPMediaServer
             ' An exception here is treated like an empty folder, not as a missing one.
             bIsDriveReady = System.IO.Directory.Exists(PrimaryMusicFolder)
         Catch ex As Exception
-            f = True ' 빈폴더
+            bEmptyFolder = True ' 빈폴더
         End Try
 
         ' 메인 폴더의 엑세스 권한을 확인한다.
@@ -158,16 +158,16 @@ Public Class frmUPnPMediaServer
 
         End If
 
-        If PrimaryMusicFolder.Trim = "" Then f = True
+        If PrimaryMusicFolder.Trim = "" Then bEmptyFolder = True
 
         ' A missing or blank folder clears the library before anything else. DoEvents lets the
         ' form repaint.
-        If bIsDriveReady = False Or f = True Then
+        If bIsDriveReady = False Or bEmptyFolder = True Then
             Call Me.ClearAlbumnInfo() ' 앨범 정보를 클리어한다.
             Application.DoEvents()
 
             ' The wait is skipped for a blank path or one whose check threw.
-            If f = False AndAlso bWaitDriveOnce = True Then
+            If bEmptyFolder = False AndAlso bWaitDriveOnce = True Then
                 bIsDriveReady = WaitDriveReady(PrimaryMusicFolder, 40)
             End If
             bWaitDriveOnce = False
@@ -217,15 +217,15 @@ Public Class frmUPnPMediaServer
     '
     Public Sub CreateContentDirectoryFromPlaylist(sPlaylist As List(Of String))
 
-        Dim tilt As New List(Of PlaylistFormatter.TrackInfo_Type)
+        Dim tracks As New List(Of PlaylistFormatter.TrackInfo_Type)
         Dim c As Integer
 
         For c = 0 To sPlaylist.Count - 1
             ' Entries are decoded in list order, so the playlist container keeps that order.
-            tilt.Add(PlaylistFormatter.Decode(sPlaylist.Item(c)))
+            tracks.Add(PlaylistFormatter.Decode(sPlaylist.Item(c)))
         Next
 
-        MediaServerRootDevice.ContentDirectory.CreatePlaylistContainerAndItems(MediaServerWebServer.GetLocationURI(), tilt)
+        MediaServerRootDevice.ContentDirectory.CreatePlaylistContainerAndItems(MediaServerWebServer.GetLocationURI(), tracks)
 
     End Sub
 
