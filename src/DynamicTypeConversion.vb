@@ -37,7 +37,7 @@ Public Class DynamicTypeConversion
 
         For i = 0 To DestFields.Count - 1
             Dim xmlNode As System.Xml.XmlNode = Nothing
-            xmlNode = findNodeInNodeList(CStr(DestFields(i).Name), FieldNodeList)
+            xmlNode = findNodeInNodeList(DestFields(i).Name, FieldNodeList)
             If xmlNode Is Nothing Then Continue For
             If bAccpetDataType(DestFields(i).FieldType) Then DestFields(i).SetValue(DestReflectionObject, CTypeDynamic(xmlNode.InnerText, DestFields(i).FieldType))
         Next i

@@ -208,9 +208,9 @@ Public Class frmUPnpSearchDevice
             .HeaderStyle = ColumnHeaderStyle.Nonclickable
             .SmallImageList = ImageListICON
             .Columns.Add(" ",
-                         CInt(CInt(.Width * 0.08)), HorizontalAlignment.Center)
+                         CInt(.Width * 0.08), HorizontalAlignment.Center)
             .Columns.Add(" ",
-                         CInt(CInt(.Width * 0.1)), HorizontalAlignment.Center)
+                         CInt(.Width * 0.1), HorizontalAlignment.Center)
             .Columns.Add(mCommon.rm.GetString("UPnP.DeviceName"),
                          CInt(.Width * 0.55), HorizontalAlignment.Left)
             .Columns.Add(mCommon.rm.GetString("UPnP.IPAddress"),
