@@ -33,11 +33,10 @@ Public Class DrawMasterVolumeBar
     End Function
 
     Private Function 구간별_볼륨바_색상브러쉬(ByVal Volume As Single) As System.Drawing.Brush
-        Dim b = New System.Drawing.Drawing2D.LinearGradientBrush(
+        Return New System.Drawing.Drawing2D.LinearGradientBrush(
         New System.Drawing.Rectangle(0, 0, CanvasRectangle.Width, CanvasRectangle.Width),
         System.Drawing.Color.YellowGreen, System.Drawing.Color.Red,
         Volume * CanvasRectangle.Width, False)
-        Return b
     End Function
     Private bEnable As Boolean = True
     Public Sub Draw()

@@ -161,14 +161,12 @@ Public Class ABCTab
     End Function
 
     Public Function GetItemFormLocation(ByVal itemIndex As Integer) As Point
-        Dim ret As Point
         Dim y As Integer
         ' Adds the picture box offset plus a fixed 10 pixels to turn the slot position into host
         ' form coordinates.
         y = GetItemYpos(itemIndex) + picCanvas.Location.Y
         y += 10
-        ret = New Point(picCanvas.Location.X, y)
-        Return ret
+        Return New Point(picCanvas.Location.X, y)
     End Function
 
     Public Sub Resize()
