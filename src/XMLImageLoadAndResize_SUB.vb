@@ -160,9 +160,6 @@ Public Class XMLImageLoadAndResize_SUB
 
     Private Function GetOpenFileDialogImageFilename() As String
 
-        Dim sImageFilename As String
-        sImageFilename = ""
-
         ' An empty string means the dialog was cancelled.
         If fd.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Return fd.FileName
