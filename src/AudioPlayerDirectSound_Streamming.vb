@@ -151,7 +151,7 @@ Public Class AudioPlayerDirectSound_Streamming
                     ' DoP passes its format in the third argument and leaves the PCM format
                     ' Nothing. DSD-to-PCM passes a PCM format like the other branches. A DSD_TEST pattern
                     ' always plays as DoP.
-                    If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
+                    If mCommon.cConfig.Values.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
                         Dim DOPStream As New DOPStream(Filename)
                         AudioType = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.DoP, Nothing, DOPStream.Format)
                         StreamStatus = New InternalStreamStatus(Filename, DOPStream, AudioType)
@@ -501,7 +501,7 @@ Public Class AudioPlayerDirectSound_Streamming
                     StreamStatus.AudioStream = wStream
                     StreamStatus.AudioFormat = New InternalStreamStatus.AudioFormat_define(InternalStreamStatus.AudioFormat_define.TypeOFAudioStream_Enum.WAVE, wStream.Format, Nothing)
                 Case "DSF", "DFF", "DSD_TEST"
-                    If mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
+                    If mCommon.cConfig.Values.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP Or ext = "DSD_TEST" Then
                         Dim DOPStream As New DOPStream(filename)
                         StreamStatus.AudioFilename = filename
                         StreamStatus.AudioStream = DOPStream

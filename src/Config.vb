@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Xml.Serialization
 
 ''' <summary>
-''' The program's setup. The values in an are kept as XML in the user's application data folder;
+''' The program's setup. Its Values are kept as XML in the user's application data folder;
 ''' InitSystem reads them back at start, and Save writes them.
 ''' </summary>
 Public Class Config
@@ -37,7 +37,7 @@ Public Class Config
         Public SSDPMulticastAddress As String = "239.255.255.250"
     End Class
 
-    Public an As New ConfigValues_type
+    Public Values As New ConfigValues_type
     Public ReadOnly ConfigFilename As String
 
     Public Sub New(Filename As String)
@@ -51,7 +51,7 @@ Public Class Config
         If File.Exists(ConfigFilename) = False Then Exit Sub
         Try
             Using fs As New FileStream(ConfigFilename, FileMode.Open, FileAccess.Read)
-                an = CType(New XmlSerializer(GetType(ConfigValues_type)).Deserialize(fs), ConfigValues_type)
+                Values = CType(New XmlSerializer(GetType(ConfigValues_type)).Deserialize(fs), ConfigValues_type)
             End Using
         Catch ex As Exception
             Debug.Print("Config.Load error:{0}", ex.Message)
@@ -62,7 +62,7 @@ Public Class Config
         Directory.CreateDirectory(Path.GetDirectoryName(ConfigFilename))
         Using fs As New FileStream(ConfigFilename, FileMode.Create, FileAccess.Write)
             Dim xs As New XmlSerializer(GetType(ConfigValues_type))
-            xs.Serialize(fs, an)
+            xs.Serialize(fs, Values)
         End Using
     End Sub
 End Class

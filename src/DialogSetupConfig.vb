@@ -11,7 +11,7 @@ Public Class DialogSetupConfig
     Public isDSDPlaybackMethodChanged As Boolean = False
 
     Private Sub DialogSetupConfig_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        With cConfig.an
+        With cConfig.Values
             RadioButtonDirectSound.Checked = (.SoundOutput = Config.SoundOutputEnum.DirectSoundLongBuffer)
             RadioButtonWasapi.Checked = (.SoundOutput = Config.SoundOutputEnum.WasapiExclusive)
             RadioButtonNetwork.Checked = (.SoundOutput = Config.SoundOutputEnum.LocalNetwork)
@@ -29,7 +29,7 @@ Public Class DialogSetupConfig
         Dim DSDPlaybackMethod As Config.DSDPlaybackMethodEnum =
             If(RadioButtonDoP.Checked, Config.DSDPlaybackMethodEnum.DoP, Config.DSDPlaybackMethodEnum.DSDtoPCM)
 
-        With cConfig.an
+        With cConfig.Values
             isSoundOutputChanged = (SoundOutput <> .SoundOutput)
             isDSDPlaybackMethodChanged = (DSDPlaybackMethod <> .DSDPlaybackMethod)
             .SoundOutput = SoundOutput

@@ -226,7 +226,7 @@ Public Class UPnPBaseServer
     ''' </summary>
     Public Function GetIPv4Address() As String
         '// returns the first IPv4 address in the list
-        Dim output As String = cConfig.an.UPnPServerAddress
+        Dim output As String = cConfig.Values.UPnPServerAddress
 
         If output <> String.Empty Then Return output
 

@@ -164,7 +164,7 @@ Public Class UPnPRootDevice
     ''' configured UUID goes into the UDN and into every service URL path.
     ''' </summary>
     Public Sub SetAsMediaRenderer()
-        UUID = cConfig.an.MediaRender_UUID
+        UUID = cConfig.Values.MediaRender_UUID
         With device
             .iconList = New List(Of UPnPDevice.icon)
             .serviceList = New List(Of UPnPDevice.service)
@@ -188,7 +188,7 @@ Public Class UPnPRootDevice
     ''' </summary>
     Public Sub SetAsMediaServer()
         ContentDirectory = New UPnPContentDirectory
-        UUID = cConfig.an.MediaServer_UUID
+        UUID = cConfig.Values.MediaServer_UUID
         With device
             .iconList = New List(Of UPnPDevice.icon)
             .serviceList = New List(Of UPnPDevice.service)

@@ -381,7 +381,7 @@ Public Class UPnPSSDP
     Dim MuticastReceiveBuffer As Byte()
     Dim SsdpResponseSocket As Socket
     Dim SsdpResponseBuffer As Byte()
-    Dim SSDPEp As New System.Net.IPEndPoint(System.Net.IPAddress.Parse(cConfig.an.SSDPMulticastAddress), 1900)
+    Dim SSDPEp As New System.Net.IPEndPoint(System.Net.IPAddress.Parse(cConfig.Values.SSDPMulticastAddress), 1900)
     Const SIO_UDP_CONNRESET As Integer = -1744830452
     Dim inValue(3) As Byte, outValue(3) As Byte
     Dim NofifyTimer As System.Timers.Timer

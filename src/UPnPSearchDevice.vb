@@ -370,7 +370,7 @@ Public Class UPnPSearchDevice
     ''' <summary>
     ''' The SSDP address from Config (the standard multicast group by default) and port.
     ''' </summary>
-    Private SSDPEp As New IPEndPoint(IPAddress.Parse(cConfig.an.SSDPMulticastAddress), 1900)
+    Private SSDPEp As New IPEndPoint(IPAddress.Parse(cConfig.Values.SSDPMulticastAddress), 1900)
 
     ''' <summary>
     ''' The socket is opened and listening as soon as the object is constructed.

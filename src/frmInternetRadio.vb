@@ -55,7 +55,7 @@ Public Class frmInternetRadio
         Dim Main As frmMain = CType(Me.Owner, frmMain)
         Main.StopAudio()
         If Main.AudioPlayer Is Nothing Then
-            If Main.ChangeSoundDriver(cConfig.an.SoundOutput) = False Then Exit Sub
+            If Main.ChangeSoundDriver(cConfig.Values.SoundOutput) = False Then Exit Sub
         End If
         Try
             Main.AudioPlayer.Open(New Uri(Channels(Index).URL), UPnPCommon.AudioFilenameExtension_Enum.MP3)

@@ -195,7 +195,7 @@ Partial Public Class frmMain
         Try
             ' StartServer can return a port other than the one requested. If it throws, the error
             ' is shown and the form is closed.
-            ServerPort = MediaRendererWebServer.StartServer(cConfig.an.MediaRender_Port)
+            ServerPort = MediaRendererWebServer.StartServer(cConfig.Values.MediaRender_Port)
         Catch ex As Exception
             Dim sCantStartProgram = rm.GetString("UPnP.Can'tStartProgram")
             SetError(sCantStartProgram, "Error", ex.Message)
@@ -204,9 +204,9 @@ Partial Public Class frmMain
         End Try
         Debug.Print(MediaRendererWebServer.GetLocationURI.ToString & " 서버 시작됨")
         ' The port actually used is saved, so the next start asks for the same one.
-        If cConfig.an.MediaRender_Port <> ServerPort Then
+        If cConfig.Values.MediaRender_Port <> ServerPort Then
             Debug.Print("웹 서버의 포트 번호가 새롭게 할당되었습니다.")
-            cConfig.an.MediaRender_Port = ServerPort
+            cConfig.Values.MediaRender_Port = ServerPort
             cConfig.Save()
         End If
 
@@ -227,7 +227,7 @@ Partial Public Class frmMain
         End Try
 
         If AudioPlayer Is Nothing = True Then
-            If ChangeSoundDriver(cConfig.an.SoundOutput) = False Then Debug.Print("StartMediaRenderer() 루틴에서 사운드 장치 초기화 실패")
+            If ChangeSoundDriver(cConfig.Values.SoundOutput) = False Then Debug.Print("StartMediaRenderer() 루틴에서 사운드 장치 초기화 실패")
         End If
 
         Debug.Print("Media Renderer의 UUID: " & MediaRendererWebServer.RootDevice.UUID.ToString)
@@ -274,7 +274,7 @@ Partial Public Class frmMain
 
         Dim ServerPort As UInt32
         Try
-            ServerPort = MediaServerWebServer.StartServer(cConfig.an.MediaServer_Port)
+            ServerPort = MediaServerWebServer.StartServer(cConfig.Values.MediaServer_Port)
         Catch ex As Exception
             Dim sCantStartProgram = rm.GetString("UPnP.Can'tStartProgram")
             SetError(sCantStartProgram, "Error", ex.Message)
@@ -282,9 +282,9 @@ Partial Public Class frmMain
             Exit Sub
         End Try
         Debug.Print(MediaServerWebServer.GetLocationURI.ToString & " 서버 시작됨")
-        If cConfig.an.MediaServer_Port <> ServerPort Then
+        If cConfig.Values.MediaServer_Port <> ServerPort Then
             Debug.Print("웹 서버의 포트 번호가 새롭게 할당되었습니다.")
-            cConfig.an.MediaServer_Port = ServerPort
+            cConfig.Values.MediaServer_Port = ServerPort
             cConfig.Save()
         End If
 
@@ -810,7 +810,7 @@ Task_Skip:
         End With
 
 
-        Repeat = cConfig.an.RepeatState '반복 모드
+        Repeat = cConfig.Values.RepeatState '반복 모드
         DisplayRepeat()
 
     End Sub
@@ -834,11 +834,11 @@ Task_Skip:
         LoadDefaultPlaylist()
 
 
-        If cConfig.an.EnableMediaRenderer = True Then
+        If cConfig.Values.EnableMediaRenderer = True Then
             StartMediaRenderer()
         End If
 
-        If cConfig.an.EnableMediaServer = True Then
+        If cConfig.Values.EnableMediaServer = True Then
             StartMediaServer()
         End If
 

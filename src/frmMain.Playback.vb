@@ -8,7 +8,7 @@ Partial Public Class frmMain
 
 
     Private Sub DisplaySoundDriverName()
-        Select Case cConfig.an.SoundOutput
+        Select Case cConfig.Values.SoundOutput
             Case Config.SoundOutputEnum.DirectSoundLongBuffer
                 LabelNote1.Text = "Sound output: Direct Sound"
             Case Config.SoundOutputEnum.WasapiExclusive
@@ -127,7 +127,7 @@ Partial Public Class frmMain
     Public Sub PlayAudio(TrackNo As Integer)
         If TrackNo < 0 Or TrackNo >= PlayListFilepath.Count Then Exit Sub
         If AudioPlayer Is Nothing Then
-            If ChangeSoundDriver(cConfig.an.SoundOutput) = False Then Exit Sub
+            If ChangeSoundDriver(cConfig.Values.SoundOutput) = False Then Exit Sub
             DisplaySoundDriverName()
         End If
         ' The shuffle order is rebuilt when rows were added or removed since it was made.
@@ -262,7 +262,7 @@ Partial Public Class frmMain
         ' values with Shuffle last. Every change is saved to the config.
         Repeat = Repeat + 1
         If Repeat > RepeatEnum.Shuffle Then Repeat = RepeatEnum.RepeatStart
-        cConfig.an.RepeatState = Repeat
+        cConfig.Values.RepeatState = Repeat
         cConfig.Save()
 
     End Sub
@@ -546,7 +546,7 @@ Partial Public Class frmMain
             Case DelayedThreadJobEnum.MediaRenderer_PlayAudio
                 With networkPlayer
                     If AudioPlayer Is Nothing Then
-                        If ChangeSoundDriver(cConfig.an.SoundOutput) = False Then
+                        If ChangeSoundDriver(cConfig.Values.SoundOutput) = False Then
                             PlayControl_ErrorMessage = "Player Error: Sound device not found"
                             PlayControl_WaitHandle.Set()
                             Exit Sub

@@ -255,15 +255,15 @@ Public Class frmUPnPMediaServer
         MediaServerWebServer = New UPnPHttpServer
 
         ' The returned port can differ from the configured one when that port is taken.
-        Dim iRetPortNumber As UInt32 = MediaServerWebServer.StartServer(cConfig.an.MediaServer_Port)
+        Dim iRetPortNumber As UInt32 = MediaServerWebServer.StartServer(cConfig.Values.MediaServer_Port)
 
         Debug.Print(MediaServerWebServer.GetLocationURI().ToString & " 서버 시작됨")
 
-        If cConfig.an.MediaServer_Port <> iRetPortNumber Then
+        If cConfig.Values.MediaServer_Port <> iRetPortNumber Then
             ' 포트 번호가 새로운 번호를 할당받은 경우
             Debug.Print("웹 서버의 포트 번호가 새롭게 할당되었습니다.")
             ' The new port is saved so the next start tries it first.
-            cConfig.an.MediaServer_Port = iRetPortNumber
+            cConfig.Values.MediaServer_Port = iRetPortNumber
             cConfig.Save()
         End If
 

@@ -17,8 +17,8 @@ Public Class DialogsTests
     ''' </summary>
     Private Shared Function LocalConfig(filename As String) As Config
         Dim c As New Config(filename)
-        c.an.UPnPServerAddress = "127.0.0.1"
-        c.an.SSDPMulticastAddress = "127.0.0.1"
+        c.Values.UPnPServerAddress = "127.0.0.1"
+        c.Values.SSDPMulticastAddress = "127.0.0.1"
         Return c
     End Function
 
@@ -70,8 +70,8 @@ Public Class DialogsTests
             Assert.False(dlg.isDSDPlaybackMethodChanged)
             Dim saved As New Config(mCommon.cConfig.ConfigFilename)
             saved.Load()
-            Assert.Equal(Config.SoundOutputEnum.LocalNetwork, saved.an.SoundOutput)
-            Assert.True(saved.an.EnableMediaServer)
+            Assert.Equal(Config.SoundOutputEnum.LocalNetwork, saved.Values.SoundOutput)
+            Assert.True(saved.Values.EnableMediaServer)
 
             ' Opened again, it shows the saved setup; changing only the DSD method reports only that.
             Dim shownOutput As Boolean

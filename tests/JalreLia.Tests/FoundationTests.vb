@@ -8,29 +8,29 @@ Public Class FoundationTests
     Public Sub ConfigSavesAndLoadsItsValues()
         Dim filename = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "Config.xml")
         Dim saved As New Config(filename)
-        saved.an.SoundOutput = Config.SoundOutputEnum.LocalNetwork
-        saved.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DSDtoPCM
-        saved.an.EnableMediaServer = True
-        saved.an.MediaServer_Port = 49152UI
-        saved.an.RepeatState = 3
+        saved.Values.SoundOutput = Config.SoundOutputEnum.LocalNetwork
+        saved.Values.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DSDtoPCM
+        saved.Values.EnableMediaServer = True
+        saved.Values.MediaServer_Port = 49152UI
+        saved.Values.RepeatState = 3
         saved.Save()
 
         Dim loaded As New Config(filename)
         loaded.Load()
-        Assert.Equal(Config.SoundOutputEnum.LocalNetwork, loaded.an.SoundOutput)
-        Assert.Equal(Config.DSDPlaybackMethodEnum.DSDtoPCM, loaded.an.DSDPlaybackMethod)
-        Assert.True(loaded.an.EnableMediaServer)
-        Assert.Equal(49152UI, loaded.an.MediaServer_Port)
-        Assert.Equal(3, loaded.an.RepeatState)
-        Assert.Equal(saved.an.MediaRender_UUID, loaded.an.MediaRender_UUID)
+        Assert.Equal(Config.SoundOutputEnum.LocalNetwork, loaded.Values.SoundOutput)
+        Assert.Equal(Config.DSDPlaybackMethodEnum.DSDtoPCM, loaded.Values.DSDPlaybackMethod)
+        Assert.True(loaded.Values.EnableMediaServer)
+        Assert.Equal(49152UI, loaded.Values.MediaServer_Port)
+        Assert.Equal(3, loaded.Values.RepeatState)
+        Assert.Equal(saved.Values.MediaRender_UUID, loaded.Values.MediaRender_UUID)
     End Sub
 
     <Fact>
     Public Sub MissingConfigFileKeepsTheDefaults()
         Dim loaded As New Config(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "Config.xml"))
         loaded.Load()
-        Assert.Equal(Config.SoundOutputEnum.DirectSoundLongBuffer, loaded.an.SoundOutput)
-        Assert.False(loaded.an.EnableMediaRenderer)
+        Assert.Equal(Config.SoundOutputEnum.DirectSoundLongBuffer, loaded.Values.SoundOutput)
+        Assert.False(loaded.Values.EnableMediaRenderer)
     End Sub
 
     ''' <summary>Every key that the program's sources read with rm.GetString resolves to text.</summary>

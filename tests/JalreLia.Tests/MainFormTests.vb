@@ -157,9 +157,9 @@ Public Class MainFormTests
         Dim saved = If(File.Exists(configFile), File.ReadAllBytes(configFile), Nothing)
         Dim setup As New Config(configFile)
         setup.Load()
-        setup.an.UPnPServerAddress = "127.0.0.1"
-        setup.an.SSDPMulticastAddress = "127.0.0.1"
-        change(setup.an)
+        setup.Values.UPnPServerAddress = "127.0.0.1"
+        setup.Values.SSDPMulticastAddress = "127.0.0.1"
+        change(setup.Values)
         setup.Save()
         Try
             steps()
@@ -372,7 +372,7 @@ Public Class MainFormTests
                 Loop
                 f.cmdRepeat.PerformClick()
                 Assert.Equal("Repeat One Song", f.lblRepeat.Text)
-                Assert.Equal(1, mCommon.cConfig.an.RepeatState)
+                Assert.Equal(1, mCommon.cConfig.Values.RepeatState)
 
                 ' Play, pause and resume, next, previous, stop, double-click.
                 f.cmdPlay.PerformClick()

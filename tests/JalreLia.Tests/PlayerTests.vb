@@ -129,7 +129,7 @@ Public Class PlayerTests
 
     <Fact>
     Public Sub PlaysADsfFileAsDoP()
-        mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP
+        mCommon.cConfig.Values.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP
         Dim file = WriteDsf("c.dsf", 1)
         PlayToEnd(file, "24bit 176.4kHz - DoP", 1, 1)
         AssertCapturedStartsWith(ReadAll(New DOPStream(file)))
@@ -137,11 +137,11 @@ Public Class PlayerTests
 
     <Fact>
     Public Sub PlaysADsfFileAsDsdToPcm()
-        mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DSDtoPCM
+        mCommon.cConfig.Values.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DSDtoPCM
         Dim file = WriteDsf("d.dsf", 1)
         PlayToEnd(file, "24bit 88.2kHz - DSD to PCM", 1, 1)
         AssertCapturedStartsWith(ReadAll(New DOP2PCMStream(file)))
-        mCommon.cConfig.an.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP
+        mCommon.cConfig.Values.DSDPlaybackMethod = Config.DSDPlaybackMethodEnum.DoP
     End Sub
 
     <Fact>

@@ -18,8 +18,8 @@ Public Class UPnPRendererFixture
 
     Public Sub New()
         If mCommon.cConfig Is Nothing Then mCommon.cConfig = New Config(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "Config.xml"))
-        mCommon.cConfig.an.UPnPServerAddress = "127.0.0.1"
-        mCommon.cConfig.an.SSDPMulticastAddress = "127.0.0.1"
+        mCommon.cConfig.Values.UPnPServerAddress = "127.0.0.1"
+        mCommon.cConfig.Values.SSDPMulticastAddress = "127.0.0.1"
         Server = New UPnPHttpServer
         Player = New UPnPNetworkPlayer(Nothing, Nothing)
         Events = New UPnPEventNotify(UPnPRootDevice.UPnPDeviceType_enum.MediaRenderer)

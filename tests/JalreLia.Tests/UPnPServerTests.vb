@@ -17,8 +17,8 @@ Public Class UPnPServerTests
     Friend Shared Sub UseLoopback()
         Directory.CreateDirectory(Dir)
         If mCommon.cConfig Is Nothing Then mCommon.cConfig = New Config(Path.Combine(Dir, "Config.xml"))
-        mCommon.cConfig.an.UPnPServerAddress = "127.0.0.1"
-        mCommon.cConfig.an.SSDPMulticastAddress = "127.0.0.1"
+        mCommon.cConfig.Values.UPnPServerAddress = "127.0.0.1"
+        mCommon.cConfig.Values.SSDPMulticastAddress = "127.0.0.1"
     End Sub
 
     ''' <summary>A 16-bit stereo WAV of the given length whose samples count up.</summary>
