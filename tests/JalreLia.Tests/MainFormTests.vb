@@ -300,6 +300,7 @@ Public Class MainFormTests
                     f.ListView.SelectedItems.Clear()
                     f.ListView.Items(2).Selected = True
                     f.PlaylistOpenFolderInWindowsExplorerToolStripMenuItem.PerformClick()
+                    WaitFor(Function() File.Exists(opened) AndAlso File.ReadAllLines(opened).Length = 1, "xdg-open")
                     CallPrivate(f, "LinkLabel1_LinkClicked", f.LinkLabel1, New LinkLabelLinkClickedEventArgs(f.LinkLabel1.Links(0)))
                     WaitFor(Function() File.Exists(opened) AndAlso File.ReadAllLines(opened).Length = 2, "xdg-open")
                 Finally
